@@ -1,0 +1,37 @@
+using System.Collections.Generic;
+using System.Threading.Tasks;
+
+namespace Alvinex.Core.BlobStorage;
+/// <summary>
+/// Storage operations over named containers; each save, copy and move returns a string for the
+/// resulting blob.
+/// </summary>
+public interface IBlobService
+{
+    IAsyncEnumerable<string> GetListAsync(string container, System.Threading.CancellationToken cancellationToken);
+    Task<bool> ExistsAsync(GetBlobRequest request, System.Threading.CancellationToken cancellationToken);
+    Task<long> GetContentLengthAsync(GetBlobRequest request, System.Threading.CancellationToken cancellationToken);
+    Task<string> CopyAsync(CopyBlobRequest request, System.Threading.CancellationToken cancellationToken);
+    /// <summary>
+    /// Copies every blob under a path and returns how many were copied, unlike the single copy
+    /// overload.
+    /// </summary>
+    Task<int> CopyAsync(CopyAllBlobsInPathRequest request, System.Threading.CancellationToken cancellationToken);
+    Task<string> MoveAsync(MoveBlobRequest request, System.Threading.CancellationToken cancellationToken);
+    Task<string> SaveAsync(SaveBlobRequest request, System.Threading.CancellationToken cancellationToken);
+    Task<string> SaveAsync(SaveBlobStreamRequest request, System.Threading.CancellationToken cancellationToken);
+    Task<string> SaveAsync(SaveTextBlobRequest request, System.Threading.CancellationToken cancellationToken);
+    Task<string> SaveObjectAsync<T>(SaveObjectBlobRequest<T> request, System.Threading.CancellationToken cancellationToken);
+    Task<bool> DeleteAsync(DeleteBlobRequest request, System.Threading.CancellationToken cancellationToken);
+    /// <summary>
+    /// Deletes every blob under a path and returns the count, while the single delete reports only
+    /// whether a blob was removed.
+    /// </summary>
+    Task<int> DeleteAsync(DeleteAllBlobsInPathRequest request, System.Threading.CancellationToken cancellationToken);
+    /// <summary>
+    /// The download methods take no cancellation token, unlike the other operations.
+    /// </summary>
+    Task<DownloadBlobResponse> DownloadAsync(DownloadBlobRequest downloadBlobRequest);
+    Task<string> DownloadStringAsync(DownloadBlobRequest downloadBlobRequest);
+    Task<T> DownloadObjectAsync<T>(DownloadBlobRequest downloadBlobRequest);
+}

@@ -1,0 +1,9 @@
+namespace Alvinex.Core.Models.AddressWizard;
+/// <summary>
+/// Values start at 1, so 0 means no page option chosen.
+/// </summary>
+public enum AddressWizardPageOption
+{
+    PageMarker = 1,
+    FixedPageNum = 2
+}

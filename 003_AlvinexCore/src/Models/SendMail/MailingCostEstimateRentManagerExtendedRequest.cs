@@ -1,0 +1,12 @@
+namespace Alvinex.Core.Models.SendMail;
+
+/// <summary>
+/// Represents a request for a Rent Manager Extended mail cost estimate
+/// </summary>
+public class MailingCostEstimateRentManagerExtendedRequest : MailingCostEstimateMultiLetterRequest
+{
+    /// <summary>
+    /// A list of <see cref="SendMailLetterRecipientInfo"/> that represent the data of a Rent Manager Recipient.
+    /// </summary>
+    public List<SendMailLetterRecipientInfo> RecipientIds { get; set; } = [];
+}
