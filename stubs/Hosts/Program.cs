@@ -5,5 +5,7 @@ var builder = WebApplication.CreateBuilder(args);
 var app = builder.Build();
 
 app.MapGet("/", () => "stand-in hosts");
+app.MapClick2Mail();
+app.MapDbBridge();
 
 app.Run();
