@@ -37,8 +37,8 @@ public static class Click2MailHost
         var prefix = _cfg["Prefix"] ?? "/click2mail";
         var mol = app.MapGroup(prefix + "/molpro");
 
-        mol.MapPost("/documents", CreateDocument);
-        mol.MapPost("/addressLists", CreateAddressList);
+        mol.MapPost("/documents", (Func<HttpContext, Task<IResult>>)CreateDocument);
+        mol.MapPost("/addressLists", (Func<HttpContext, Task<IResult>>)CreateAddressList);
         mol.MapGet("/addressLists", SearchAddressLists);
         mol.MapGet("/addressLists/info", AddressListInfo);
         mol.MapPost("/projects", CreateProject);
@@ -1050,7 +1050,10 @@ static class C2mPdf
             ], y + 12, new XFont(C2mFonts.Family, 11));
             y = Lines(g, job.RecipientLine(piece).Split('\n'), y, new XFont(C2mFonts.Family, 11));
             if (job.ReturnAddress.Length > 0)
-                Lines(g, ["", "Sender:", .. job.ReturnAddress.Where(s => s.Length > 0)], y, new XFont(C2mFonts.Family, 11));
+            {
+                var r = job.ReturnAddress;
+                Lines(g, ["", "Sender:", .. r.Take(4).Where(s => s.Length > 0), $"{r[4]}, {r[5]} {r[6]}"], y, new XFont(C2mFonts.Family, 11));
+            }
         }
         return Save(output);
     }

@@ -21,7 +21,7 @@ public static class DbBridgeHost
     public static void MapDbBridge(this WebApplication app)
     {
         var cfg = app.Configuration.GetSection("DbBridge");
-        app.MapPost((cfg["Prefix"] ?? "/dbbridge") + "/{**urn}", (HttpContext ctx) => Run(ctx, cfg));
+        app.MapPost((cfg["Prefix"] ?? "/dbbridge") + "/{**urn}", (Func<HttpContext, Task<IResult>>)(ctx => Run(ctx, cfg)));
     }
 
     static async Task<IResult> Run(HttpContext ctx, IConfigurationSection cfg)
