@@ -743,12 +743,16 @@ public static class Click2MailHost
         return e;
     }
 
+    // Batch errors come in the batch's own shape: hasErrors true and the reason in errorMessage.
+    static IResult BatchError(int httpStatus, int id, string message) =>
+        Xml(new XElement("batchjob", new XElement("errorMessage", message), new XElement("hasErrors", "true"), new XElement("id", id)), httpStatus);
+
     static C2mBatch? FindBatch(string user, int id) => Batches.TryGetValue(id, out var b) && b.Owner == user ? b : null;
 
     static IResult CreateBatch(HttpContext ctx)
     {
         var user = User(ctx);
-        if (user == null) return Unauthorized("batchjob");
+        if (user == null) return BatchError(401, 0, "Authentication failed: invalid user name or password");
         var b = new C2mBatch { Id = NextId(), Owner = user, Created = DateTime.UtcNow };
         Batches[b.Id] = b;
         return Xml(BatchXml(b), 201);
@@ -759,24 +763,24 @@ public static class Click2MailHost
     static async Task<IResult> UploadToBatch(HttpContext ctx, int id)
     {
         var user = User(ctx);
-        if (user == null) return Unauthorized("batchjob");
+        if (user == null) return BatchError(401, 0, "Authentication failed: invalid user name or password");
         var b = FindBatch(user, id);
-        if (b == null) return Error("batchjob", 404, $"Batch {id} not found");
-        if (b.Submitted) return Error("batchjob", 400, $"Batch {id} is already submitted");
+        if (b == null) return BatchError(404, id, $"Batch {id} not found");
+        if (b.Submitted) return BatchError(400, id, $"Batch {id} is already submitted");
         var body = await ReadBody(ctx);
         var type = ctx.Request.ContentType ?? "";
         var isPdf = type.Contains("pdf", StringComparison.OrdinalIgnoreCase)
                     || (!type.Contains("xml", StringComparison.OrdinalIgnoreCase) && body.Length > 4 && Encoding.ASCII.GetString(body, 0, 4) == "%PDF");
         if (isPdf)
         {
-            if (!C2mPdf.TryRead(body, out var sizes)) return Error("batchjob", 400, "The file is not a readable PDF document");
+            if (!C2mPdf.TryRead(body, out var sizes)) return BatchError(400, id, "The file is not a readable PDF document");
             b.Pdf = body;
             b.PdfPages = sizes.Count;
         }
         else
         {
             try { b.Xml = XElement.Parse(Encoding.UTF8.GetString(body)); }
-            catch (Exception ex) { return Error("batchjob", 400, "Invalid batch XML: " + ex.Message); }
+            catch (Exception ex) { return BatchError(400, id, "Invalid batch XML: " + ex.Message); }
         }
         b.Received = b.Pdf != null && b.Xml != null;
         return Xml(BatchXml(b));
@@ -787,13 +791,13 @@ public static class Click2MailHost
     static IResult SubmitBatch(HttpContext ctx, int id)
     {
         var user = User(ctx);
-        if (user == null) return Unauthorized("batchjob");
+        if (user == null) return BatchError(401, 0, "Authentication failed: invalid user name or password");
         var b = FindBatch(user, id);
-        if (b == null) return Error("batchjob", 404, $"Batch {id} not found");
+        if (b == null) return BatchError(404, id, $"Batch {id} not found");
         lock (b)
         {
-            if (b.Submitted) return Error("batchjob", 400, $"Batch {id} is already submitted");
-            if (b.Pdf == null || b.Xml == null) return Error("batchjob", 400, "Batch needs both its PDF and its XML before submitting");
+            if (b.Submitted) return BatchError(400, id, $"Batch {id} is already submitted");
+            if (b.Pdf == null || b.Xml == null) return BatchError(400, id, "Batch needs both its PDF and its XML before submitting");
             var errors = new List<string>();
             var jobs = new List<(XElement Job, int From, int To, List<C2mAddress> Addresses)>();
             var index = 0;
@@ -858,9 +862,9 @@ public static class Click2MailHost
     static IResult BatchStatus(HttpContext ctx, int id)
     {
         var user = User(ctx);
-        if (user == null) return Unauthorized("batchjob");
+        if (user == null) return BatchError(401, 0, "Authentication failed: invalid user name or password");
         var b = FindBatch(user, id);
-        return b == null ? Error("batchjob", 404, $"Batch {id} not found") : Xml(BatchXml(b));
+        return b == null ? BatchError(404, id, $"Batch {id} not found") : Xml(BatchXml(b));
     }
 
     // ---------------------------------------------------------------- store

@@ -48,7 +48,7 @@ public static class DbBridgeHost
         var token = cfg[$"Clients:{clientId}:ApiToken"];
         if (token == null || token != request.GetProperty("ApiToken").GetString())
             return Results.Json(new { Timestamp = DateTime.UtcNow, Success = false, ErrorMessage = "Unknown client or API token", EncryptedData = (string?)null },
-                statusCode: 401);
+                AsWritten, statusCode: 401);
 
         var connectionString = cfg[$"Clients:{clientId}:ConnectionString"] ?? cfg["ConnectionString"];
         var sql = request.GetProperty("Query").GetString() ?? "";
@@ -83,8 +83,11 @@ public static class DbBridgeHost
             var (key, iv) = Derive(password);
             encrypted = Convert.ToBase64String(Encrypt(plain, key, iv));
         }
-        return Results.Json(new { Timestamp = DateTime.UtcNow, Success = success, ErrorMessage = error, EncryptedData = encrypted });
+        return Results.Json(new { Timestamp = DateTime.UtcNow, Success = success, ErrorMessage = error, EncryptedData = encrypted }, AsWritten);
     }
+
+    // Property names as the client's DbBridgeResponse spells them.
+    static readonly JsonSerializerOptions AsWritten = new() { PropertyNamingPolicy = null };
 
     static int Reverse(int value)
     {
