@@ -517,7 +517,9 @@ public static class Click2MailHost
     static void Release(C2mJob job, IEnumerable<C2mAddress> addresses, string billing)
     {
         var now = DateTime.UtcNow;
-        job.Pieces = addresses.Select(a => new C2mPiece(a, Imb(a), IsCertified(job.MailClass) ? Impb() : null)).ToList();
+        // IMB service type: 270 for marketing (Standard) mail, 300 for First-Class.
+        var serviceType = Regex.IsMatch(job.MailClass, "standard|marketing", RegexOptions.IgnoreCase) ? "270" : "300";
+        job.Pieces = addresses.Select(a => new C2mPiece(a, Imb(a, serviceType), IsCertified(job.MailClass) ? Impb() : null)).ToList();
         job.BillingType = billing;
         job.Submitted = now;
         job.MailingDate = AddBusinessDays(now, ProductionDays(job.ProductionTime));
@@ -527,11 +529,11 @@ public static class Click2MailHost
     }
 
     // IMB: barcode id, service type, mailer id, serial and the ZIP routing code.
-    static string Imb(C2mAddress a)
+    static string Imb(C2mAddress a, string serviceType)
     {
         var serial = Interlocked.Increment(ref _nextSerial);
         var routing = Regex.Replace(a.Zip, "[^0-9]", "");
-        return "00" + "300" + MailerId() + serial.ToString("D9", Inv) + routing;
+        return "00" + serviceType + MailerId() + serial.ToString("D9", Inv) + routing;
     }
 
     // IMPB: channel, certified service type, mailer id, serial and a mod-10 check digit (weights 3 and 1).
@@ -729,7 +731,9 @@ public static class Click2MailHost
         {
             var x = new XElement("jobs");
             if (job.MailingDate != null && DateTime.UtcNow >= job.MailingDate) x.Add(new XElement("completedDate", Stamp(job.MailingDate.Value)));
-            x.Add(new XElement("errorMessage", ""), new XElement("invoice", job.Invoice ?? ""), new XElement("jobId", job.Id),
+            x.Add(new XElement("errorMessage", ""));
+            if (job.Invoice != null) x.Add(new XElement("invoice", job.Invoice));
+            x.Add(new XElement("jobId", job.Id),
                 new XElement("jobIndex", index), new XElement("jobStatus", JobStatus(job)));
             if (job.MailingDate != null) x.Add(new XElement("mailingDate", Stamp(job.MailingDate.Value)));
             if (job.Submitted != null) x.Add(new XElement("submittedDate", Stamp(job.Submitted.Value)));

@@ -69,7 +69,7 @@ public static class DbBridgeHost
                 table.Load(reader);
             return Reply(true, null, TableJson(table), password);
         }
-        catch (SqlException ex)
+        catch (Exception ex) when (ex is SqlException or InvalidOperationException or ArgumentException)
         {
             return Reply(false, ex.Message, null, password);
         }
