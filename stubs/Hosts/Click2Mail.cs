@@ -830,12 +830,12 @@ public static class Click2MailHost
             }
             var billing = Child(b.Xml, "billingType") is { Length: > 0 } bt ? bt : "Invoice";
             var appSignature = Child(b.Xml, "appSignature");
-            foreach (var (j, from, to, addresses) in jobs)
+            foreach (var ((j, from, to, addresses), number) in jobs.Select((x, i) => (x, i + 1)))
             {
                 var o = j.Elements().FirstOrDefault(e => Is(e, "printProductionOptions")) ?? j;
                 var pdf = C2mPdf.Pages(b.Pdf, from, to);
                 var now = DateTime.UtcNow;
-                var docName = Child(j, "documentName", "description") is { Length: > 0 } dn ? dn : $"Batch {b.Id} job {jobs.IndexOf((j, from, to, addresses)) + 1}";
+                var docName = Child(j, "documentName", "description") is { Length: > 0 } dn ? dn : $"Batch {b.Id} job {number}";
                 var doc = new C2mDocument(NextId(), user, docName, Child(o, "documentClass"), "pdf", pdf, to - from + 1, now);
                 Documents[doc.Id] = doc;
                 var listName = Child(j, "listName") is { Length: > 0 } ln ? ln : docName;
