@@ -1,4 +1,3 @@
-using Alvinex.Core.Models.Layout;
 using Alvinex.Core.Models.MailFuze;
 using Alvinex.Core.Services.Common;
 using Microsoft.AspNetCore.Http;

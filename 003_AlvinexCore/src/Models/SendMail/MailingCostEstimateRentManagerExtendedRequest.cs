@@ -6,7 +6,7 @@ namespace Alvinex.Core.Models.SendMail;
 public class MailingCostEstimateRentManagerExtendedRequest : MailingCostEstimateMultiLetterRequest
 {
     /// <summary>
-    /// A list of <see cref="SendMailLetterRecipientInfo"/> that represent the data of a Rent Manager Recipient.
+    /// A list of <see cref="RecipientInfo"/> that represent the data of a Rent Manager Recipient.
     /// </summary>
-    public List<SendMailLetterRecipientInfo> RecipientIds { get; set; } = [];
+    public List<RecipientInfo> RecipientIds { get; set; } = [];
 }

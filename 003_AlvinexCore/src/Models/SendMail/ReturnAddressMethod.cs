@@ -1,4 +1,3 @@
-using Alvinex.Core.Models.Layout;
 using Alvinex.Core.Services.Common;
 using Microsoft.AspNetCore.Http;
 

@@ -60,14 +60,9 @@ namespace Alvinex.Core.Services.ManageAmerica
             {
                 // These are passed as overrides, so this service's paging wins over later settings
                 // that are not overrides, including ones set by a builder.
-                ConfigurePaging(json =>
-                    {
-                        var totalCount = json.GetProperty("documentCount").GetInt32();
-                        // This is ceiling division. With 120 documents and a page size of 50, (120
-                        // + 49) / 50 = 3 pages.
-                        var totalPages = ((int)totalCount + PageSize - 1) / PageSize;
-                        return totalPages;
-                    },
+                // The selector gives the record total; the request works out the pages from it and
+                // the page size (120 documents at 50 a page are 3 pages).
+                ConfigurePaging(json => json.GetProperty("documentCount").GetInt32(),
                     PageSize, true);
                 ConfigureAutoPaging(true, true);
             }
