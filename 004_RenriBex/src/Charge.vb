@@ -223,7 +223,7 @@ Public Class Charge
         ChargeData.Columns.Add("CurrentPayment", Type.GetType("System.Decimal"))
         ChargeData.Columns.Add("Pay", Type.GetType("System.Boolean"))
 
-        If ReturnData.ReturnCode = ReturnCode.Success And Not String.IsNullOrEmpty(ReturnData.ReturnDataAsJSON) Then
+        If ReturnData.ReturnCode = PFDataReturnCodes.Success And Not String.IsNullOrEmpty(ReturnData.ReturnDataAsJSON) Then
 
             Dim jArray As JArray = JArray.Parse(ReturnData.ReturnDataAsJSON)
 
@@ -341,11 +341,11 @@ Public Class Charge
                 ChargeResults = RMAPIHelper.PostRentManagerData(RestURL, APIToken, Endpoint, DataJSON, Nothing)
                 ReturnData.ProcessRMAPIError(ChargeResults, True)
 
-                If ReturnData.ReturnCode = ReturnCode.Success AndAlso Not String.IsNullOrEmpty(ReturnData.ReturnDataAsJSON) Then
+                If ReturnData.ReturnCode = PFDataReturnCodes.Success AndAlso Not String.IsNullOrEmpty(ReturnData.ReturnDataAsJSON) Then
                     ChargeList.AddRange(JsonConvert.DeserializeAnonymousType(ReturnData.ReturnDataAsJSON, ChargeArray))
                     pageNumber += 1
                 End If
-            Loop While ReturnData.ReturnCode = ReturnCode.Success AndAlso ChargeResults.Pagination.NextLink IsNot Nothing
+            Loop While ReturnData.ReturnCode = PFDataReturnCodes.Success AndAlso ChargeResults.Pagination.NextLink IsNot Nothing
 
             If ChargeList.Count <> 0 Then
                 ' An empty result is returned as String.Empty rather than as an empty JSON array.

@@ -215,7 +215,7 @@ Public Class Evictions
         rmAPIResponse = helper.GetRentManagerData(RestURL, APIToken, endpoint)
         response.ProcessRMAPIError(rmAPIResponse, False)
 
-        If response.ReturnCode = ProcessReturnCodes.RC_NO_ERROR AndAlso Not String.IsNullOrEmpty(response.ReturnDataAsJSON) Then
+        If response.ReturnCode = PFDataReturnCodes.Success AndAlso Not String.IsNullOrEmpty(response.ReturnDataAsJSON) Then
             Dim parent As JArray = JArray.Parse(response.ReturnDataAsJSON)
             ' The service returns one object per eviction, each with its own UserDefinedValues
             ' array.

@@ -19,7 +19,7 @@ Public Class PropertyLookupService
         _apiToken = apiToken
     End Sub
     ''' <summary>
-    ''' Parses free text into an Address; AddressLine1 goes into cpq and Region into State. Callers
+    ''' Parses free text into an Address; AddressLine1 goes into Street and Region into State. Callers
     ''' skip the lookup when the format is not valid.
     ''' </summary>
     Private Function ExtractAddress(addressStr As String) As (isValid As Boolean, parsedAddress As Address)
@@ -28,7 +28,7 @@ Public Class PropertyLookupService
         Dim ap As New AddressParser(companyName, cpqKey)
         Dim addr = ap.ParseAddress(addressStr)
         Dim addrObj As New Address With {
-            .cpq = addr.AddressLine1,
+            .Street = addr.AddressLine1,
             .City = addr.City,
             .State = addr.Region,
             .PostalCode = addr.PostalCode
@@ -124,7 +124,7 @@ Public Class PropertyLookupService
             Dim propertiesResult = properties.GetProperties(_restUrl, _apiToken, propertyFilterParams)
             If propertiesResult IsNot Nothing Then
                 Dim bestMatchingProperty = propertiesResult.ValueList.
-                                  SelectMany(Function(p) p.Addresses, Function(p, pa) New With {.PropertyID = p.PropertyID, .Address = pa.cpq}).
+                                  SelectMany(Function(p) p.Addresses, Function(p, pa) New With {.PropertyID = p.PropertyID, .Address = pa.Street}).
                                   Select(Function(fpa) New With {.PropertyID = fpa.PropertyID, .Address = fpa.Address, .ConfidenceScore = Fuzz.WeightedRatio(lookupValue, fpa.Address)}).
                                   OrderByDescending(Function(x) x.ConfidenceScore).First
                 lookupResult.IsSuccess = True

@@ -1064,6 +1064,7 @@ Public Class RentManagerAPIHelper
 
     Public Enum RentManagerEnumerations
         eProspectStatus
+        eOwnerStatus
     End Enum
 
     ''' <summary>

@@ -64,7 +64,7 @@ Public Class PFAdminSystem
                         .State = dtAlvinexPropertyDetail.AsEnumerable.ElementAtOrDefault(0)("State"), .PostalCode = dtAlvinexPropertyDetail.AsEnumerable.ElementAtOrDefault(0)("PostalCode"),
                         .IsPrimary = True}}, .Contact = New Contact With {.ContactID = -1, .ContactTypeID = -1, .ParentID = -1, .Email = dtAlvinexPropertyDetail.AsEnumerable.ElementAtOrDefault(0)("Email"),
                         .PhoneNumbers = New List(Of PhoneNumber) From {New PhoneNumber With {.PhoneNumberID = -1, .PhoneNumberTypeID = CInt(drFirstPhoneNumberType("PhoneNumberTypeID")),
-                        .FormattedPhoneNumber = dtAlvinexPropertyDetail.AsEnumerable.ElementAtOrDefault(0)("PhoneNumber"), .ParentID = -1, .IsPrimary = True, .IsTextReady = False}}}, .VendorProperties = New List(Of Vendor.VendorPropertiesModel) From {New Vendor.VendorPropertiesModel With {.PropertyID = -1}}}
+                        .PhoneNumber = dtAlvinexPropertyDetail.AsEnumerable.ElementAtOrDefault(0)("PhoneNumber"), .ParentID = -1, .IsPrimary = True, .IsTextReady = False}}}, .VendorProperties = New List(Of Vendor.VendorPropertiesModel) From {New Vendor.VendorPropertiesModel With {.PropertyID = -1}}}
                     Dim ResponseVendor As PFDataResponse = oVendor.Create(RentManagerRestURL, ApiToken)
 
                     ' The ReturnCode and ErrorMessage from Create are passed through
@@ -136,6 +136,8 @@ End Class
 
 
 Public Class PFDataResponse
+    Implements Alvinex.Core.Models.Common.IPFDataResponse
+
     Public Sub New()
         ' A response that is never filled in reads as a failure, with -1 and "Unknown Error".
         ReturnCode = -1
@@ -156,9 +158,9 @@ Public Class PFDataResponse
     Private _ReturnDataAsDecimal As Decimal
     Private _ReturnDataAsGuid As Guid
     Private _ReturnDataAsBytes As Byte()
-    Private _Pagination As LinkHeader
+    Private _Pagination As Alvinex.Core.Models.RentManager.ILinkHeader
 
-    Public Property ReturnCode As Integer
+    Public Property ReturnCode As Integer Implements Alvinex.Core.Models.Common.IPFDataResponse.ReturnCode
         Get
             Return _ReturnCode
         End Get
@@ -167,7 +169,7 @@ Public Class PFDataResponse
         End Set
     End Property
 
-    Public Property ErrorMessage As String
+    Public Property ErrorMessage As String Implements Alvinex.Core.Models.Common.IPFDataResponse.ErrorMessage
         Get
             Return _ErrorMessage
         End Get
@@ -176,7 +178,7 @@ Public Class PFDataResponse
         End Set
     End Property
 
-    Public Property Click2MailStatus As Integer
+    Public Property Click2MailStatus As Integer Implements Alvinex.Core.Models.Common.IPFDataResponse.Click2MailStatus
         Get
             Return _Click2MailStatus
         End Get
@@ -185,7 +187,7 @@ Public Class PFDataResponse
         End Set
     End Property
 
-    Public Property Click2MailID As Integer
+    Public Property Click2MailID As Integer Implements Alvinex.Core.Models.Common.IPFDataResponse.Click2MailID
         Get
             Return _Click2MailID
         End Get
@@ -194,7 +196,7 @@ Public Class PFDataResponse
         End Set
     End Property
 
-    Public Property HttpStatus As System.Net.HttpStatusCode
+    Public Property HttpStatus As System.Net.HttpStatusCode Implements Alvinex.Core.Models.Common.IPFDataResponse.HttpStatus
         Get
             Return _HttpStatus
         End Get
@@ -203,7 +205,7 @@ Public Class PFDataResponse
         End Set
     End Property
 
-    Public Property ReturnDataAsJSON As String
+    Public Property ReturnDataAsJSON As String Implements Alvinex.Core.Models.Common.IPFDataResponse.ReturnDataAsJSON
         Get
             Return _ReturnDataAsJSON
         End Get
@@ -212,7 +214,7 @@ Public Class PFDataResponse
         End Set
     End Property
 
-    Public Property ReturnDataAsXML As String
+    Public Property ReturnDataAsXML As String Implements Alvinex.Core.Models.Common.IPFDataResponse.ReturnDataAsXML
         Get
             Return _ReturnDataAsXML
         End Get
@@ -221,7 +223,7 @@ Public Class PFDataResponse
         End Set
     End Property
 
-    Public Property ReturnDataAsDataTable As DataTable
+    Public Property ReturnDataAsDataTable As DataTable Implements Alvinex.Core.Models.Common.IPFDataResponse.ReturnDataAsDataTable
         Get
             Return _ReturnDataAsDataTable
         End Get
@@ -230,7 +232,7 @@ Public Class PFDataResponse
         End Set
     End Property
 
-    Public Property ReturnDataAsString As String
+    Public Property ReturnDataAsString As String Implements Alvinex.Core.Models.Common.IPFDataResponse.ReturnDataAsString
         Get
             Return _ReturnDataAsString
         End Get
@@ -239,7 +241,7 @@ Public Class PFDataResponse
         End Set
     End Property
 
-    Public Property ReturnDataAsInteger As Integer
+    Public Property ReturnDataAsInteger As Integer Implements Alvinex.Core.Models.Common.IPFDataResponse.ReturnDataAsInteger
         Get
             Return _ReturnDataAsInteger
         End Get
@@ -248,7 +250,7 @@ Public Class PFDataResponse
         End Set
     End Property
 
-    Public Property ReturnDataAsBoolean As Boolean
+    Public Property ReturnDataAsBoolean As Boolean Implements Alvinex.Core.Models.Common.IPFDataResponse.ReturnDataAsBoolean
         Get
             Return _ReturnDataAsBoolean
         End Get
@@ -257,7 +259,7 @@ Public Class PFDataResponse
         End Set
     End Property
 
-    Public Property ReturnDataAsDecimal As Decimal
+    Public Property ReturnDataAsDecimal As Decimal Implements Alvinex.Core.Models.Common.IPFDataResponse.ReturnDataAsDecimal
         Get
             Return _ReturnDataAsDecimal
         End Get
@@ -266,7 +268,7 @@ Public Class PFDataResponse
         End Set
     End Property
 
-    Public Property ReturnDataAsGuid As Guid
+    Public Property ReturnDataAsGuid As Guid Implements Alvinex.Core.Models.Common.IPFDataResponse.ReturnDataAsGuid
         Get
             Return _ReturnDataAsGuid
         End Get
@@ -275,7 +277,7 @@ Public Class PFDataResponse
         End Set
     End Property
 
-    Public Property ReturnDataAsBytes As Byte()
+    Public Property ReturnDataAsBytes As Byte() Implements Alvinex.Core.Models.Common.IPFDataResponse.ReturnDataAsBytes
         Get
             Return _ReturnDataAsBytes
         End Get
@@ -284,11 +286,11 @@ Public Class PFDataResponse
         End Set
     End Property
 
-    Public Property Pagination As LinkHeader
+    Public Property Pagination As Alvinex.Core.Models.RentManager.ILinkHeader Implements Alvinex.Core.Models.Common.IPFDataResponse.Pagination
         Get
             Return _Pagination
         End Get
-        Set(ByVal value As LinkHeader)
+        Set(ByVal value As Alvinex.Core.Models.RentManager.ILinkHeader)
             _Pagination = value
         End Set
     End Property
@@ -299,7 +301,7 @@ Public Class PFDataResponse
     ''' -3 for 401 and -2 otherwise. HttpStatus, ReturnDataAsJSON and Pagination are copied
     ''' whatever the status.
     ''' </summary>
-    Public Function ProcessRMAPIError(apiResponse As RMAPIResponse, Optional usePaging As Boolean = False) As Integer
+    Public Function ProcessRMAPIError(apiResponse As Alvinex.Core.Models.Common.IRMAPIResponse, Optional usePaging As Boolean = False) As Integer Implements Alvinex.Core.Models.Common.IPFDataResponse.ProcessRMAPIError
 
         ' Set HttpStatus and ReturnDataAsJSON
         HttpStatus = apiResponse.HttpStatus
