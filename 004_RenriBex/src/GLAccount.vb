@@ -54,7 +54,7 @@ Public Class GLAccount
         If PFD.ValueList IsNot Nothing Then
 
             Dim DR As DataRow
-            For Each val In PFD.ValueList
+            For Each val As GLAccountForGetGLAccounts In PFD.ValueList
                 DR = DT.NewRow
                 DR("GLAccountID") = val.GLAccountID
                 DR("ParentGLAccountID") = val.ParentGLAccountID

@@ -102,7 +102,7 @@ Public Class History
 
         RelPath = "/HistoryNotes/" & HistoryID.ToString & "/UploadAttachment"
 
-        RMAPIResponse = RMAPIHelper.PostRentManagerFile(RestURL, APIToken, RelPath, LocalFilePath, Nothing)
+        RMAPIResponse = RMAPIHelper.PostRentManagerFile(RestURL, APIToken, RelPath, LocalFilePath)
 
         PFD.ProcessRMAPIError(RMAPIResponse, False)
 

@@ -206,14 +206,13 @@ Public Module IEnumerableExtensions
     ' Each partition runs its items one at a time, so at most dop bodies run at once; a failing
     ' body ends only its partition and faults the returned task.
     Return Task.WhenAll(
-        From partition In Partitioner.Create(source).GetPartitions(dop) _
-        Select Task.Run(
+        Partitioner.Create(source).GetPartitions(dop).Select(Function(partition) Task.Run(
             Async Function()
               Using partition
                 While partition.MoveNext()
                   Await body(partition.Current)
                 End While
               End Using
-            End Function))
+            End Function)))
   End Function
 End Module

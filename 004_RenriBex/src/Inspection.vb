@@ -65,7 +65,7 @@ Public Class Inspection
         _RMAPIResponse = _RentManagerAPIHelper.GetRentManagerData(RestURL, APIToken, URL)
         ' Errors are recorded on the response rather than raised. Only ReturnCode 0 is treated as
         ' success below.
-        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, bGenerateError:=False)
+        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, False)
         If _PFDataResponse.ReturnCode = 0 Then
             Attachments = JsonConvert.DeserializeObject(Of Generic.List(Of InspectionAreaItemAttachment))(_RMAPIResponse.ReturnData)
             For Each Attachment In Attachments
@@ -159,7 +159,7 @@ Public Class Inspection
             "&filters=InspectionID,eq," & InspectionID.ToString()
 
         _RMAPIResponse = _RentManagerAPIHelper.GetRentManagerData(RestURL, APIToken, URL)
-        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, bGenerateError:=False)
+        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, False)
         ' The columns are defined before the success check, so callers always get the same schema.
         ' On a failed or empty call they get zero rows rather than Nothing, and the error response
         ' is not returned.
@@ -230,7 +230,7 @@ Public Class Inspection
 
         _RMAPIResponse = _RentManagerAPIHelper.PostRentManagerData(RestURL, APIToken, URL,
                                                                    JSON, Nothing)
-        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, bGenerateError:=False)
+        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, False)
 
         EditInspection = _PFDataResponse
 
@@ -254,7 +254,7 @@ Public Class Inspection
         ' Filters are joined with ";" inside a single filters parameter. IsInspector is always
         ' applied, and IsActive is added only when ActiveOnly is True.
         _RMAPIResponse = _RentManagerAPIHelper.GetRentManagerData(RestURL, APIToken, URL)
-        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, bGenerateError:=False)
+        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, False)
 
         With DataTable
             .Columns.Add("UserID", Type.GetType("System.Int32"))
@@ -297,7 +297,7 @@ Public Class Inspection
                 "?fields=InspectionStatusID,IsFinalStatus,Name,SortOrder"
 
         _RMAPIResponse = _RentManagerAPIHelper.GetRentManagerData(RestURL, APIToken, URL)
-        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, bGenerateError:=False)
+        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, False)
         With DataTable
             .Columns.Add("InspectionStatusID", Type.GetType("System.Int32"))
             ' Kept as Int32 rather than Boolean, so callers compare it against 0 or 1.
@@ -334,7 +334,7 @@ Public Class Inspection
                 "?fields=InspectionTypeID,Name"
 
         _RMAPIResponse = _RentManagerAPIHelper.GetRentManagerData(RestURL, APIToken, URL)
-        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, bGenerateError:=False)
+        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, False)
         With DataTable
             .Columns.Add("InspectionTypeID", Type.GetType("System.Int32"))
             .Columns.Add("Type", Type.GetType("System.String"))
@@ -366,7 +366,7 @@ Public Class Inspection
                 "?fields=InspectionTemplateID,Name"
 
         _RMAPIResponse = _RentManagerAPIHelper.GetRentManagerData(RestURL, APIToken, URL)
-        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, bGenerateError:=False)
+        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, False)
         With DataTable
             .Columns.Add("InspectionTemplateID", Type.GetType("System.Int32"))
             .Columns.Add("Template", Type.GetType("System.String"))
@@ -432,7 +432,7 @@ Public Class Inspection
         End If
 
         _RMAPIResponse = _RentManagerAPIHelper.GetRentManagerData(RestURL, APIToken, URL)
-        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, bGenerateError:=False)
+        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, False)
 
         '   Define output datatable structure
 
@@ -568,7 +568,7 @@ Public Class Inspection
             }
         JSON = JsonConvert.SerializeObject(Me, Settings)
         _RMAPIResponse = _RentManagerAPIHelper.PostRentManagerData(RestURL, APIToken, URL, JSON, Nothing)
-        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, bGenerateError:=False)
+        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, False)
         CreateInspectionForTemplate = _PFDataResponse
 
     End Function
@@ -588,7 +588,7 @@ Public Class Inspection
         ' The whole list is sent in one POST as a JSON array. An empty list sends "[]".
         JSON = JsonConvert.SerializeObject(Inspections, Settings)
         _RMAPIResponse = _RentManagerAPIHelper.PostRentManagerData(RestURL, APIToken, URL, JSON, Nothing)
-        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, bGenerateError:=False)
+        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, False)
         CreateInspections = _PFDataResponse
 
     End Function
@@ -608,7 +608,7 @@ Public Class Inspection
                 ";InspectionDate,le," & ToDateTime.ToString("o")
 
         _RMAPIResponse = _RentManagerAPIHelper.GetRentManagerData(RestURL, APIToken, URL)
-        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, bGenerateError:=False)
+        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, False)
 
         With DataTable
             ' Only InspectionIDs are returned, because no fields beyond the ID are read from the
@@ -643,7 +643,7 @@ Public Class Inspection
         ' Issues a DELETE for the single inspection ID. Any error is reported through ReturnCode,
         ' as in the other calls.
         _RMAPIResponse = _RentManagerAPIHelper.DeleteRentManagerData(RestURL, APIToken, URL)
-        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, bGenerateError:=False)
+        _PFDataResponse.ProcessRMAPIError(_RMAPIResponse, False)
         DeleteInspection = _PFDataResponse
 
     End Function

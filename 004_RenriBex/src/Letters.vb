@@ -37,7 +37,7 @@ Public Class Letters
     ''' <summary>
     ''' SortOrder is nullable so that a template without one maps to DBNull in the returned table.
     ''' </summary>
-    Private Class LetterForGetLetters
+    Friend Class LetterForGetLetters
 
         Public Property LetterTemplateID As Integer
         Public Property LetterTemplateType As String

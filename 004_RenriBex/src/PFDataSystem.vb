@@ -8,6 +8,7 @@ Imports Microsoft.Extensions.Logging.Abstractions
 ''' instances hold no state. Each method creates its own SQL or REST helper.
 ''' </summary>
 Public Class PFDataSystem
+    Implements Alvinex.Core.Settings.IPFDataSystem
 
 #Region "Fields"
     ''' <summary>
@@ -35,7 +36,7 @@ Public Class PFDataSystem
     ''' Returns a Preference/PreferenceValue table. On an API error the table comes back with no
     ''' columns and no rows, and the error is only logged, not raised.
     ''' </summary>
-    Public Function GetRentManagerSystemPreferences(RestURL As String, APIToken As String, Optional PreferenceList As String = "", Optional logger As ILogger = Nothing) As DataTable
+    Public Function GetRentManagerSystemPreferences(RestURL As String, APIToken As String, Optional PreferenceList As String = "", Optional logger As ILogger = Nothing) As DataTable Implements Alvinex.Core.Settings.IPFDataSystem.GetRentManagerSystemPreferences
         If logger Is Nothing Then logger = NullLogger.Instance
         Dim RestControl As New RentManagerAPIHelper
         Dim QueryResponse As RMAPIResponse
@@ -161,6 +162,14 @@ Where A.IsDefaultValue = 1
         Return response
     End Function
 
+    Private Function IPFDataSystem_GetSystemConstants(ConnectionString As String) As Alvinex.Core.Models.Common.IPFDataResponse Implements Alvinex.Core.Settings.IPFDataSystem.GetSystemConstants
+        Return GetSystemConstants(ConnectionString)
+    End Function
+
+    Private Function IPFDataSystem_GetOrCreateConstantValuesForClientAndLocation(ConnectionString As String, ClientID As Integer, LocationID As Integer) As Alvinex.Core.Models.Common.IPFDataResponse Implements Alvinex.Core.Settings.IPFDataSystem.GetOrCreateConstantValuesForClientAndLocation
+        Return GetOrCreateConstantValuesForClientAndLocation(ConnectionString, ClientID, LocationID)
+    End Function
+
     ''' <summary>
     ''' Marked obsolete as an error, so callers cannot compile against it.
     ''' </summary>
@@ -181,7 +190,7 @@ Where A.IsDefaultValue = 1
     ''' Single-code lookup with the same columns as GetOrCreateConstantValuesForClientAndLocation;
     ''' it never inserts missing rows.
     ''' </summary>
-    Public Function GetClientLocationConstant(ConnectionString As String, ClientID As Integer, LocationID As Integer, ConstantCode As String) As DataTable
+    Public Function GetClientLocationConstant(ConnectionString As String, ClientID As Integer, LocationID As Integer, ConstantCode As String) As DataTable Implements Alvinex.Core.Settings.IPFDataSystem.GetClientLocationConstant
         Dim SQL As New SQLServerHelper
         Dim SQLStatement = $"
 Select {ClientID} As ClientID, C.ConstantCode, C.ConstantDescription,

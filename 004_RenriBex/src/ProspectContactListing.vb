@@ -34,7 +34,7 @@ Public Class ProspectContactListing
 																  ' A contact is kept only when the add-on's key is
 																  ' present on it and reads true.
 																  Return x(contactTypeAddon.RentManagerKey) IsNot Nothing AndAlso
-																		x(contactTypeAddon.RentManagerKey).Value(Of Boolean)()
+																		x.Value(Of Boolean)(contactTypeAddon.RentManagerKey)
 															  End Function).ToList
 			Else
 				' Fallback to simple filtering for backward compatibility

@@ -8,7 +8,7 @@ Public Class ProspectStatuses
     ''' </summary>
     Public Function GetProspectStatuses(RestURL As String, APIToken As String, Optional SortColumn As String = "", Optional IncludeNotSet As Boolean = True) As DataTable
         Dim _RMApiCall As New RentManagerAPIHelper
-        Dim _RMAPIResp As RMAPIResponse
+        Dim _RMAPIResp As PFDataResponse
         Dim _Statuses As DataTable
 
         _RMAPIResp = _RMApiCall.GetEnumerationValues(RestURL, APIToken, RentManagerAPIHelper.RentManagerEnumerations.eProspectStatus)

@@ -76,7 +76,7 @@ Public Class UdfListingHelper
                     Dim udfNameTyped = String.Concat(udfName, "Typed")
                     Dim udfFieldType = udf.FieldType
 
-                    Dim expUDFvalue = expUDFs.FirstOrDefault(Of JToken)(Function(udfValue As JToken) udfValue.Value(Of Integer)("UserDefinedFieldID") = udf.UserDefinedFieldID)
+                    Dim expUDFvalue = expUDFs.FirstOrDefault(Function(udfValue As JToken) udfValue.Value(Of Integer)("UserDefinedFieldID") = udf.UserDefinedFieldID)
                     If expUDFvalue Is Nothing Then Continue For
                     ' The raw text is always written to the text column, whatever the field type.
                     row(udfName) = expUDFvalue.Value(Of String)("Value")
