@@ -58,6 +58,7 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
     };
 
     static string Canon(string name) => Aliases.TryGetValue(name, out var a) ? a : IsPlural(name) ? name : Plural(name);
+    static bool IsCollection(string n) => IsPlural(n) || Canon(n) == "History";
     static bool IsPlural(string n) => n.EndsWith("s", IC) && !n.EndsWith("ss", IC) && !n.EndsWith("us", IC);
 
     static string Singular(string n) =>
@@ -80,6 +81,15 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
     }
 
     int NextId(string res) { var t = Table(res); return t.Count == 0 ? 1 : t.Keys.Max() + 1; }
+
+    // Ids of items held inside their parent (BillDetails, HistoryAttachments, Addresses, ...), counted per list name.
+    readonly Dictionary<string, int> childIds = new(StringComparer.OrdinalIgnoreCase);
+    int NextChildId(string list)
+    {
+        var n = Math.Max(childIds.GetValueOrDefault(list), NextId(list) - 1) + 1;
+        childIds[list] = n;
+        return n;
+    }
 
     // ---------------------------------------------------------------- JSON helpers
 
@@ -183,15 +193,11 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
 
     // ---------------------------------------------------------------- responses
 
-    static IResult Error(int status, string message) => Results.Json(new
+    static IResult Error(int status, string message) => JsonOut(new JsonObject
     {
-        ErrorCode = status,
-        DeveloperMessage = message,
-        UserMessage = message,
-        MoreInfoUri = "",
-        Exception = "",
-        Message = message,
-    }, statusCode: status);
+        ["ErrorCode"] = status, ["DeveloperMessage"] = message, ["UserMessage"] = message,
+        ["MoreInfoUri"] = "", ["Exception"] = "", ["Message"] = message,
+    }, status);
 
     static IResult JsonOut(JsonNode? node, int status = 200) =>
         Results.Content(node?.ToJsonString() ?? "null", "application/json", Encoding.UTF8, status);
@@ -355,6 +361,7 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
         {
             var parts = f.Path.Split('.');
             if (parts.Length > 1) ParseTree(string.Join('.', parts[..^1]), expandTree);
+            else if (f.Path.Equals("Balance", IC)) ParseTree("Balance", expandTree);
         }
         var ids = o.Ids?.Split(',', StringSplitOptions.RemoveEmptyEntries).Select(x => int.Parse(x.Trim())).ToHashSet();
         var idField = IdField(res);
@@ -401,6 +408,7 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
     {
         foreach (var (name, sub) in tree)
         {
+            if (Get(e, name) is JsonValue) continue;
             var (value, target) = Embed(res, e, name);
             Set(e, name, value);
             if (sub.Count == 0 || value == null) continue;
@@ -426,10 +434,10 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
                 .Select(l => Int(Get(l, "TenantID"))).ToHashSet();
             return (new JsonArray(Table("Tenants").Values.Where(t => tenantIds.Contains(Int(Get(t, "TenantID")))).Select(t => (JsonNode?)Clone(t)).ToArray()), "Tenants");
         }
-        if (!IsPlural(name))
+        if (!IsCollection(name))
         {
             var key = Int(Get(e, name + "ID"));
-            if (key == 0 && Canon(name) == Canon(res)) key = id;
+            if (key == 0 && Str(Get(e, "ParentType")) is string pt && pt.Equals(name, IC)) key = Int(Get(e, "ParentID"));
             return (key > 0 && Table(target).TryGetValue(key, out var found) ? Clone(found) : null, target);
         }
         return (new JsonArray(Table(target).Values.Where(c => Linked(res, id, c)).Select(c => (JsonNode?)Clone(c)).ToArray()), target);
@@ -599,10 +607,11 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
             {
                 if (kv.Value is not JsonArray children || !children.Any(c => c is JsonObject)) continue;
                 var childField = IdField(kv.Key);
-                var next = Math.Max(NextId(kv.Key), children.OfType<JsonObject>().Select(c => Int(Get(c, childField))).DefaultIfEmpty(0).Max() + 1);
                 foreach (var child in children.OfType<JsonObject>())
                 {
-                    if (Int(Get(child, childField)) <= 0) Set(child, childField, next++);
+                    var cid = Int(Get(child, childField));
+                    if (cid <= 0) Set(child, childField, NextChildId(kv.Key));
+                    else childIds[kv.Key] = Math.Max(childIds.GetValueOrDefault(kv.Key), cid);
                     if (Int(Get(child, idField)) <= 0) Set(child, idField, id);
                 }
             }
@@ -621,7 +630,7 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
         {
             if (parent != null && Get(parent, name) is JsonArray held)
                 return List(req, target, held.OfType<JsonObject>().Select(Clone), o);
-            if (parent != null && !IsPlural(name))
+            if (parent != null && !IsCollection(name))
             {
                 var (value, t) = Embed(res, Clone(parent), name);
                 return value is JsonObject vo ? JsonOut(Shape(t, Expand(t, vo, o), o)) : Error(404, $"{single} {id} has no {name}.");
@@ -695,7 +704,7 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
             if (Get(entity, listName) is not JsonArray list) Set(entity, listName, list = new JsonArray());
             var attachment = new JsonObject
             {
-                [Singular(listName) + "ID"] = list.Count + 1 + Table(res).Values.Sum(x => (Get(x, listName) as JsonArray)?.Count ?? 0),
+                [Singular(listName) + "ID"] = NextChildId(listName),
                 [IdField(res)] = eid, ["FileID"] = fid, ["File"] = fileJson,
             };
             list.Add(attachment);
@@ -774,12 +783,17 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
 
     // ---------------------------------------------------------------- texts, e-mails, enumerations
 
+    // Rent Manager's entity types by number (as RentManagerAPIHelper.EntityType numbers them).
+    static readonly string[] ParentTypes = ["NotSet", "Tenant", "Prospect", "Property", "Unit", "UnitType", "Vendor", "Owner", "Contact"];
+
     IResult Send(string store, JsonNode? body)
     {
         if (body is not JsonObject message) return Error(400, "Nothing to send.");
         if (store == "OutgoingTexts" && (string.IsNullOrWhiteSpace(Str(Get(message, "PhoneNumber"))) || string.IsNullOrWhiteSpace(Str(Get(message, "Message")))))
             return Error(400, "A text needs a phone number and a message.");
         message["SentDate"] = DateTime.Now.ToString("s");
+        var type = Int(Get(message, "ParentType"));
+        if (type > 0 && type < ParentTypes.Length) Set(message, "ParentType", ParentTypes[type]);
         return JsonOut(Upsert(store, message, new Options(), null));
     }
 
@@ -902,7 +916,8 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
     static HashSet<int> IdSet(Dictionary<string, string> p, string key) =>
         p.TryGetValue(key, out var v) ? v.Split(',', StringSplitOptions.RemoveEmptyEntries).Select(x => int.Parse(x.Trim())).ToHashSet() : [];
 
-    // One grid row per lease (tenant, unit, property), limited by the report parameters.
+    // One grid row per lease (tenant, unit, property), limited by the report parameters; a tenant named in CUSTIDS
+    // without a lease still gets a row.
     List<JsonObject> Grid(Dictionary<string, string> p)
     {
         var tenants = IdSet(p, "CUSTIDS");
@@ -915,7 +930,8 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
         {
             var tid = Int(Get(t, "TenantID"));
             if (tenants.Count > 0 && !tenants.Contains(tid)) continue;
-            var leases = Table("Leases").Values.Where(l => Int(Get(l, "TenantID")) == tid).DefaultIfEmpty(null);
+            var leases = Table("Leases").Values.Where(l => Int(Get(l, "TenantID")) == tid).ToList<JsonObject?>();
+            if (leases.Count == 0 && tenants.Count > 0) leases.Add(null);
             foreach (var l in leases)
             {
                 var pid = l != null ? Int(Get(l, "PropertyID")) : Int(Get(t, "PropertyID"));
