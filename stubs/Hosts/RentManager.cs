@@ -301,6 +301,9 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
         if (get && id is int aid && Is(2, "Transactions")) return Transactions(res, aid, o);
         if (get && (Is(1, "OpenReceivables") || Is(2, "OpenReceivables"))) return OpenReceivables(res, id, o);
 
+        if (post && res == "Prospects" && id is int prospect && Is(2, "MoveIn")) return MoveIn(prospect, body, o);
+        if (post && res == "Leases" && id is int lease && Is(2, "LeaseRenew")) return LeaseRenew(lease, body);
+
         switch (segs.Count)
         {
             case 1:
@@ -653,6 +656,40 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
         }
         if (del && id is int) return Error(405, $"DELETE is not served for {res}/{id}/{name}.");
         return Error(400, "Nothing to save.");
+    }
+
+    // ---------------------------------------------------------------- move-in and lease renewal
+
+    // The prospect becomes a tenant: the prospect's and the posted values, the posted addresses held by the
+    // tenant, and the posted leases, charges and recurring charges saved in their own stores for the new tenant.
+    IResult MoveIn(int prospectId, JsonNode? body, Options o)
+    {
+        if (!Table("Prospects").TryGetValue(prospectId, out var prospect)) return NotFound("Prospects", prospectId);
+        if (body is not JsonObject model) return Error(400, "No move-in was posted.");
+        var tenant = new JsonObject();
+        foreach (var kv in prospect.Concat(model).Where(kv => kv.Value is JsonValue))
+            if (!kv.Key.Equals("ProspectID", IC)) Set(tenant, kv.Key, kv.Value!.DeepClone());
+        if (Get(model, "Addresses") is JsonArray addresses) tenant["Addresses"] = addresses.DeepClone();
+        tenant["Status"] = "Current";
+        var tenantId = Int(Get((JsonObject)Upsert("Tenants", tenant, new Options(), null), "TenantID"));
+        foreach (var (list, store, key) in new[] { ("Leases", "Leases", "TenantID"), ("Charges", "Charges", "AccountID"), ("RecurringCharges", "RecurringCharges", "AccountID") })
+            if (Get(model, list) is JsonArray items && items.Count > 0)
+                Upsert(store, items.DeepClone(), new Options(), item => { Set(item, key, tenantId); if (Int(Get(item, "PropertyID")) == 0) Set(item, "PropertyID", Int(Get(tenant, "PropertyID"))); });
+        Set(prospect, "TenantID", tenantId);
+        return JsonOut(Shape("Tenants", Expand("Tenants", Clone(Table("Tenants")[tenantId]), o), o));
+    }
+
+    IResult LeaseRenew(int leaseId, JsonNode? body)
+    {
+        if (!Table("Leases").TryGetValue(leaseId, out var lease)) return NotFound("Leases", leaseId);
+        if (body is not JsonObject renewal) return Error(400, "No renewal was posted.");
+        if (Get(lease, "LeaseRenewals") is not JsonArray renewals) Set(lease, "LeaseRenewals", renewals = new JsonArray());
+        var item = Clone(renewal);
+        Set(item, "LeaseRenewalID", NextChildId("LeaseRenewals"));
+        Set(item, "ParentLeaseID", leaseId);
+        renewals.Add(item);
+        if (Str(Get(item, "EndDate")) is { Length: > 0 } end) Set(lease, "EndDate", end);
+        return JsonOut(Shape("Leases", Clone(lease), new Options { Embeds = "LeaseRenewals" }));
     }
 
     // ---------------------------------------------------------------- files and attachments
