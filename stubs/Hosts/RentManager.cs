@@ -303,6 +303,12 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
 
         if (post && res == "Prospects" && id is int prospect && Is(2, "MoveIn")) return MoveIn(prospect, body, o);
         if (post && res == "Leases" && id is int lease && Is(2, "LeaseRenew")) return LeaseRenew(lease, body);
+        if (post && res == "InspectionTemplates" && id is int template && Is(2, "AddInspection"))
+            return FromParent("InspectionTemplates", template, "Inspections", "InspectionAreas", body, o);
+        if (post && res == "MakeReadyPosts" && id is int makeReady && Is(2, "CreateItemFromTemplate"))
+            return FromParent("MakeReadyPosts", makeReady, "MakeReadyPostItems", null, body, o);
+        if (post && res == "ServiceManagerIssues" && id is int issue && Is(2, "CreateAndLinkVendorBills")) return VendorBills(issue);
+        if (post && res == "Bills" && Is(1, "DisburseAmount")) return Disburse(body);
 
         switch (segs.Count)
         {
@@ -645,7 +651,7 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
         {
             void Link(JsonObject item)
             {
-                if (Get(item, "ParentType") == null && target is "History" or "UserDefinedValues" or "UserDefinedFields" or "Contacts" or "Addresses")
+                if (Get(item, "ParentType") == null && target is "History" or "UserDefinedValues" or "UserDefinedFields" or "Contacts" or "Addresses" or "AddressTypes" or "PhoneNumberTypes")
                     item["ParentType"] = single;
                 if (id is not int k) return;
                 if (Get(item, single + "ID") != null || target is not ("History" or "UserDefinedValues" or "Contacts" or "Addresses"))
@@ -690,6 +696,62 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
         renewals.Add(item);
         if (Str(Get(item, "EndDate")) is { Length: > 0 } end) Set(lease, "EndDate", end);
         return JsonOut(Shape("Leases", Clone(lease), new Options { Embeds = "LeaseRenewals" }));
+    }
+
+    // An item made from a parent (an inspection from its template, a make-ready item on its post): the posted values
+    // with the parent's id, taking the parent's held list `copy` when the body has none.
+    IResult FromParent(string res, int id, string store, string? copy, JsonNode? body, Options o)
+    {
+        if (!Table(res).TryGetValue(id, out var parent)) return NotFound(res, id);
+        var item = body as JsonObject ?? new JsonObject();
+        if (copy != null && Get(item, copy) is not JsonArray { Count: > 0 } && Get(parent, copy) is JsonArray held)
+        {
+            var copied = (JsonArray)held.DeepClone();
+            foreach (var c in copied.OfType<JsonObject>()) { c.Remove(KeyOf(c, IdField(copy)) ?? ""); c.Remove(KeyOf(c, IdField(res)) ?? ""); }
+            Set(item, copy, copied);
+        }
+        return JsonOut(Upsert(store, item, o, x => Set(x, IdField(res), id)));
+    }
+
+    // One bill per vendor on the issue's work orders, each work order line a bill detail; the work orders get the BillID.
+    IResult VendorBills(int issueId)
+    {
+        if (!Table("ServiceManagerIssues").ContainsKey(issueId)) return NotFound("ServiceManagerIssues", issueId);
+        var orders = Table("ServiceManagerIssueWorkOrders").Values
+            .Where(w => Int(Get(w, "ServiceManagerIssueID")) == issueId && Int(Get(w, "VendorID")) > 0 && Int(Get(w, "BillID")) == 0).ToList();
+        if (orders.Count == 0) return Error(400, $"Service issue {issueId} has no unbilled vendor work orders.");
+        var bills = new JsonArray();
+        foreach (var group in orders.GroupBy(w => Int(Get(w, "VendorID"))))
+        {
+            decimal Line(JsonObject w) => Dec(Get(w, "Cost")) * (Get(w, "Quantity") == null ? 1 : Dec(Get(w, "Quantity")));
+            var bill = new JsonObject
+            {
+                ["PayeeAccountID"] = group.Key, ["ServiceManagerIssueID"] = issueId, ["BillDate"] = DateTime.Today.ToString("s"),
+                ["Amount"] = group.Sum(Line),
+                ["BillDetails"] = new JsonArray(group.Select(w => (JsonNode?)new JsonObject
+                {
+                    ["Amount"] = Line(w), ["Comment"] = Str(Get(w, "Description")), ["ServiceManagerIssueWorkOrderID"] = Int(Get(w, "ServiceManagerIssueWorkOrderID")),
+                }).ToArray()),
+            };
+            var saved = (JsonObject)Upsert("Bills", bill, new Options { Embeds = "BillDetails" }, null);
+            foreach (var w in group) Set(w, "BillID", Int(Get(saved, "BillID")));
+            bills.Add(saved);
+        }
+        return JsonOut(bills);
+    }
+
+    // A disbursal: one bill of Amount for each selected account.
+    IResult Disburse(JsonNode? body)
+    {
+        if (body is not JsonObject d || Get(d, "SelectedIDs") is not JsonArray { Count: > 0 } ids) return Error(400, "No accounts were selected.");
+        var bills = new JsonArray(ids.Select(x => (JsonNode?)new JsonObject
+        {
+            ["PayeeAccountID"] = Int(x), ["Amount"] = Dec(Get(d, "Amount")), ["Comment"] = Str(Get(d, "Memo")),
+            ["BillDate"] = DateTime.Today.ToString("s"), ["PropertyID"] = Int(Get(d, "SelectedPropertyID")),
+            ["UnitID"] = Int(Get(d, "SelectedUnitID")), ["GLAccountID"] = Int(Get(d, "GLAccountID")),
+            ["DisbursalTypeID"] = Int(Get(d, "DisbursalTypeID")), ["DisbursalMethodID"] = Int(Get(d, "DisbursalMethodID")),
+        }).ToArray());
+        return JsonOut(Upsert("Bills", bills, new Options(), null));
     }
 
     // ---------------------------------------------------------------- files and attachments
