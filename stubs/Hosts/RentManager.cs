@@ -417,7 +417,7 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
     {
         foreach (var (name, sub) in tree)
         {
-            if (Get(e, name) is JsonValue) continue;
+            if (Get(e, name) is JsonValue && !name.Equals("Balance", IC)) continue;
             var (value, target) = Embed(res, e, name);
             Set(e, name, value);
             if (sub.Count == 0 || value == null) continue;
@@ -427,13 +427,14 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
         return e;
     }
 
-    // The embedded value: what the entity holds under that name, else the related stored entities.
+    // The embedded value: what the entity holds under that name, else the related stored entities. Balance is always
+    // computed from the account's charges and payments.
     (JsonNode? Value, string Target) Embed(string res, JsonObject e, string name)
     {
         var target = Canon(name);
         var held = Get(e, name);
         if (held is JsonObject or JsonArray) return (held.DeepClone(), target);
-        if (name.Equals("Balance", IC)) return (held?.DeepClone() ?? JsonValue.Create(Balance(res, Int(Get(e, IdField(res))))), target);
+        if (name.Equals("Balance", IC)) return (JsonValue.Create(Balance(res, Int(Get(e, IdField(res))))), target);
         var id = Int(Get(e, IdField(res)));
         if (name.Equals("CurrentOccupants", IC))
         {
