@@ -7,5 +7,6 @@ var app = builder.Build();
 app.MapGet("/", () => "stand-in hosts");
 app.MapClick2Mail();
 app.MapDbBridge();
+app.MapRentManager();
 
 app.Run();
