@@ -331,6 +331,11 @@ public class BlobService : IBlobService
         return deleted;
     }
 
+    /// <summary>
+    /// Blobs are kept in Azure Blob Storage, never on local disk.
+    /// </summary>
+    public string? GetLocalFileStorageDirectoryPath() => null;
+
     #region Private Methods
     
     private BlobUploadOptions GetBlobUploadOptions(bool overwriteIfExisting, string? contentType)

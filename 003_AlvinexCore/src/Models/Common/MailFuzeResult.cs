@@ -21,7 +21,26 @@ namespace Alvinex.Core.Models.Common
             GenerateFile,
             TweakFile,
             DownloadFile,
-            CollateFile
+            CollateFile,
+            // ManageAmericaLetterGenerator names the generating step this way.
+            GeneratLetter = GenerateFile,
+            Processing,
+            Success,
+            Success_DocumentScaled,
+            Failed,
+            Error,
+            BadLetter,
+            ZeroPageFiles,
+            ToBeSplit,
+            SplittingFilesByPageMarker,
+            Generation,
+            BeginFuzeData,
+            InitialProcessingComplete,
+            CombinedLetterRetrievalInitiated,
+            CombinedLetterRetrievalStarted,
+            CompletedMailFuzeProcess,
+            NotificationComplete,
+            NotificationError
         }
     }
 }

@@ -8,5 +8,17 @@ public enum LetterPartType
     Custom,
     Fixed,
     RentManager,
-    RentManagerCustomForm
+    RentManagerCustomForm,
+    RentManagerStatement,
+    MergeFile,
+    ManageAmerica,
+    Rentvine,
+
+    // The names the older generators and Mail use for the same parts.
+    Letter = RentManager,
+    FullLetter = RentManager,
+    Statement = RentManagerStatement,
+    FixedLetter = Fixed,
+    FixedFile = Fixed,
+    OtherLetters = AddressWizard
 }

@@ -5,5 +5,7 @@ namespace Alvinex.Core.Models.MailFuze;
 public enum RentManagerLetterPartType
 {
     Customer,
-    Violation
+    Violation,
+    AltPage,
+    GeneralStepOne_App
 }

@@ -9,5 +9,6 @@ public enum ReturnAddressMethod
 {
     Custom = 0,
     ThisPropertyID = 1,
-    Recipient = 2
+    Recipient = 2,
+    ThisProperty = ThisPropertyID
 };
