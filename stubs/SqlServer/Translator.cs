@@ -537,7 +537,15 @@ public sealed class Translator
             if (x.IsName && i + 2 < b && t[i + 1].Kind == TK.Dot && t[i + 2].IsName && !(i + 3 < b && t[i + 3].Kind == TK.Dot))
             {
                 var jc = JsonColumn(x.Text, t[i + 2].Text);
-                if (jc != null) { Emit(jc); i += 2; continue; }
+                if (jc != null)
+                {
+                    // A bare select item keeps the column's name, as SQL Server names it.
+                    bool bare = i > a && (t[i - 1].Kind == TK.Comma || t[i - 1].Is("SELECT") || t[i - 1].Is("DISTINCT"))
+                                && (i + 3 >= b || t[i + 3].Kind == TK.Comma || t[i + 3].Is("FROM"));
+                    Emit(bare ? jc + " AS " + Quote(t[i + 2].Text) : jc);
+                    i += 2;
+                    continue;
+                }
             }
             if (x.Kind == TK.Ident)
             {
