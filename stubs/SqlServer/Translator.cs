@@ -504,6 +504,8 @@ public sealed class Translator
                     Emit(Lit(Database.NormalizeLiteral(x.Text)));
                     continue;
                 case TK.Num:
+                    if (track && inList && startOfItem && depth == 0 && (i + 1 >= b || t[i + 1].Kind == TK.Comma || t[i + 1].IsName))
+                        Hints[item] = x.Text.Contains('.') ? $"decimal(38,{x.Text.Length - x.Text.IndexOf('.') - 1})" : "int";
                     Emit(x.Text.StartsWith("0x", StringComparison.OrdinalIgnoreCase) ? "X'" + (x.Text.Length % 2 == 1 ? "0" : "") + x.Text[2..] + "'" : x.Text);
                     continue;
                 case TK.Op:
@@ -515,7 +517,12 @@ public sealed class Translator
                 case TK.Var:
                 {
                     string up = x.Text.ToUpperInvariant();
-                    if (up is "@@IDENTITY") { Emit("@__identity"); continue; }
+                    if (up is "@@IDENTITY")
+                    {
+                        if (track && inList && startOfItem && depth == 0) Hints[item] = "numeric(38,0)";
+                        Emit("@__identity");
+                        continue;
+                    }
                     if (up is "@@ROWCOUNT") { Emit("@__rowcount"); continue; }
                     if (up is "@@TRANCOUNT") { Emit("@__trancount"); continue; }
                     if (up is "@@ERROR") { Emit("0"); continue; }
@@ -547,6 +554,7 @@ public sealed class Translator
                     continue;
                 }
             }
+            if (x.Kind == TK.Ident && x.Text.Equals("dbo", StringComparison.OrdinalIgnoreCase) && i + 1 < b && t[i + 1].Kind == TK.Dot) { i++; continue; }
             if (x.Kind == TK.Ident)
             {
                 Emit(x.Text.StartsWith('#') ? "temp." + Quote(x.Text) : Quote(x.Text));
