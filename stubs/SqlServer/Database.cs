@@ -74,13 +74,13 @@ public sealed class Database
         BaseType(type) is "char" or "varchar" or "nchar" or "nvarchar" or "text" or "ntext" or "sysname" or "xml";
 
     static readonly Regex UsDate = new(@"^\d{1,2}/\d{1,2}/\d{4}( \d{1,2}:\d{2}(:\d{2}(\.\d+)?)?( ?[AaPp][Mm])?)?$");
-    static readonly Regex IsoDateTime = new(@"^\d{4}-\d{2}-\d{2}[ T]\d{2}:\d{2}(:\d{2}(\.\d+)?)?$");
+    static readonly Regex IsoDateTime = new(@"^\d{4}-\d{2}-\d{2}([ T]\d{2}:\d{2}(:\d{2}(\.\d+)?)?)?$");
     static readonly Regex GuidText = new(@"^\{?[0-9A-Fa-f]{8}-[0-9A-Fa-f]{4}-[0-9A-Fa-f]{4}-[0-9A-Fa-f]{4}-[0-9A-Fa-f]{12}\}?$");
 
     /// <summary>String literals that SQL Server would convert: dates to one sortable form, GUIDs to lower case.</summary>
     public static string NormalizeLiteral(string s)
     {
-        if (s.Length >= 8 && s.Length <= 30 && (UsDate.IsMatch(s) || IsoDateTime.IsMatch(s)) &&
+        if (s.Length >= 8 && s.Length <= 30 && char.IsDigit(s[0]) && (UsDate.IsMatch(s) || IsoDateTime.IsMatch(s)) &&
             DateTime.TryParse(s, CultureInfo.InvariantCulture, DateTimeStyles.None, out var d))
             return d.ToString(DateFormat, CultureInfo.InvariantCulture);
         if (s.Length >= 36 && s.Length <= 38 && GuidText.IsMatch(s)) return s.Trim('{', '}').ToLowerInvariant();
@@ -93,7 +93,7 @@ public sealed class Database
         null or DBNull => DBNull.Value,
         Guid g => g.ToString(),
         DateTime d => d.ToString(DateFormat, CultureInfo.InvariantCulture),
-        DateOnly d => d.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture),
+        DateOnly d => d.ToDateTime(TimeOnly.MinValue).ToString(DateFormat, CultureInfo.InvariantCulture),
         TimeSpan t => t.ToString(),
         bool b => b ? 1L : 0L,
         decimal m => (double)m,
@@ -155,7 +155,7 @@ public sealed class Database
             case "datetime": case "datetime2": case "smalldatetime": case "datetimeoffset":
                 return ParseDate(v).ToString(DateFormat, inv);
             case "date":
-                return ParseDate(v).ToString("yyyy-MM-dd", inv);
+                return ParseDate(v).Date.ToString(DateFormat, inv);
             case "char": case "varchar": case "nchar": case "nvarchar": case "text": case "ntext": case "sysname":
             {
                 string s = v switch

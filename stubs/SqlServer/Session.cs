@@ -452,7 +452,8 @@ static class ResultBuilder
         {
             string name = r.GetName(i);
             if (name.Contains('(') || name.Contains(' ') || name.StartsWith('@') || name.Contains('\'')) name = "";
-            string type = t.Hints.TryGetValue(i, out var h) ? h : decl[i];
+            string type = t.Hints.TryGetValue(i, out var h) ? h : decl[i] ?? (t.NamedHints.TryGetValue(name, out var nh) ? nh : null);
+            if (type != null && type.EndsWith("_real", StringComparison.OrdinalIgnoreCase)) type = type[..^5];
             if (type != null && Database.BaseType(type) is "decimal" or "numeric" && !type.Contains(','))
                 type = db.ColumnType(name) is string full && full.Contains(',') ? full : null;
             var col = type != null ? FromType(type, rs.Rows, i) : Infer(rs.Rows, i);

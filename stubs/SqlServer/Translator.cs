@@ -11,6 +11,7 @@ public sealed class Translator
     readonly Database _db;
     public bool TrackSelectList;
     public Dictionary<int, string> Hints { get; } = new();
+    public Dictionary<string, string> NamedHints { get; } = new(StringComparer.OrdinalIgnoreCase);
     public List<(int Index, string Name)> Assignments { get; } = new();
     Dictionary<string, Dictionary<string, (string Path, string Type, bool AsJson)>> _json = new(StringComparer.OrdinalIgnoreCase);
 
@@ -343,6 +344,8 @@ public sealed class Translator
             }
             info.Columns.Add((name, type, identity));
             string decl = type.Replace("(max)", "(-1)");
+            string btype = Database.BaseType(type);
+            if (btype is "decimal" or "numeric" or "money" or "smallmoney") decl = btype + "_real" + decl[btype.Length..];
             var sb = new StringBuilder(Quote(name)).Append(' ');
             if (identity) { identityCol = name; sb.Append("INTEGER"); }
             else
@@ -400,6 +403,8 @@ public sealed class Translator
             }
         }
     }
+
+    string JsonType(string alias, string column) => _json[alias][column] is var c && c.AsJson ? "nvarchar(max)" : c.Type;
 
     string JsonColumn(string alias, string column)
     {
@@ -549,6 +554,8 @@ public sealed class Translator
                     // A bare select item keeps the column's name, as SQL Server names it.
                     bool bare = i > a && (t[i - 1].Kind == TK.Comma || t[i - 1].Is("SELECT") || t[i - 1].Is("DISTINCT"))
                                 && (i + 3 >= b || t[i + 3].Kind == TK.Comma || t[i + 3].Is("FROM"));
+                    if (track && inList && startOfItem && depth == 0) Hints[item] = JsonType(x.Text, t[i + 2].Text);
+                    else if (bare || (i + 4 < b && t[i + 3].Is("AS"))) NamedHints.TryAdd(bare ? t[i + 2].Text : t[i + 4].Text, JsonType(x.Text, t[i + 2].Text));
                     Emit(bare ? jc + " AS " + Quote(t[i + 2].Text) : jc);
                     i += 2;
                     continue;
@@ -594,6 +601,14 @@ public sealed class Translator
         return sb.ToString();
     }
 
+    /// <summary>Remembers the type of a column named right after an expression (derived tables, CTEs).</summary>
+    void NameAfter(List<Tok> t, int close, int b, string type)
+    {
+        int k = close + 1;
+        if (k < b && t[k].Is("AS")) k++;
+        if (k < b && t[k].IsName && !t[k].Is("FROM") && !t[k].Is("END") && !t[k].Is("AND") && !t[k].Is("OR")) NamedHints.TryAdd(t[k].Text, type);
+    }
+
     string Args(List<Tok> t, List<(int, int)> args, int from = 0) =>
         string.Join(", ", args.Skip(from).Select(r => Range(t, r.Item1, r.Item2, false)));
 
@@ -623,6 +638,7 @@ public sealed class Translator
             {
                 string type = CastType(t, i + 1);
                 if (hintItem >= 0) Hints[hintItem] = type;
+                NameAfter(t, close, b, type);
                 int depth = 0, asAt = -1;
                 for (int k = i + 2; k < close; k++)
                 {
@@ -636,6 +652,7 @@ public sealed class Translator
             {
                 string type = TypeText(t, args[0].Item1, args[0].Item2);
                 if (hintItem >= 0) Hints[hintItem] = type;
+                NameAfter(t, close, b, type);
                 return $"tsql_cast({A(1)}, {Lit(type)})";
             }
             case "HASHBYTES":
