@@ -351,6 +351,7 @@ public sealed class Translator
             else
             {
                 sb.Append(decl);
+                if (Database.IsCharType(type)) sb.Append(" COLLATE NOCASE"); // SQL Server's default collation ignores case
                 if (notNull) sb.Append(" NOT NULL");
                 if (unique) sb.Append(" UNIQUE");
                 if (dflt != null) sb.Append(" DEFAULT (").Append(dflt).Append(')');
