@@ -17,7 +17,7 @@ Public Class CustomRecipientValidator(Of TMailRecipient As IMailRecipient)
         _apiResultFailureConstant = apiResultFailureConstant
         _client = Client
     End Sub
-    Public Function Validate() As PFResult(Of IList(Of SendMailResult(Of TMailRecipient))) Implements ISendMailValidator(Of TMailRecipient).Validate
+    Public Overridable Function Validate() As PFResult(Of IList(Of SendMailResult(Of TMailRecipient))) Implements ISendMailValidator(Of TMailRecipient).Validate
         Dim result As New PFResult(Of IList(Of SendMailResult(Of TMailRecipient)))
 
         Dim invalidResults As New List(Of SendMailResult(Of TMailRecipient))

@@ -1,13 +1,10 @@
 Imports Alvinex.Core.Models
 
 ''' <summary>
-''' Adds one Street line plus City, State and Zip to a mail recipient.
+''' Adds the City to the Street, State and Zip every mail recipient has.
 ''' </summary>
 Public Interface IRecipientWithAddress
     Inherits IMailRecipient
-    Property Street() As String
     Property City() As String
-    Property State() As String
-    Property Zip() As String
 
 End Interface

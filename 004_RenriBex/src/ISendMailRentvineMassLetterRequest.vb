@@ -17,4 +17,5 @@ Public Interface ISendMailRentvineMassLetterRequest(Of TRecipient As IMailRecipi
 
     Property BatchEstimates As List(Of EstimateResponse)
     Property SelectedTags As List(Of String)
+    Property BatchId As Integer
 End Interface

@@ -82,7 +82,7 @@ Public Class Mail
                     Throw New NotSupportedException($"The letter part type [{partType}] given to GetRentManagerLetterInfo is not supported.")
             End Select
 
-            If (mergedLetter.ReturnCode <> PFDataResponse.ReturnResponse.NoErrorsOccurred) Then
+            If (mergedLetter.ReturnCode <> PFDataReturnCodes.Success) Then
                 letterInfo.ReturnCode = -1
                 letterInfo.ErrorMessage = mergedLetter.ErrorMessage
                 Return letterInfo
@@ -93,7 +93,7 @@ Public Class Mail
             Dim downloadPath As String = Replace(mergedLetter.ReturnDataAsString, """", "")
             Using target As MemoryStream = New MemoryStream()
                 Dim letterResponse As PFDataResponse = New RentManagerAPIHelper().GetRentManagerFileAsMemoryStream(downloadPath, APIToken, target)
-                If (letterResponse.ReturnCode = PFDataResponse.ReturnResponse.NoErrorsOccurred) Then
+                If (letterResponse.ReturnCode = PFDataReturnCodes.Success) Then
                     ' reset stream to the first position so we can read it
                     target.Position = 0
                     ' Length covers the whole downloaded stream, independent of Position.
@@ -285,7 +285,7 @@ Public Class Mail
 
         Dim invoices As New List(Of Invoice) From {AlvinexInvoice}
         Dim createInvoiceResults = AlvinexInvoice.CreateInvoices(AlvinexRentManagerRestURL, AlvinexAPIToken, invoices, ReturnInvoiceAndBillDetails, logger)
-        If (createInvoiceResults.ReturnCode = PFDataResponse.ReturnResponse.NoErrorsOccurred) Then
+        If (createInvoiceResults.ReturnCode = PFDataReturnCodes.Success) Then
             ' The response is read as a JSON list, and its first entry is taken as this
             ' invoice. The details are replaced with the returned ones, which carry the
             ' server-assigned values.
@@ -325,7 +325,7 @@ Public Class Mail
         AlvinexBill.TermID = TermID
         Dim createBillResults = AlvinexBill.Create(RentManagerRestURL, APIToken, True, ReturnInvoiceAndBillDetails, logger)
 
-        If (createBillResults.ReturnCode = PFDataResponse.ReturnResponse.NoErrorsOccurred) Then
+        If (createBillResults.ReturnCode = PFDataReturnCodes.Success) Then
             ' As with invoices, the first entry of the returned list is taken as this bill,
             ' and its ID and details replace the local ones.
             Dim returnBill = JsonConvert.DeserializeObject(Of List(Of Bill))(createBillResults.ReturnDataAsJSON)
@@ -371,7 +371,7 @@ Public Class Mail
 
         Dim invoices As New List(Of Invoice) From {AlvinexInvoice}
         Dim createInvoiceResults = AlvinexInvoice.CreateInvoices(AlvinexRentManagerRestURL, AlvinexAPIToken, invoices, ReturnInvoiceAndBillDetails, logger)
-        If (createInvoiceResults.ReturnCode = PFDataResponse.ReturnResponse.NoErrorsOccurred) Then
+        If (createInvoiceResults.ReturnCode = PFDataReturnCodes.Success) Then
             Dim returnInvoice = JsonConvert.DeserializeObject(Of List(Of Invoice))(createInvoiceResults.ReturnDataAsJSON)
             AlvinexInvoice.InvoiceID = returnInvoice(0).InvoiceID
             AlvinexInvoice.InvoiceDetails = returnInvoice(0).InvoiceDetails
@@ -392,13 +392,13 @@ Public Class Mail
             AlvinexBill.PayMethod = BillPayMethod
             ' The bill references the invoice only when the invoice was created. A failed
             ' invoice still lets the bill be created, without that reference.
-            If (createInvoiceResults.ReturnCode = PFDataResponse.ReturnResponse.NoErrorsOccurred) Then
+            If (createInvoiceResults.ReturnCode = PFDataReturnCodes.Success) Then
                 AlvinexBill.Reference = AlvinexInvoice.InvoiceID.ToString
             End If
             AlvinexBill.TermID = TermID
             createBillResults = AlvinexBill.Create(RentManagerRestURL, APIToken, True, ReturnInvoiceAndBillDetails, logger)
 
-            If (createBillResults.ReturnCode = PFDataResponse.ReturnResponse.NoErrorsOccurred) Then
+            If (createBillResults.ReturnCode = PFDataReturnCodes.Success) Then
                 Dim returnBill = JsonConvert.DeserializeObject(Of List(Of Bill))(createBillResults.ReturnDataAsJSON)
                 AlvinexBill.ID = returnBill(0).ID
                 AlvinexBill.BillDetails = returnBill(0).BillDetails

@@ -25,7 +25,7 @@ Public Class ManageAmericaRecipientValidator(Of TMailRecipient As IMailRecipient
         _returnAddress = returnAddress
     End Sub
 
-    Public Overrides Function Validate() As CorePFResult(Of IList(Of SendMailResult(Of TMailRecipient)))
+    Public Overrides Function Validate() As PFResult(Of IList(Of SendMailResult(Of TMailRecipient)))
         ' The base result's Value list must not be null, because failures are appended to it and
         ' then counted.
         Dim validationResult = MyBase.Validate

@@ -8,14 +8,17 @@ Imports Newtonsoft.Json
 Public Class RecipientBase
     Implements IMailRecipient
 
-    Public Overridable Property FirstName As String
-    Public Overridable Property LastName As String
+    Public Overridable Property FirstName As String Implements IMailRecipient.FirstName
+    Public Overridable Property LastName As String Implements IMailRecipient.LastName
+    Public Overridable Property Street As String Implements IMailRecipient.Street
+    Public Overridable Property State As String Implements IMailRecipient.State
+    Public Overridable Property Zip As String Implements IMailRecipient.Zip
     ''' <summary>
     ''' Each new instance gets a fresh Guid, so two recipients with the same name stay distinct
     ''' unless the ID is copied or deserialized in.
     ''' </summary>
     Public Property RecipientID As Guid = Guid.NewGuid() Implements IMailRecipient.RecipientID
-    Public Overridable Property ExternalRecipientID As String
+    Public Overridable Property ExternalRecipientID As String Implements IMailRecipient.ExternalRecipientID
 
     Public Property CostCode As String Implements IMailRecipient.CostCode
 

@@ -17,8 +17,8 @@ Public Class RentvineMassLetterRecipientValidator(Of TMailRecipient As IMailReci
 
     End Sub
 
-    Public Overrides Function Validate() As CorePFResult(Of IList(Of SendMailResult(Of TMailRecipient)))
-        Dim result As CorePFResult(Of IList(Of SendMailResult(Of TMailRecipient))) = MyBase.Validate()
+    Public Overrides Function Validate() As PFResult(Of IList(Of SendMailResult(Of TMailRecipient)))
+        Dim result As PFResult(Of IList(Of SendMailResult(Of TMailRecipient))) = MyBase.Validate()
 
         ' Success depends only on whether the base result's list is empty. Any entry makes this a
         ' failure, whatever the base IsSuccess was.
