@@ -109,4 +109,82 @@ Public Class RentManagerJobsTests
 
         Assert.Equal({"A1 (MAPLE)", "B2 (MAPLE)"}, units.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PropertyUnit"))).ToArray())
     End Sub
+    ' Job 25: the tenant listing a mailing starts from, one row per tenant lease with owner, unit, address and rent
+    ' balance; a tenant whose rent balance is under the threshold is left out.
+    <Fact>
+    Public Sub TenantListingGivesRecipientsWithRentBalanceOverTheThreshold()
+        Dim owner = _s.Post("Owners", New With {.Name = Unique("Owner ")})
+        Dim rent = _s.Post("ChargeTypes", New With {.Name = "Rent"})
+        Dim fee = _s.Post("ChargeTypes", New With {.Name = "Late fee"})
+        Dim prop = _s.Post("Properties", New With {.Name = Unique("Birch "), .ShortName = Unique("BIRCH"), .IsActive = True,
+                                                   .PrimaryOwnerID = owner("OwnerID"), .RentChargeTypeItems = {New With {.ChargeTypeID = rent("ChargeTypeID")}}})
+        Dim propertyID = CInt(prop("PropertyID"))
+        Dim unitType = _s.Post("UnitTypes", New With {.Name = "Two bedroom", .IsOtherRentableItem = False})
+        Dim color = _s.Post("Colors", New With {.Name = "Blue"})
+        Dim owing = AddTenantWithLease(propertyID, CInt(unitType("UnitTypeID")), CInt(color("ColorID")), "Ada", "Stone", "4B")
+        Dim paidUp = AddTenantWithLease(propertyID, CInt(unitType("UnitTypeID")), CInt(color("ColorID")), "Ben", "Cole", "5C")
+        _s.Post("Charges", New With {.AccountID = owing, .ChargeTypeID = rent("ChargeTypeID"), .Amount = 500D, .AmountAllocated = 200D, .PropertyID = propertyID, .TransactionDate = "2026-01-01", .IsFullyAllocated = False})
+        _s.Post("Charges", New With {.AccountID = owing, .ChargeTypeID = fee("ChargeTypeID"), .Amount = 50D, .AmountAllocated = 0D, .PropertyID = propertyID, .TransactionDate = "2026-01-01", .IsFullyAllocated = False})
+        _s.Post("Charges", New With {.AccountID = paidUp, .ChargeTypeID = rent("ChargeTypeID"), .Amount = 500D, .AmountAllocated = 450D, .PropertyID = propertyID, .TransactionDate = "2026-01-01", .IsFullyAllocated = False})
+        Dim listing As New TenantListing(_s.RestURL, _s.Token, New List(Of Properties) From {New Properties With {.PropertyID = propertyID}}, 100D, 0)
+
+        Dim result = listing.GetRecipientsForPropertiesAndBalance(New Date(2026, 2, 1), Tenants.BalanceFilterType.Rent,
+                                                                  New List(Of UdfListingHelper.UdfColMapKey),
+                                                                  New List(Of Tenants.TenantStatus) From {Tenants.TenantStatus.Current})
+
+        Dim row = Assert.Single(result.Item1.Rows.Cast(Of DataRow))
+        Assert.Equal(owing, CInt(row("TenantID")))
+        Assert.Equal(300D, CDec(row("RentBalance")))
+        Assert.Equal("4B", CStr(row("Unit")))
+        Assert.Equal("Two bedroom", CStr(row("UnitTypeName")))
+        Assert.Equal(CStr(owner("Name")), CStr(row("Owner")))
+        Assert.Equal("12 Birch Ln", CStr(row("Street")))
+        Assert.Equal("Blue", CStr(row("Color")))
+    End Sub
+
+    Private Function AddTenantWithLease(propertyID As Integer, unitTypeID As Integer, colorID As Integer, first As String, last As String, unitName As String) As Integer
+        Dim unit = _s.Post("Units", New With {.Name = unitName, .PropertyID = propertyID, .UnitTypeID = unitTypeID})
+        Dim tenant = _s.Post("Tenants", New With {.FirstName = first, .LastName = last, .Name = first & " " & last, .Status = "Current", .PropertyID = propertyID, .ColorID = colorID,
+                                                  .Addresses = {New With {.AddressTypeID = 1, .Street = "12 Birch Ln", .City = "Dayton", .State = "OH", .PostalCode = "45402", .IsPrimary = True}}})
+        _s.Post("Leases", New With {.TenantID = tenant("TenantID"), .PropertyID = propertyID, .UnitID = unit("UnitID"), .StartDate = "2025-06-01", .EndDate = "2026-05-31"})
+        Return CInt(tenant("TenantID"))
+    End Function
+
+    ' Job 26: a contact created on a tenant with a user-defined value, then found by its tenant with that value.
+    <Fact>
+    Public Sub ContactIsCreatedOnATenantAndFoundWithItsUserDefinedValue()
+        Dim tenant = _s.Post("Tenants", New With {.FirstName = "Kim", .LastName = "Ray", .Status = "Current"})
+        Dim field = _s.Post("UserDefinedFields", New With {.Name = Unique("Permissions"), .ParentType = "Contact", .FieldType = "Text"})
+        Dim contact As New Contact With {.FirstName = "Sam", .LastName = "Ray", .Email = "sam@ray.test", .IsActive = True,
+                                         .ParentID = CInt(tenant("TenantID")), .ParentType = "Tenant"}
+        contact.UserDefinedValues.Add(New UserDefinedFields.UserDefinedValue With {.UserDefinedFieldID = CInt(field("UserDefinedFieldID")), .Value = Contact.PermissionsReceivesPaymentSummary})
+
+        Dim created = contact.Create(_s.RestURL, _s.Token)
+        Dim found = contact.GetContacts(_s.RestURL, _s.Token, New Contact.GetContactsFilterParms With {
+            .ParentIDs = New List(Of Integer) From {CInt(tenant("TenantID"))}, .IncludeUserDefinedValues = True, .OnlyContactsWithEmails = True})
+
+        Assert.Equal(0, created.ReturnCode)
+        Dim saved = Assert.Single(found.ValueList)
+        Assert.Equal("sam@ray.test", saved.Email)
+        Assert.Equal(Contact.PermissionsReceivesPaymentSummary, Assert.Single(saved.UserDefinedValues).Value)
+    End Sub
+
+    ' Job 26: a tenant's user-defined value set, then read back for that tenant and field.
+    <Fact>
+    Public Sub TenantUserDefinedValueIsUpdatedAndReadBack()
+        Dim tenant = _s.Post("Tenants", New With {.FirstName = "Joe", .LastName = "Fry", .Status = "Current"})
+        Dim tenantID = CInt(tenant("TenantID"))
+        Dim field = _s.Post("UserDefinedFields", New With {.Name = Unique("MTM renewal"), .ParentType = "Tenant", .FieldType = "Text"})
+        Dim fieldID = CInt(field("UserDefinedFieldID"))
+        Dim tenants As New Tenants()
+
+        Dim updated = tenants.UpdateUserDefinedField(_s.RestURL, _s.Token, tenantID, fieldID, "2026-07-01")
+        Dim values = tenants.GetUserDefinedValues(_s.RestURL, _s.Token, New List(Of Tenants) From {New Tenants With {.TenantID = tenantID}},
+                                                  New List(Of UserDefinedFields) From {New UserDefinedFields With {.UserDefinedFieldID = fieldID}})
+
+        Assert.Equal(0, updated.ReturnCode)
+        Dim value = Assert.Single(JArray.Parse(values.ReturnDataAsJSON))
+        Assert.Equal(tenantID, CInt(value("ParentID")))
+        Assert.Equal("2026-07-01", CStr(value("Value")))
+    End Sub
 End Class
