@@ -1,3 +1,5 @@
+Imports System.IO
+Imports System.Text
 Imports Newtonsoft.Json.Linq
 
 ''' <summary>
@@ -186,5 +188,56 @@ Public Class RentManagerJobsTests
         Dim value = Assert.Single(JArray.Parse(values.ReturnDataAsJSON))
         Assert.Equal(tenantID, CInt(value("ParentID")))
         Assert.Equal("2026-07-01", CStr(value("Value")))
+    End Sub
+    ' Job 27: a note on a tenant's history, a file attached to it and fetched back by its download link; a file that
+    ' is not there is refused before anything is sent.
+    <Fact>
+    Public Sub HistoryNoteTakesAnAttachmentThatDownloadsAgain()
+        Dim tenant = _s.Post("Tenants", New With {.FirstName = "Val", .LastName = "Ng", .Status = "Current"})
+        Dim note As New History With {.ParentID = CInt(tenant("TenantID")), .Note = "Letter mailed", .HistoryDate = New Date(2026, 3, 2)}
+        Dim file = Path.Combine(Path.GetTempPath(), Unique("letter") & ".pdf")
+        Dim bytes = Encoding.ASCII.GetBytes("%PDF-1.4 letter " & file)
+        IO.File.WriteAllBytes(file, bytes)
+        Dim history As New History()
+
+        Dim added = New Tenants().AddTenantHistoryNote(_s.RestURL, _s.Token, note)
+        Dim historyID = CInt(JToken.Parse(added.ReturnDataAsJSON).SelectToken("$..HistoryID"))
+        Dim attached = history.AttachFileToHistory(_s.RestURL, _s.Token, historyID, file)
+        Dim missing = history.AttachFileToHistory(_s.RestURL, _s.Token, historyID, file & ".gone")
+        Dim links = history.GetPictureURLs(_s.RestURL, _s.Token, historyID)
+        Dim downloaded As New MemoryStream()
+        Dim download = New RentManagerAPIHelper().GetRentManagerFileAsMemoryStream(links.ReturnDataAsString, _s.Token, downloaded)
+
+        Assert.Equal(0, added.ReturnCode)
+        Assert.Equal(0, attached.ReturnCode)
+        Assert.Equal(Net.HttpStatusCode.NotFound, missing.HttpStatus)
+        Assert.Equal(0, download.ReturnCode)
+        Assert.Equal(bytes, downloaded.ToArray())
+        IO.File.Delete(file)
+    End Sub
+
+    ' Job 28: a service issue created for a user and a work order on it, both read back.
+    <Fact>
+    Public Sub ServiceIssueIsCreatedAndReadWithItsWorkOrder()
+        Dim user = _s.Post("Users", New With {.Username = Unique("tech"), .Name = "Tech"})
+        Dim vendor = _s.Post("Vendors", New With {.Name = Unique("Plumbing Co "), .IsActive = True})
+        Dim issue As New ServiceManager With {.Title = Unique("Leaking tap "), .Description = "Kitchen", .AssignedToUserID = CInt(user("UserID")),
+                                              .DueDate = New Date(2026, 3, 10), .StatusID = 1, .CategoryID = 1, .PriorityID = 1}
+
+        Dim created = issue.CreateServiceIssue(_s.RestURL, _s.Token)
+        Dim issueID = CInt(JToken.Parse(created.ReturnDataAsJSON).SelectToken("$..ServiceManagerIssueID"))
+        Dim workOrder As New ServiceManagerWorkOrder With {.ServiceManagerIssueID = issueID, .PayeeAccountID = CInt(vendor("VendorID")),
+                                                           .Description = "Washer", .Quantity = 2D, .Cost = 3.5D, .Price = 5D}
+        Dim ordered = workOrder.AddWorkOrderToServiceIssue(_s.RestURL, _s.Token)
+        Dim forUser = issue.GetServiceIssuesForUsers(_s.RestURL, _s.Token, New List(Of Users) From {New Users With {.UserID = CInt(user("UserID"))}})
+        Dim workOrders = workOrder.GetWorkOrdersForServiceIssue(_s.RestURL, _s.Token, issueID)
+
+        Assert.Equal(0, created.ReturnCode)
+        Assert.Equal(0, ordered.ReturnCode)
+        Assert.Equal(issue.Title, CStr(Assert.Single(JArray.Parse(forUser.ReturnDataAsJSON))("Title")))
+        Dim row = Assert.Single(workOrders.Rows.Cast(Of DataRow))
+        Assert.Equal(7D, CDec(row("Cost")))
+        Assert.Equal(10D, CDec(row("Price")))
+        Assert.Equal(CStr(vendor("Name")), CStr(row("Vendor")))
     End Sub
 End Class
