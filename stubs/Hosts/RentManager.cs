@@ -613,6 +613,8 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
                 if (id <= 0) id = NextId(res);
                 Set(item, idField, id);
                 if (Get(item, "CreateDate") == null) item["CreateDate"] = DateTime.Now.ToString("s");
+                // A new make-ready is open: no completion date yet.
+                if (res == "MakeReadyPosts" && Get(item, "CompletionDate") == null) item["CompletionDate"] = null;
                 table[id] = stored = item;
             }
             foreach (var kv in stored.ToList())

@@ -240,4 +240,66 @@ Public Class RentManagerJobsTests
         Assert.Equal(10D, CDec(row("Price")))
         Assert.Equal(CStr(vendor("Name")), CStr(row("Vendor")))
     End Sub
+    ' Job 29: a make-ready assigned to a unit's lease shows as open on that unit; another unit has none.
+    <Fact>
+    Public Sub MakeReadyPostedForAUnitIsListedOpenForIt()
+        Dim prop = _s.Post("Properties", New With {.Name = Unique("Cedar ")})
+        Dim unit = _s.Post("Units", New With {.Name = "7A", .PropertyID = prop("PropertyID")})
+        Dim otherUnit = _s.Post("Units", New With {.Name = "7B", .PropertyID = prop("PropertyID")})
+        Dim lease = _s.Post("Leases", New With {.UnitID = unit("UnitID"), .PropertyID = prop("PropertyID"), .MoveOutDate = "2026-02-28"})
+        Dim makeReady As New MakeReady()
+
+        Dim posted = makeReady.CreateMakeReadies(_s.RestURL, _s.Token, New List(Of MakeReady.AssignMakeReadyPostModel) From {
+            New MakeReady.AssignMakeReadyPostModel With {.UnitID = CInt(unit("UnitID")), .LeaseID = CInt(lease("LeaseID")), .StartDate = New Date(2026, 3, 1), .Comments = "Paint"}})
+        Dim forUnit = makeReady.GetMakeReadiesForUnit(_s.RestURL, _s.Token, CInt(unit("UnitID")))
+        Dim forOtherUnit = makeReady.GetMakeReadiesForUnit(_s.RestURL, _s.Token, CInt(otherUnit("UnitID")))
+
+        Assert.Equal(0, posted.ReturnCode)
+        Dim row = Assert.Single(forUnit.Rows.Cast(Of DataRow))
+        Assert.Equal(CInt(lease("LeaseID")), CInt(row("LeaseID")))
+        Assert.Equal(New Date(2026, 3, 1), CDate(row("StartDate")))
+        Assert.True(IsDBNull(row("CompletionDate")))
+        Assert.Empty(forOtherUnit.Rows)
+    End Sub
+
+    ' Job 30: charges posted for a tenant and read back for that tenant.
+    <Fact>
+    Public Sub ChargesAreCreatedAndReadForATenant()
+        Dim tenant = _s.Post("Tenants", New With {.FirstName = "Dee", .LastName = "Hart", .Status = "Current"})
+        Dim tenantID = CInt(tenant("TenantID"))
+        Dim mailing = _s.Post("ChargeTypes", New With {.Name = Unique("Mailing "), .Description = "Certified mail", .IsActive = True})
+        Dim charge As New Charge()
+
+        Dim created = charge.CreateCharges(_s.RestURL, _s.Token, New List(Of Charge) From {
+            New Charge With {.AccountID = tenantID, .AccountType = Charge.AccountTypeTenant, .ChargeTypeID = CInt(mailing("ChargeTypeID")), .Amount = 8.45D,
+                             .TransactionDate = New Date(2026, 3, 5), .Comment = "Certified letter"}})
+        Dim read = charge.GetCharges(_s.RestURL, _s.Token, New Charge.ChargeFilterParameters With {
+            .AccountType = RentManagerEntityType.Tenant, .AccountIDs = New List(Of Integer) From {tenantID}, .IncludeChargeTypeInfo = True, .IsFullyAllocated = True})
+
+        Assert.Equal(0, created.ReturnCode)
+        Dim saved = Assert.Single(read.ValueList)
+        Assert.Equal(8.45D, saved.Amount)
+        Assert.Equal(CInt(mailing("ChargeTypeID")), saved.ChargeTypeID)
+        Assert.Equal("Certified letter", saved.Comment)
+    End Sub
+
+    ' Job 30: a bill with its detail lines, posted for a vendor and answered with the details tied to the new bill.
+    <Fact>
+    Public Sub BillIsCreatedWithItsDetails()
+        Dim vendor = _s.Post("Vendors", New With {.Name = Unique("Mail house "), .IsActive = True})
+        Dim bill As New Bill With {.AccountID = CInt(vendor("VendorID")), .Reference = Unique("C2M-"), .Amount = 12.5D,
+                                   .TransactionDate = New Date(2026, 3, 5), .PostDate = New Date(2026, 3, 5), .DueDate = New Date(2026, 4, 4)}
+        bill.BillDetails.Add(New BillDetail With {.PropertyID = 1, .GLAccountID = 5100, .Amount = 10D, .Comment = "Postage"})
+        bill.BillDetails.Add(New BillDetail With {.PropertyID = 1, .GLAccountID = 5110, .Amount = 2.5D, .Comment = "Printing"})
+
+        Dim created = bill.Create(_s.RestURL, _s.Token, ReturnBillDetails:=True)
+
+        Assert.Equal(0, created.ReturnCode)
+        Dim answer = JToken.Parse(created.ReturnDataAsJSON)
+        Dim saved = If(TypeOf answer Is JArray, answer(0), answer)
+        Dim details = CType(saved("BillDetails"), JArray)
+        Assert.Equal(2, details.Count)
+        Assert.All(details, Sub(d) Assert.Equal(CInt(saved("BillID")), CInt(d("BillID"))))
+        Assert.Equal(12.5D, details.Sum(Function(d) CDec(d("Amount"))))
+    End Sub
 End Class
