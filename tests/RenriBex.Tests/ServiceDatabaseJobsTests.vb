@@ -1,0 +1,127 @@
+''' <summary>
+''' RenriBex's data jobs that read the service's own database (the SQL Server stand-in, stubs/SqlServer) together
+''' with the Rent Manager database on MariaDB, each on rows the test inserts first.
+''' </summary>
+<Collection("StandIns")>
+Public Class ServiceDatabaseJobsTests
+    Private ReadOnly _s As StandIns
+
+    Public Sub New(standIns As StandIns)
+        _s = standIns
+    End Sub
+
+    ''' <summary>A client with its company in Ohio; returns the ClientID.</summary>
+    Private Function AddClient(companyName As String) As Integer
+        Dim clientID = _s.NewId()
+        _s.SqlExecute("INSERT INTO Company (CompanyID, CompanyName, Street1, Street2, City, StateID, PostalCode) " &
+                      "SELECT @p0, @p1, '100 Main St', 'Suite 2', 'Dayton', StateID, '45402' FROM State WHERE StateCode = 'OH'", clientID, companyName)
+        _s.SqlExecute("INSERT INTO Client (ClientID, CompanyID) VALUES (@p0, @p0)", clientID)
+        Return clientID
+    End Function
+
+    ' Job 23: the client's return address from its company and state; an unknown client gives none.
+    <Fact>
+    Public Sub ClientInfoComesFromTheClientsCompany()
+        Dim clientID = AddClient("Acme Property Management")
+
+        Dim client = New ClientInfoHelper(_s.Sql, clientID).InitializeClient()
+        Dim unknown = New ClientInfoHelper(_s.Sql, -clientID).InitializeClient()
+
+        Assert.Equal("Acme Property Management", client.CompanyName)
+        Assert.Equal("100 Main St", client.Street1)
+        Assert.Equal("OH", client.StateCode)
+        Assert.Equal("45402", client.PostalCode)
+        Assert.Null(unknown)
+    End Sub
+
+    ' Job 23: a constant takes its default for a new client location, then the value set for that location.
+    <Fact>
+    Public Sub ConstantIsDefaultedForALocationAndThenEdited()
+        Dim clientID = AddClient("Constant Co")
+        Dim code = "RT" & _s.NewId().ToString()
+        _s.SqlExecute("INSERT INTO Constant (ConstantCode, ConstantDescription, ConstantDefaultValue) VALUES (@p0, 'Return days', '30')", code)
+        Dim system As New PFDataSystem()
+
+        Dim first = system.GetOrCreateConstantValuesForClientAndLocation(_s.Sql, clientID, 2)
+        Dim created = Enumerable.Range(0, 50).Any(Function(i)
+                                                      Threading.Thread.Sleep(If(i = 0, 0, 100))
+                                                      Return system.GetClientLocationConstant(_s.Sql, clientID, 2, code).Rows.Count = 1
+                                                  End Function)
+        system.EditConstantClientLocationValue(_s.Sql, clientID, 2, code, "45")
+        Dim after = system.GetOrCreateConstantValuesForClientAndLocation(_s.Sql, clientID, 2).ReturnDataAsDataTable
+
+        Dim defaulted = first.ReturnDataAsDataTable.AsEnumerable().Single(Function(r) CStr(r("ConstantCode")) = code)
+        Assert.Equal("30", CStr(defaulted("ConstantValue")))
+        Assert.True(CBool(defaulted("IsDefaultValue")))
+        Assert.True(created)
+        Dim row = after.AsEnumerable().Single(Function(r) CStr(r("ConstantCode")) = code)
+        Assert.Equal("45", CStr(row("ConstantValue")))
+        Assert.False(CBool(row("IsDefaultValue")))
+    End Sub
+
+    ' Job 31: the management company's cards from the service's database, their reconciled transactions since the
+    ' last billed reconcile summed from the Rent Manager database (switched lines negative), and nothing left once
+    ' that reconcile is marked billed.
+    <Fact>
+    Public Sub CreditCardTransactionsSinceTheLastBilledReconcileAreSummedPerCard()
+        Dim clientID = AddClient("Card Co")
+        Dim cardID = _s.NewId(), otherCardID = _s.NewId()
+        _s.SqlExecute("INSERT INTO ClientGLAccounts (ClientID, GLAccountID, VendorID, IsPropertyManagementCompanyCreditCard) VALUES (@p0, @p1, 7, 1), (@p0, @p2, 7, 0)",
+                      clientID, cardID, otherCardID)
+        _s.RmDbExecute("INSERT INTO glaccounts (GLAccountID, Name) VALUES (@p0, 'Company Visa')", cardID)
+        Dim oldReconcile = _s.NewId(), newReconcile = _s.NewId()
+        _s.RmDbExecute("INSERT INTO reconciles (ReconcileID, BankID) VALUES (@p0, @p2), (@p1, @p2)", oldReconcile, newReconcile, cardID)
+        Dim billed = _s.NewId(), current = _s.NewId(), check = _s.NewId()
+        _s.RmDbExecute("INSERT INTO creditcardtransactions (CreditCardTransactionID, CreditCardID, ReconcileID) VALUES (@p0, @p2, @p3), (@p1, @p2, @p4)",
+                       billed, current, cardID, oldReconcile, newReconcile)
+        _s.RmDbExecute("INSERT INTO creditcardtransactiondetails (CreditCardTransactionID, Amount, IsDebitCreditSwitched) VALUES (@p0, 999, 0), (@p1, 120, 0), (@p1, 120, 0), (@p1, 50, 1)",
+                       billed, current)
+        _s.RmDbExecute("INSERT INTO checks (CheckID, BankID, ReconcileID) VALUES (@p0, @p1, @p2)", check, cardID, newReconcile)
+        _s.RmDbExecute("INSERT INTO checkdetails (CheckID, Amount, IsDebitCreditSwitched) VALUES (@p0, 10, 0)", check)
+        Dim card As New CreditCard()
+        _s.SqlExecute("UPDATE Client SET LastCreditCardReconcileIDBilled = @p1 WHERE ClientID = @p0", clientID, oldReconcile)
+
+        Dim cardIDs = card.GetPropertyManagementCompanyCreditCardIDsAsString(_s.Sql, clientID)
+        Dim lastBilled = card.GetLastCreditCardReconcileIDBilled(_s.Sql, clientID)
+        Dim toBill = New CreditCardTransaction().GetNonProcessedReconciledTransactionsByCard(_s.RmDb, cardIDs, lastBilled)
+        card.SetLastCreditCardReconcileIDBilled(_s.Sql, clientID, CInt(toBill.Rows(0)("LastReconcileID")))
+        Dim afterBilling = New CreditCardTransaction().GetNonProcessedReconciledTransactionsByCard(_s.RmDb, cardIDs, card.GetLastCreditCardReconcileIDBilled(_s.Sql, clientID))
+
+        Assert.Equal(cardID.ToString(), cardIDs)
+        Assert.Equal(oldReconcile, lastBilled)
+        Dim row = Assert.Single(toBill.Rows.Cast(Of DataRow))
+        Assert.Equal("Company Visa", CStr(row("CreditCardName")))
+        Assert.Equal(200D, CDec(row("Amount")))
+        Assert.Equal(newReconcile, CInt(row("LastReconcileID")))
+        Assert.Empty(afterBilling.Rows)
+    End Sub
+
+    ' Job 32: an invoice queued for QuickBooks with its lines, listed until marked processed; one without lines is
+    ' refused.
+    <Fact>
+    Public Sub QuickBooksInvoiceIsQueuedListedAndMarkedProcessed()
+        Dim clientID = AddClient("Invoice Co")
+        Dim invoice As New QBInvoice With {.ClientID = clientID, .TransactionDate = New Date(2026, 3, 1), .DueDate = New Date(2026, 3, 31),
+                                           .PONumber = "PO-7", .TermID = 1, .Memo = "March mailing", .QBInvoiceTemplateID = 1,
+                                           .CreateDate = New Date(2026, 3, 1), .UpdateDate = New Date(2026, 3, 1)}
+        invoice.DetailLines.Add(New QBInvoiceDetail With {.ItemID = 3, .Units = 2, .Description = "Certified letters", .Rate = 8.5D})
+        invoice.DetailLines.Add(New QBInvoiceDetail With {.ItemID = 4, .Units = 1, .Description = "Client's postage", .Rate = 3D})
+
+        Dim created = invoice.Create(_s.Sql)
+        Dim empty = New QBInvoice With {.ClientID = clientID}.Create(_s.Sql)
+        Dim queued = invoice.GetInvoices(_s.Sql, clientID)
+        Dim lines = New QBInvoiceDetail().GetInvoiceDetailsForInvoice(_s.Sql, created.ReturnDataAsInteger)
+        Dim processed = invoice.MarkAsProcessed(_s.Sql, created.ReturnDataAsInteger)
+        Dim afterProcessing = invoice.GetInvoices(_s.Sql, clientID)
+
+        Assert.Equal(0, created.ReturnCode)
+        Assert.Equal(-1, empty.ReturnCode)
+        Dim row = Assert.Single(queued.Rows.Cast(Of DataRow))
+        Assert.Equal(created.ReturnDataAsInteger, CInt(row("QBInvoiceID")))
+        Assert.Equal(20D, CDec(row("Amount")))
+        Assert.Equal("Invoice Co", CStr(row("CompanyName")))
+        Assert.Equal({"Certified letters", "Client's postage"}, lines.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Description"))).OrderBy(Function(d) d).ToArray())
+        Assert.Equal(0, processed.ReturnCode)
+        Assert.Empty(afterProcessing.Rows)
+    End Sub
+End Class
