@@ -302,4 +302,47 @@ Public Class RentManagerJobsTests
         Assert.All(details, Sub(d) Assert.Equal(CInt(saved("BillID")), CInt(d("BillID"))))
         Assert.Equal(12.5D, details.Sum(Function(d) CDec(d("Amount"))))
     End Sub
+    ' Job 33: a letter template run for two tenants gives one merged PDF per tenant behind its file link; a run with
+    ' nobody to write to is refused.
+    <Fact>
+    Public Sub LetterTemplateRunsToAPdfPerTenant()
+        Dim first = _s.Post("Tenants", New With {.FirstName = "Ivy", .LastName = "Lane", .Name = "Ivy Lane", .Status = "Current"})
+        Dim second = _s.Post("Tenants", New With {.FirstName = "Om", .LastName = "Diaz", .Name = "Om Diaz", .Status = "Current"})
+        Dim template = _s.Post("LetterTemplates", New With {.Name = Unique("Rent increase "), .LetterTemplateType = "Customer", .Body = "Dear {{FirstName}} {{LastName}},"})
+        Dim recipients = {first, second}.Select(Function(t) New LetterRecipients With {.LetterRecipientID = CInt(t("TenantID"))}).ToList()
+        Dim letters As New Letters()
+
+        Dim runs = letters.RunLetterTemplates(_s.RestURL, _s.Token, recipients, CInt(template("LetterTemplateID")), RentManagerAPIHelper.GetOptionsReturnType.ReturnTypePDFUrl, Guid.NewGuid())
+
+        Dim run = Assert.Single(runs)
+        Assert.Equal(0, run.ReturnCode)
+        Dim results = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of RunLetterTemplateResponse))(run.ReturnDataAsJSON)
+        Assert.Equal({CInt(first("TenantID")), CInt(second("TenantID"))}, results.Select(Function(r) r.EntityKeyID).OrderBy(Function(i) i).ToArray())
+        Dim pdf As New MemoryStream()
+        Dim download = New RentManagerAPIHelper().GetRentManagerFileAsMemoryStream(results(0).FileLinks(0).URL, _s.Token, pdf)
+        Assert.Equal(0, download.ReturnCode)
+        Assert.Equal("%PDF", Encoding.ASCII.GetString(pdf.ToArray(), 0, 4))
+        Assert.Throws(Of ArgumentException)(Sub() letters.RunLetterTemplates(_s.RestURL, _s.Token, New List(Of LetterRecipients), CInt(template("LetterTemplateID")),
+                                                                             RentManagerAPIHelper.GetOptionsReturnType.ReturnTypePDFUrl, Guid.NewGuid()))
+    End Sub
+
+    ' Job 34: a text to a tenant goes to each of its contacts' text-ready numbers only.
+    <Fact>
+    Public Sub TextIsSentToTheTenantsTextReadyNumbers()
+        Dim tenant = _s.Post("Tenants", New With {.FirstName = "Ana", .LastName = "Cruz", .Name = "Ana Cruz", .Status = "Current"})
+        Dim tenantID = CInt(tenant("TenantID"))
+        _s.Post("Contacts", New With {.TenantID = tenantID, .ParentID = tenantID, .ParentType = "Tenant", .FirstName = "Ana", .LastName = "Cruz", .IsPrimary = True,
+                                      .PhoneNumbers = {New With {.PhoneNumber = "(937) 555-0101", .StrippedPhoneNumber = "9375550101", .IsPrimary = True, .IsTextReady = True},
+                                                       New With {.PhoneNumber = "(937) 555-0199", .StrippedPhoneNumber = "9375550199", .IsPrimary = False, .IsTextReady = False}}})
+
+        Dim sent = New Tenants().SendText(_s.RestURL, _s.Token, tenantID, "Your package arrived.", TextableNumbersOnly:=True)
+
+        Dim result = Assert.Single(sent)
+        Assert.Equal(0, result.PFDataRsp.ReturnCode)
+        Assert.Equal("(937) 555-0101", result.PhoneNumber)
+        Dim texts = CType(_s.Get($"TextMessagingConversations?filters=ParentID,eq,{tenantID}"), JArray)
+        Dim text = Assert.Single(texts)
+        Assert.Equal("9375550101", CStr(text("PhoneNumber")))
+        Assert.Equal("Your package arrived.", CStr(text("Message")))
+    End Sub
 End Class
