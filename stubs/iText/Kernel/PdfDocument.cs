@@ -218,10 +218,17 @@ public class PdfPage
     public PdfResources GetResources() => new PdfResources(Page.Resources);
 
     /// <summary>A new, empty content stream drawn before the page's own content.</summary>
-    public PdfStream NewContentStreamBefore() => new PdfStream(Page.Contents.PrependContent());
+    public PdfStream NewContentStreamBefore() => NewContentStream(Page.Contents.PrependContent());
 
     /// <summary>A new, empty content stream drawn after the page's own content.</summary>
-    public PdfStream NewContentStreamAfter() => new PdfStream(Page.Contents.AppendContent());
+    internal PdfStream NewContentStreamAfter() => NewContentStream(Page.Contents.AppendContent());
+
+    /// <summary>Gives the new content a stream; a newline, as PDFsharp writes an empty compressed stream as bad Flate data.</summary>
+    private static PdfStream NewContentStream(Sharp.PdfDictionary content)
+    {
+        if (content.Stream == null) content.CreateStream(new[] { (byte)'\n' });
+        return new PdfStream(content);
+    }
 
     /// <summary>
     /// The page's content and resources as one form XObject of toDocument, with the crop box as its bounding
