@@ -12,7 +12,7 @@ namespace iText.IO.Image
             _data = data;
         }
 
-        public byte[] GetData() => _data;
+        internal byte[] GetData() => _data;
     }
 
     public static class ImageDataFactory

@@ -102,15 +102,11 @@ namespace iText.Kernel.Pdf.Xobject
     public class PdfFormXObject : PdfXObject
     {
         private readonly Sharp.PdfDictionary _form;
-        private readonly Geom.Rectangle _bBox;
 
-        internal PdfFormXObject(Sharp.PdfDictionary form, Geom.Rectangle bBox)
+        internal PdfFormXObject(Sharp.PdfDictionary form)
         {
             _form = form;
-            _bBox = bBox;
         }
-
-        public Geom.Rectangle GetBBox() => _bBox;
 
         public override PdfObject GetPdfObject() => new PdfStream(_form);
 
@@ -166,7 +162,7 @@ namespace iText.Kernel.Colors
             _values = values;
         }
 
-        public float[] GetColorValue() => (float[])_values.Clone();
+        internal float[] GetColorValue() => (float[])_values.Clone();
 
         internal XColor ToXColor(float opacity)
         {
@@ -178,14 +174,10 @@ namespace iText.Kernel.Colors
         }
     }
 
-    /// <summary>An RGB colour, given as 0..255 integers or 0..1 floats.</summary>
+    /// <summary>An RGB colour.</summary>
     public class DeviceRgb : Color
     {
-        public DeviceRgb(int r, int g, int b) : base(new[] { r / 255f, g / 255f, b / 255f })
-        {
-        }
-
-        public DeviceRgb(float r, float g, float b) : base(new[] { r, g, b })
+        internal DeviceRgb(int r, int g, int b) : base(new[] { r / 255f, g / 255f, b / 255f })
         {
         }
     }

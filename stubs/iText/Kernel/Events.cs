@@ -12,7 +12,7 @@ public class Event
         _type = type;
     }
 
-    public string GetEventType() => _type;
+    internal string GetEventType() => _type;
 }
 
 /// <summary>Raised by a PdfDocument; START_PAGE when a page is added to it (new or copied).</summary>

@@ -7,7 +7,7 @@ public class Rectangle
 {
     protected float x, y, width, height;
 
-    public Rectangle(float x, float y, float width, float height)
+    internal Rectangle(float x, float y, float width, float height)
     {
         this.x = x;
         this.y = y;
@@ -15,12 +15,8 @@ public class Rectangle
         this.height = height;
     }
 
-    public Rectangle(float width, float height) : this(0, 0, width, height)
-    {
-    }
-
-    public float GetX() => x;
-    public float GetY() => y;
+    internal float GetX() => x;
+    internal float GetY() => y;
     public float GetWidth() => width;
     public float GetHeight() => height;
     public float GetLeft() => x;
@@ -39,13 +35,13 @@ public class Rectangle
 public class PageSize : Rectangle
 {
     public static readonly PageSize LETTER = new PageSize(612, 792);
-    public static readonly PageSize A4 = new PageSize(595, 842);
+    internal static readonly PageSize A4 = new PageSize(595, 842);
 
     public PageSize(float width, float height) : base(0, 0, width, height)
     {
     }
 
-    public PageSize(Rectangle box) : base(box.GetX(), box.GetY(), box.GetWidth(), box.GetHeight())
+    internal PageSize(Rectangle box) : base(box.GetX(), box.GetY(), box.GetWidth(), box.GetHeight())
     {
     }
 

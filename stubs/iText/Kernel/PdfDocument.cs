@@ -128,8 +128,6 @@ public class PdfDocument : IDisposable
 
     public PdfWriter GetWriter() => _writer;
 
-    public PdfReader GetReader() => _reader;
-
     /// <summary>The object with this object number, or Nothing.</summary>
     public PdfObject GetPdfObject(int objNum)
     {
@@ -141,8 +139,6 @@ public class PdfDocument : IDisposable
     }
 
     public void AddEventHandler(string type, IEventHandler handler) => _handlers.Add((type, handler));
-
-    public bool IsClosed() => _closed;
 
     /// <summary>Writes the document to its writer (if it has one) and closes it. A second call does nothing.</summary>
     public void Close()
@@ -174,8 +170,6 @@ public class PdfPage
         Page = page;
     }
 
-    public PdfDocument GetDocument() => Owner;
-
     /// <summary>The page's /Rotate in degrees: 0, 90, 180 or 270.</summary>
     public int GetRotation() => ((Page.Rotate % 360) + 360) % 360;
 
@@ -188,9 +182,7 @@ public class PdfPage
     /// <summary>The media box.</summary>
     public Rectangle GetPageSize() => Rectangle.FromSharp(Page.MediaBox);
 
-    public Rectangle GetMediaBox() => GetPageSize();
-
-    public Rectangle GetCropBox() => Rectangle.FromSharp(Page.HasCropBox ? Page.CropBox : Page.MediaBox);
+    internal Rectangle GetCropBox() => Rectangle.FromSharp(Page.HasCropBox ? Page.CropBox : Page.MediaBox);
 
     /// <summary>The crop box as the page is shown: width and height swapped for a page turned 90 or 270 degrees.</summary>
     public Rectangle GetPageSizeWithRotation()
@@ -258,7 +250,7 @@ public class PdfPage
             if (resources != null) form.Elements["/Resources"] = resources;
             form.CreateStream(content.ToArray());
             target.Internals.AddObject(form);
-            return new PdfFormXObject(form, Rectangle.FromSharp(box));
+            return new PdfFormXObject(form);
         }
         finally
         {

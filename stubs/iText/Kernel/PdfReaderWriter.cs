@@ -19,7 +19,7 @@ public class PdfReader : IDisposable
         Bytes = File.ReadAllBytes(filename);
     }
 
-    public virtual void Close()
+    internal void Close()
     {
     }
 

@@ -55,8 +55,6 @@ public class PdfMerger
         return this;
     }
 
-    public void Close() => _destination.Close();
-
     /// <summary>Copies the source's bookmarks that point at one of the copied pages, keeping their nesting.</summary>
     private void CopyOutlines(PdfDocument from, int fromPage, IList<PdfPage> copies)
     {
@@ -122,7 +120,7 @@ public class PageRange
 {
     private readonly List<(int Start, int End)> _sequences = new();
 
-    public PageRange()
+    internal PageRange()
     {
     }
 
@@ -144,16 +142,14 @@ public class PageRange
         }
     }
 
-    public PageRange AddPageSequence(int startPageNumber, int endPageNumber)
+    internal PageRange AddPageSequence(int startPageNumber, int endPageNumber)
     {
         _sequences.Add((startPageNumber, endPageNumber));
         return this;
     }
 
-    public PageRange AddSinglePage(int pageNumber) => AddPageSequence(pageNumber, pageNumber);
-
     /// <summary>The pages of the range that exist in a document of numOfPages pages, in order.</summary>
-    public IList<int> GetQualifyingPageNums(int numOfPages)
+    internal IList<int> GetQualifyingPageNums(int numOfPages)
     {
         var pages = new List<int>();
         foreach (var (start, end) in _sequences)

@@ -55,10 +55,6 @@ namespace iText.Layout.Element
         internal TextAlignment? Alignment;
         internal float? FixedLeading;
 
-        public Paragraph() : this(string.Empty)
-        {
-        }
-
         public Paragraph(string text)
         {
             Text = text ?? string.Empty;
