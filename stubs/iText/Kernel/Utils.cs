@@ -65,9 +65,11 @@ public class PdfMerger
         {
             foreach (var outline in source)
             {
-                if (outline.DestinationPage == null || !pageMap.TryGetValue(outline.DestinationPage, out var page)) continue;
-                var copy = target.Add(outline.Title, page);
-                if (outline.HasChildren) Copy(outline.Outlines, copy.Outlines);
+                // A bookmark to a page not copied is left out; its children move up to its place.
+                var into = outline.DestinationPage != null && pageMap.TryGetValue(outline.DestinationPage, out var page)
+                    ? target.Add(outline.Title, page).Outlines
+                    : target;
+                if (outline.HasChildren) Copy(outline.Outlines, into);
             }
         }
 
