@@ -107,16 +107,14 @@ public class PdfDocument : IDisposable
     }
 
     /// <summary>
-    /// PDFsharp copies pages only out of a document opened for import. A document opened for change is
-    /// saved to memory and opened again for import first.
+    /// PDFsharp copies pages only out of a document opened for import, which is what a PdfDocument made from a
+    /// PdfReader alone is. (PDFsharp can save a document only once, so one being written cannot be reopened.)
     /// </summary>
     internal Sharp.PdfPage ImportablePage(int pageNum)
     {
-        if (Doc.IsImported && _writer == null) return Doc.Pages[pageNum - 1];
-        using var copy = new MemoryStream();
-        Doc.Save(copy, false);
-        copy.Position = 0;
-        return Sharp.IO.PdfReader.Open(copy, PdfDocumentOpenMode.Import).Pages[pageNum - 1];
+        if (_writer != null)
+            throw new NotSupportedException("Pages can only be copied out of a PdfDocument opened from a PdfReader alone.");
+        return Doc.Pages[pageNum - 1];
     }
 
     public void SetDefaultPageSize(PageSize pageSize) => _defaultPageSize = pageSize;
@@ -141,21 +139,33 @@ public class PdfDocument : IDisposable
     public void AddEventHandler(string type, IEventHandler handler) => _handlers.Add((type, handler));
 
     /// <summary>Writes the document to its writer (if it has one) and closes it. A second call does nothing.</summary>
-    public void Close()
+    public void Close() => Close(true);
+
+    /// <summary>
+    /// Closes as Close does, except that a document left with no pages (a Using block left by an exception before
+    /// anything was added) is not written, so the exception that left the block is the one the caller sees.
+    /// </summary>
+    public void Dispose()
+    {
+        if (!_closed) Close(Doc.PageCount > 0);
+    }
+
+    private void Close(bool save)
     {
         if (_closed) return;
         Closing?.Invoke();
         _closed = true;
-        if (_writer != null)
+        try
         {
-            Doc.Save(_writer.Stream, false);
-            if (_closeWriter) _writer.Close();
+            if (_writer != null && save) Doc.Save(_writer.Stream, false);
         }
-        _reader?.Close();
-        Doc.Dispose();
+        finally
+        {
+            if (_writer != null && _closeWriter) _writer.Close();
+            _reader?.Close();
+            Doc.Dispose();
+        }
     }
-
-    public void Dispose() => Close();
 }
 
 /// <summary>A page of a PdfDocument.</summary>
