@@ -2,7 +2,7 @@
 // handed to PDFsharp (XImage, XFont) when drawn.
 namespace iText.IO.Image
 {
-    /// <summary>The bytes of a PNG, JPEG or BMP image.</summary>
+    /// <summary>The bytes of a PNG, JPEG or BMP image, in a form PDFsharp reads.</summary>
     public class ImageData
     {
         private readonly byte[] _data;
@@ -25,7 +25,21 @@ namespace iText.IO.Image
             bool jpeg = bytes.Length > 3 && bytes[0] == 0xFF && bytes[1] == 0xD8;
             bool bmp = bytes.Length > 2 && bytes[0] == (byte)'B' && bytes[1] == (byte)'M';
             if (!png && !jpeg && !bmp) throw new ArgumentException("The image type is not supported: only PNG, JPEG and BMP are read.");
+            if (png && !PdfSharpReads(bytes)) return new ImageData(PngPixels.ToRgba8(bytes));
             return new ImageData((byte[])bytes.Clone());
+        }
+
+        private static bool PdfSharpReads(byte[] bytes)
+        {
+            try
+            {
+                PdfSharp.Drawing.XImage.FromStream(new MemoryStream(bytes)).Dispose();
+                return true;
+            }
+            catch (InvalidOperationException)
+            {
+                return false;
+            }
         }
     }
 }
