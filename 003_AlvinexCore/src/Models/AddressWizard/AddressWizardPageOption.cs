@@ -5,5 +5,7 @@ namespace Alvinex.Core.Models.AddressWizard;
 public enum AddressWizardPageOption
 {
     PageMarker = 1,
-    FixedPageNum = 2
+    FixedPageNum = 2,
+    // The older Address Wizard generator's name for splitting at fixed page numbers.
+    SplitFileMerge = FixedPageNum
 }
