@@ -59,4 +59,21 @@ public class ResilientApiTests
             server.Requests.Select(r => r.Split(' ')[1].Split('?')[1]));
         Assert.Equal(2, pages[2].GetProperty("documents")[0].GetInt32());
     }
+
+    [Fact]
+    public async Task A_form_body_keeps_its_multipart_type_under_json_auth_headers()
+    {
+        using var server = new LocalHttpServer((_, _) => (200, ""));
+        var client = new ResilientApiClient("TestApi", Register("TestApi", server.BaseUri));
+
+        var request = client.PrepareRequest(HttpMethod.Post, "/api/v1/Document/notes");
+        request.AddRouteSegment(7).WithFormField("notes", "Mailed");
+        request.WithHeaders(new QueryHeaders { { "Content-Type", "application/json" }, { "UserKey", "MA-1" } });
+        using var response = await request.SendAsync();
+
+        Assert.True(response.IsSuccessStatusCode);
+        Assert.StartsWith("POST /api/v1/Document/notes/7 HTTP/1.1", server.Requests[0]);
+        Assert.Contains("Content-Type: multipart/form-data; boundary=", server.Requests[0]);
+        Assert.Contains("UserKey: MA-1", server.Requests[0]);
+    }
 }

@@ -196,10 +196,11 @@ public class ApiRequestBuilder
 
         foreach (var header in headers == null ? _headers : _headers.Concat(headers))
         {
-            // Content headers (Content-Type) go on the body; without a body they are dropped.
-            if (!request.Headers.TryAddWithoutValidation(header.Key, header.Value) && request.Content != null)
+            // Content headers (Content-Type) go on the body unless it sets its own (a JSON or
+            // multipart body does); without a body they are dropped.
+            if (!request.Headers.TryAddWithoutValidation(header.Key, header.Value)
+                && request.Content != null && !request.Content.Headers.Contains(header.Key))
             {
-                request.Content.Headers.Remove(header.Key);
                 request.Content.Headers.TryAddWithoutValidation(header.Key, header.Value);
             }
         }
