@@ -93,7 +93,7 @@ Public Class AddressWizardLetterGenerator
             recipient.PageNum = recipient.LetterRecipientID
         Next
 
-        If _pageOption = AddressWizardPageOption.SplitFileMerge Then
+        If _pageOption = AddressWizardPageOption.FixedPageNum Then
 
             Dim internalResults = Await RunSplitMergeFileLetterPrep
             results = internalResults

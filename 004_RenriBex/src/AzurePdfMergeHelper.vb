@@ -116,11 +116,11 @@ Public Class AzurePdfMergeHelper(Of TLetterRecipient As LetterRecipientBase)
                                         ' do not reset it.
                                         mergedPdfResult = True
 
-                                        bufferSortedDictionary.Add(item.Key, New K With {.IsSuccess = fileDto.Value.IsSuccess, .Message = fileDto.Value.Message, .Value = New AzureFileDefinition(fileDto.Value.Value.Container, fileDto.Value.Value.Blob) With {.FileName = fileDto.Value.Value.FileName, .PageCount = pageCount, .ContentType = fileDto.Value.Value.ContentType}})
+                                        bufferSortedDictionary.Add(fileDto.Key, New K With {.IsSuccess = fileDto.Value.IsSuccess, .Message = fileDto.Value.Message, .Value = New AzureFileDefinition(fileDto.Value.Value.Container, fileDto.Value.Value.Blob) With {.FileName = fileDto.Value.Value.FileName, .PageCount = pageCount, .ContentType = fileDto.Value.Value.ContentType}})
                                     Else
                                         ' A missing blob fails only this recipient, and the merge
                                         ' continues.
-                                        bufferSortedDictionary.Add(item.Key, New K With {.IsSuccess = False, .Message = "Missing source files in merge and page count."})
+                                        bufferSortedDictionary.Add(fileDto.Key, New K With {.IsSuccess = False, .Message = "Missing source files in merge and page count."})
                                     End If
                                 End Using
 

@@ -7,6 +7,7 @@ Public Class ConfirmationOfMailingResult
     Public Property AttachNotesResult As PFResult Implements IMailStatusResult.AttachNotesResult
     Public Property JobStatus As JobStatusRequest Implements IMailStatusResult.JobStatus
     Public Property MailingHistoryCategoryID As Integer Implements IMailStatusResult.MailingHistoryCategoryID
+    Public Property AlternateEntityID As Integer? Implements IMailStatusResult.AlternateEntityID
     Public Overrides Property FirstName As String
         Get
             ' The last space-separated part is the last name and all earlier parts form the first

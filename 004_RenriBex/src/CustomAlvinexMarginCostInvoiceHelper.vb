@@ -45,7 +45,7 @@ Public Class CustomAlvinexMarginCostInvoiceHelper
     For Each mailingResult In mailingResults
 
       ' Only mail that was sent is priced, so a failed send gets no invoice line.
-      If mailingResult.MailResponse.Status <> Mail.MailResponseStatus.Success Then
+      If mailingResult.MailResponse.Status <> Mail.MailResponse.MailResponseStatus.Success Then
         Continue For
       End If
 

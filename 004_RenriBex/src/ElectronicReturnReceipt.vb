@@ -58,6 +58,7 @@ Public Class ElectronicReturnReceiptResult
 	Public Property AttachNotesResult As PFResult Implements IMailStatusResult.AttachNotesResult
 	Public Property JobStatus As JobStatusRequest Implements IMailStatusResult.JobStatus
 	Public Property MailingHistoryCategoryID As Integer Implements IMailStatusResult.MailingHistoryCategoryID
+	Public Property AlternateEntityID As Integer? Implements IMailStatusResult.AlternateEntityID
 End Class
 
 Public Class JobStatusRequest

@@ -11,5 +11,6 @@ Public Interface IMailStatusResult
     Property AttachNotesResult() As PFResult
     Property JobStatus() As JobStatusRequest
     Property MailingHistoryCategoryID() As Integer
+    Property AlternateEntityID() As Integer?
 
 End Interface

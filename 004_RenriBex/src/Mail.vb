@@ -636,7 +636,7 @@ Public Class Mail
             Dim jobObj As C2MJob.job = XMLHelperClass.Deserialize(Of C2MJob.job)(jobData.ReturnDataAsXML)
 
             Dim C2MAddressList = New C2MAddressList.addressList
-            Dim C2MData = C2MAddressList.GetAddressListFromName(RestURL, AuthInfo, jobObj.addressList, C2M.AddressListLocation.AddressListLocationPending, C2M.AddressListNameType.AddressListNameTypeCustomerID)
+            Dim C2MData = C2MAddressList.GetAddressListFromName(RestURL, AuthInfo, jobObj.addressList, NumberOfLists:=1, Offset:=0)
             Dim C2MAddressListData = XMLHelperClass.Deserialize(Of AddressListForGetAddressListFromName.addressLists)(C2MData.ReturnDataAsXML)
             ' Only the first address list matching the name is used. If none match, indexing
             ' lists(0) throws, and the Catch turns that into a failed result.
@@ -873,7 +873,7 @@ Public Class Mail
 
             Dim C2MAddressList = New C2MAddressList.addressList
             Dim C2MData = C2MAddressList.GetAddressListFromName(
-                RestURL, AuthInfo, jobObj.addressList, C2M.AddressListLocation.AddressListLocationPending, C2M.AddressListNameType.AddressListNameTypeCustomerID)
+                RestURL, AuthInfo, jobObj.addressList, NumberOfLists:=1, Offset:=0)
             Dim C2MAddressListData = XMLHelperClass.Deserialize(Of AddressListForGetAddressListFromName.addressLists)(C2MData.ReturnDataAsXML)
             Dim GetAddressListResults = C2MAddressList.GetAddressList(
                 RestURL, AuthInfo, C2MAddressListData.lists(0).id, "")

@@ -235,14 +235,14 @@ Public Class PdfDocumentRescalingHelper
                                                 ' page.
                                                 Dim handler = New SetPageSizeEventHandler(targetSize)
 
-                                                scaledDoc.AddEventHandler(PdfDocumentEvent.START_PAGE, handler)
+                                                scaledDoc.AddEventHandler(iText.Kernel.Events.PdfDocumentEvent.START_PAGE, handler)
                                                 handler.SetPageDict(docToScale.GetPage(pageNumber).GetPdfObject())
                                             End If
 
                                             If tweakForPage.Scale <> 1 Then
 
                                                 Dim scaleDownHandler = New ScaleDownEventHandler(tweakForPage.Scale)
-                                                scaledDoc.AddEventHandler(PdfDocumentEvent.START_PAGE, scaleDownHandler)
+                                                scaledDoc.AddEventHandler(iText.Kernel.Events.PdfDocumentEvent.START_PAGE, scaleDownHandler)
                                                 scaleDownHandler.SetPageDict(docToScale.GetPage(pageNumber).GetPdfObject())
                                             End If
 

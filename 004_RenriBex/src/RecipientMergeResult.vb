@@ -44,4 +44,5 @@ Public Class RecipientMergeResult
 
     Public Property JobStatus As JobStatusRequest Implements IMailStatusResult.JobStatus
     Public Property MailingHistoryCategoryID As Integer Implements IMailStatusResult.MailingHistoryCategoryID
+    Public Property AlternateEntityID As Integer? Implements IMailStatusResult.AlternateEntityID
 End Class

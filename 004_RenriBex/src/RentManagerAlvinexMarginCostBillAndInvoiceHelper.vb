@@ -56,7 +56,7 @@ Public Class RentManagerAlvinexMarginCostBillAndInvoiceHelper
         Dim logger As ILogger = If(outerLogger, NullLogger.Instance)
         For Each mailResult As SendMailResult(Of TMailRecipient) In mailingResults
             ' Mailings that did not succeed get no bill or invoice and are left unchanged.
-            If mailResult.MailResponse.Status = Mail.MailResponse.MailingResult.Success Then
+            If mailResult.MailResponse.Status = Mail.MailResponse.MailResponseStatus.Success Then
                 With mailResult.MailResponse
                     Dim passMailRecipient As TMailRecipient = mailResult.Recipient
                     ' One margin, looked up once, applies to every recipient.

@@ -68,7 +68,7 @@ Public Class RentvineMassLetterAlvinexMarginCostInvoiceHelper
         '           Also, log failures and mark the item as failed if the cost calculation fails.
         For Each mailingResult In mailingResults
             ' Items that were not sent are left untouched and do not affect the returned flag.
-            If mailingResult.MailResponse.Status = Mail.MailResponse.CodeStatus.Success Then
+            If mailingResult.MailResponse.Status = Mail.MailResponse.MailResponseStatus.Success Then
 
                 Dim totalCost As Decimal
 

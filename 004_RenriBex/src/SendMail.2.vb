@@ -27,6 +27,8 @@ Public Class SendMail
         RentManagerViolation
         Custom
         AddressWizard
+        RentManagerOwner
+        RentManagerVendor
     End Enum
 
     ''' <summary>

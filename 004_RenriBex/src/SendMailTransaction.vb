@@ -132,7 +132,7 @@ SELECT COUNT(CT.ID) FROM SendMailTransactionCharge CT
     INNER JOIN @Charges CS on CT.ID = CS.ID;
 "
             Dim i As Integer = 0
-            For Each Batch In Me.Queue.Batch(1000)
+            For Each Batch As IEnumerable(Of QueueItem) In Me.Queue.Batch(1000)
                 Using conn As New SqlConnection(ConnectionString)
                     Dim batchSql As String = String.Format(sql, String.Join(",", Batch.Select(Function(x) String.Format("(
                         '{0}', '{1}', {2}, {3},
@@ -226,7 +226,7 @@ INSERT INTO SendMailTransactionInvoice ([ID],[SendMailTransactionID],[InvoiceID]
             [Comment],[DueDate],[InvoiceDate],[TermID],[SubTotal],[TotalAmount]) VALUES {0};
 "
             Dim i As Integer = 0
-            For Each Batch In Me.Queue.Batch(1000)
+            For Each Batch As IEnumerable(Of QueueItem) In Me.Queue.Batch(1000)
                 Using conn As New SqlConnection(ConnectionString)
                     Dim batchSql As String = String.Format(sql, String.Join(",", Batch.Select(Function(x) String.Format("(
                         '{0}', '{1}', {2}, {3}, {4},
@@ -293,7 +293,7 @@ INSERT INTO SendMailTransactionInvoiceDetail ([SendMailTransactionInvoiceID],[C2
     [Quantity],[UnitCost]) VALUES {0};
 "
             Dim i As Integer = 0
-            For Each Batch In Me.Queue.Batch(1000)
+            For Each Batch As IEnumerable(Of QueueItem) In Me.Queue.Batch(1000)
                 Using conn As New SqlConnection(ConnectionString)
                     Dim batchSql As String = String.Format(sql, String.Join(",", Batch.Select(Function(x) String.Format("(
                         '{0}', '{1}', {2}, {3}, {4},
@@ -374,7 +374,7 @@ INSERT INTO SendMailTransactionBill ([ID],[SendMailTransactionID],[SendMailTrans
     [TermID],[Reference]) VALUES {0};
 "
             Dim i As Integer = 0
-            For Each Batch In Me.Queue.Batch(1000)
+            For Each Batch As IEnumerable(Of QueueItem) In Me.Queue.Batch(1000)
                 Using conn As New SqlConnection(ConnectionString)
                     Dim batchSql As String = String.Format(sql, String.Join(",", Batch.Select(Function(x) String.Format("(
                         '{0}', '{1}', {2}, {3},
@@ -451,7 +451,7 @@ INSERT INTO SendMailTransactionBillDetail ([SendMailTransactionBillID],[C2MJobID
     [PropertyID],[Comment],[UnitID]) VALUES {0};
 "
             Dim i As Integer = 0
-            For Each Batch In Me.Queue.Batch(1000)
+            For Each Batch As IEnumerable(Of QueueItem) In Me.Queue.Batch(1000)
                 Using conn As New SqlConnection(ConnectionString)
                     Dim batchSql As String = String.Format(sql, String.Join(",", Batch.Select(Function(x) String.Format("(
                         '{0}', '{1}', {2},
