@@ -146,7 +146,7 @@ Select ID From [popdoc].[PopDocStep] PDS Where PDS.PopDocSourceID = @PopDocSourc
         ' first active step by StepNumber.
         Dim sql As String = String.Format("
 Select Top 1
-	ISNULL(PDST.[Name], (Select Top 1 iPDST.[Name] From PopDocStep iPDST Where iPDST.PopDocSourceID = PD.PopDocSourceID And iPDST.Active = 1 Order By iPDST.StepNumber Asc))
+	ISNULL(PDST.[Name], (Select Top 1 iPDST.[Name] From [popdoc].[PopDocStep] iPDST Where iPDST.PopDocSourceID = PD.PopDocSourceID And iPDST.Active = 1 Order By iPDST.StepNumber Asc))
 From [popdoc].[PopDoc] PD
 	Left Join [popdoc].[PopDocDetail] PDD on PD.ID = PDD.PopDocID
 	Left Join [popdoc].[PopDocStep] PDST on PDD.PopDocStepID = PDST.ID
@@ -232,7 +232,7 @@ Select PD.ID,
     Cast(IIF(PD.CompletedOn Is Null, 0, 1) as bit) As IsComplete,
 	Case
 		When Not Exists (Select iPDD.PopDocID From [popdoc].[PopDocDetail] iPDD Where iPDD.PopDocID = PD.ID) Then
-			(Select Min(iPDST.StepNumber) From [popdoc].[PopDocStep] iPDST Where iPDST.PopDocSourceID = PDS.ID And iPDST.Active = 1)
+			(Select Min(iPDST.StepNumber) From [popdoc].[PopDocStep] iPDST Where iPDST.PopDocSourceID = PDSR.ID And iPDST.Active = 1)
 		Else
 			(Select Max(iPDST.StepNumber) From [popdoc].[PopDocDetail] iPDD Inner Join [popdoc].[PopDocStep] iPDST On iPDD.PopDocStepID = iPDST.ID Where iPDD.PopDocID = PD.ID)
 	End As CurrentStepNumber

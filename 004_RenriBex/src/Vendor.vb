@@ -117,7 +117,7 @@ Public Class Vendor
         ResponseData.ProcessRMAPIError(RMAPIResponse, False)
         ' A nonzero ReturnCode or an empty body leaves VendorData as Nothing.
         If ResponseData.ReturnCode = 0 And Not String.IsNullOrEmpty(RMAPIResponse.ReturnData) Then
-            VendorData = JsonConvert.DeserializeObject(Of Vendor)(RMAPIResponse.ReturnData)
+            VendorData = JsonConvert.DeserializeObject(Of List(Of Vendor))(RMAPIResponse.ReturnData).FirstOrDefault()
         End If
         Return VendorData
     End Function

@@ -9,7 +9,7 @@ Public Class VendorLookupService
     Private ReadOnly _apiToken As String
 
     Sub New(connectionString As String, restUrl As String, apiToken As String, clientId As Integer, locationId As Integer, confidenceThreshold As Double)
-        MyBase.New(connectionString, clientId, locationId, LookupTypes.Property, confidenceThreshold)
+        MyBase.New(connectionString, clientId, locationId, LookupTypes.Vendor, confidenceThreshold)
         _restUrl = restUrl
         _apiToken = apiToken
     End Sub

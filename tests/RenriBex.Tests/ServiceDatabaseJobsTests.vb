@@ -124,4 +124,87 @@ Public Class ServiceDatabaseJobsTests
         Assert.Equal(0, processed.ReturnCode)
         Assert.Empty(afterProcessing.Rows)
     End Sub
+    ' Job 35: a PopDoc job through its steps: begun, handed out once for its first step, recorded at Preflight with
+    ' the payload it resumes from, its outside request noted, then ended.
+    <Fact>
+    Public Async Function PopDocJobMovesThroughItsSteps() As Task
+        Dim clientID = AddClient("PopDoc Co")
+        Dim id = Guid.NewGuid()
+        Dim popDoc As New PopDoc()
+        Dim pendingAt = Function(stepKey As PopDoc.PopDocStep) popDoc.GetPendingPopDoc(_s.Sql, Alvinex.Core.Common.Application.PopDoc, PopDoc.PopDocSource.PopDoc, stepKey)
+
+        popDoc.BeginPopDocProcess(id, _s.Sql, "user-1", clientID, 3, Alvinex.Core.Common.Application.PopDoc, PopDoc.PopDocSource.PopDoc,
+                                  PopDoc.PopDocProcessor.Infrrd, PopDoc.PopDocProcessorModel.Invoice, PopDoc.PopDocStatus.Pending, "{""File"":""invoice-1.pdf""}")
+        Dim firstStep = popDoc.GetPopDocCurrentStep(_s.Sql, id)
+        Dim handedOut = pendingAt(PopDoc.PopDocStep.Start)
+        Dim handedOutAgain = pendingAt(PopDoc.PopDocStep.Start)
+        Await popDoc.AddPopDocProcessDetails(_s.Sql, id, PopDoc.PopDocSource.PopDoc, PopDoc.PopDocStep.Preflight, "Preflight", "{""Pages"":2}")
+        popDoc.ResetPopDocSpooling(_s.Sql, id)
+        Dim atPreflight = False
+        For i = 1 To 50
+            atPreflight = pendingAt(PopDoc.PopDocStep.Preflight).Contains(id)
+            If atPreflight Then Exit For
+            Await Task.Delay(100)
+        Next
+        Dim resumed = popDoc.ResumePopDocProcessAtStep(Of Newtonsoft.Json.Linq.JObject)(_s.Sql, id, PopDoc.PopDocSource.PopDoc, PopDoc.PopDocStep.Preflight, Nothing)
+        Await popDoc.AddPopDocPendingApiEvent(_s.Sql, id, "{}", "{""id"":""ext-42""}", "ext-42", True)
+        Dim item = popDoc.GetSpooledPopDocItem(_s.Sql, id)
+        Await popDoc.EndPopDocProcess(_s.Sql, item, PopDoc.PopDocStatus.ReadyForPublishing)
+        Dim ended = popDoc.GetSpooledPopDocItem(_s.Sql, id)
+
+        Assert.Equal("Start", firstStep)
+        Assert.Contains(id, handedOut)
+        Assert.DoesNotContain(id, handedOutAgain)
+        Assert.True(atPreflight)
+        Assert.Equal(2, CInt(resumed("Pages")))
+        Assert.Equal(1, item.CurrentStepNumber)
+        Assert.Equal("ext-42", item.ExternalRequestID)
+        Assert.Equal("invoice", item.ExternalModelID)
+        Assert.Equal(clientID, item.ClientID)
+        Assert.False(item.IsComplete)
+        Assert.True(ended.IsComplete)
+        Assert.Equal(PopDoc.PopDocStatus.ReadyForPublishing, ended.Status)
+        Assert.Equal("Preflight", popDoc.GetPopDocCurrentStep(_s.Sql, id))
+    End Function
+
+    ' Job 35: a job whose outside request failed before any step was recorded reads as rejected at its source's
+    ' first step.
+    <Fact>
+    Public Async Function RejectedPopDocJobWithoutStepsReadsAtItsFirstStep() As Task
+        Dim id = Guid.NewGuid()
+        Dim popDoc As New PopDoc()
+        popDoc.BeginPopDocProcess(id, _s.Sql, "user-2", AddClient("Rejected Co"), 1, Alvinex.Core.Common.Application.PopDoc, PopDoc.PopDocSource.Infrrd,
+                                  PopDoc.PopDocProcessor.Infrrd, PopDoc.PopDocProcessorModel.Invoice, PopDoc.PopDocStatus.Pending, "{}")
+
+        Await popDoc.AddPopDocPendingApiEvent(_s.Sql, id, "{}", "{""error"":""timeout""}", "ext-9", False)
+        Dim item = popDoc.GetSpooledPopDocItem(_s.Sql, id)
+
+        Assert.Equal(PopDoc.PopDocStatus.Rejected, item.Status)
+        Assert.Equal(0, item.CurrentStepNumber)
+    End Function
+
+    ' Job 35: a vendor name looked up among the client's stored vendor look-ups (not its property ones), and in
+    ' Rent Manager by exact name; an empty value is not looked up.
+    <Fact>
+    Public Async Function VendorIsLookedUpInPopDocAndRentManager() As Task
+        Dim clientID = AddClient("Lookup Co")
+        _s.SqlExecute("INSERT INTO [popdoc].[Lookup] (ID, LookupTypeID, ClientID, LocationID, ExternalEntityID, ExternalValue, Value, ValueHash, ExternalUpdatedOn) " &
+                      "SELECT @p0, ID, @p2, 1, @p3, 'Acme Plumbing LLC', N'ACME PLUMBING', HASHBYTES('SHA1', N'ACME PLUMBING'), GETUTCDATE() FROM [popdoc].[LookupType] WHERE [Key] = 'Property'; " &
+                      "INSERT INTO [popdoc].[Lookup] (ID, LookupTypeID, ClientID, LocationID, ExternalEntityID, ExternalValue, Value, ValueHash, ExternalUpdatedOn) " &
+                      "SELECT @p1, ID, @p2, 1, @p4, 'Acme Plumbing LLC', N'ACME PLUMBING', HASHBYTES('SHA1', N'ACME PLUMBING'), GETUTCDATE() FROM [popdoc].[LookupType] WHERE [Key] = 'Vendor';",
+                      _s.NewId(), _s.NewId(), clientID, "P-3", "V-17")
+        Dim vendorName = "Acme Plumbing " & _s.NewId().ToString()
+        Dim vendor = _s.Post("Vendors", New With {.Name = vendorName, .IsActive = True})
+        Dim lookup As New VendorLookupService(_s.Sql, _s.RestURL, _s.Token, clientID, 1, 80)
+
+        Dim stored = Await lookup.PopDocLookup("ACME PLUMBING")
+        Dim inRentManager = Await lookup.RentManagerLookup(vendorName)
+        Dim empty = Await lookup.Lookup("")
+
+        Assert.True(stored.IsSuccess)
+        Assert.Equal("V-17", stored.ExternalEntityID)
+        Assert.True(inRentManager.IsSuccess)
+        Assert.Equal(CStr(vendor("VendorID")), inRentManager.ExternalEntityID)
+        Assert.False(empty.IsSuccess)
+    End Function
 End Class
