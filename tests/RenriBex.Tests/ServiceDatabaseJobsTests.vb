@@ -207,4 +207,22 @@ Public Class ServiceDatabaseJobsTests
         Assert.Equal(CStr(vendor("VendorID")), inRentManager.ExternalEntityID)
         Assert.False(empty.IsSuccess)
     End Function
+    ' Job 36: statements and queries sent through DbBridge to the service's database; a wrong token gets neither.
+    <Fact>
+    Public Sub DataProviderRunsSqlOverDbBridge()
+        Dim clientID = AddClient("Bridge Co")
+        Dim bridge As New DbBridgeConnectionParams With {.BridgeURL = _s.HostsUrl & "/dbbridge/", .ClientID = 1, .APIToken = _s.DbBridgeToken}
+        Dim refused As New DbBridgeConnectionParams With {.BridgeURL = bridge.BridgeURL, .ClientID = 1, .APIToken = "wrong"}
+        Dim provider As New DataProvider()
+
+        Dim updated = provider.ExecuteSQLStatement(Nothing, bridge, $"update Client set QBDesktopCustomerID = 'QB-{clientID}' where ClientID = {clientID}")
+        Dim table = provider.GetDataTable(Nothing, bridge, $"select C.ClientID, C.QBDesktopCustomerID, CY.CompanyName from Client C inner join Company CY on CY.CompanyID = C.CompanyID where C.ClientID = {clientID}")
+
+        Assert.Equal(0, updated)
+        Dim row = Assert.Single(table.Rows.Cast(Of DataRow))
+        Assert.Equal($"QB-{clientID}", CStr(row("QBDesktopCustomerID")))
+        Assert.Equal("Bridge Co", CStr(row("CompanyName")))
+        Assert.Equal(-1, provider.ExecuteSQLStatement(Nothing, refused, "update Client set QBDesktopCustomerID = 'x'"))
+        Assert.Null(provider.GetDataTable(Nothing, refused, "select 1"))
+    End Sub
 End Class

@@ -17,6 +17,8 @@ Public Class StandIns
     Public ReadOnly RmDb As String = Setting("ALVINEX_RMDB", "Server=127.0.0.1;Port=3306;Database=rentmanager;User ID=rentmanager;Password=rentmanager")
     ''' <summary>The token stubs/Hosts/appsettings.json lets in (RentManager:Tokens).</summary>
     Public ReadOnly Token As String = Setting("ALVINEX_RM_TOKEN", "rm-test-token")
+    ''' <summary>DbBridge client 1 and its token in stubs/Hosts/appsettings.json (DbBridge:Clients).</summary>
+    Public ReadOnly DbBridgeToken As String = Setting("ALVINEX_DBBRIDGE_TOKEN", "dbbridge-test-token")
     Public ReadOnly Property RestURL As String
         Get
             Return HostsUrl & "/rentmanager"
