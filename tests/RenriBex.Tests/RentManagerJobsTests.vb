@@ -345,4 +345,69 @@ Public Class RentManagerJobsTests
         Assert.Equal("9375550101", CStr(text("PhoneNumber")))
         Assert.Equal("Your package arrived.", CStr(text("Message")))
     End Sub
+    ' Job 24: a unit's current lease (not its ended one) with its tenant, then renewed to a new end date.
+    <Fact>
+    Public Sub UnitsCurrentLeaseIsListedAndRenewed()
+        Dim prop = _s.Post("Properties", New With {.Name = Unique("Pine "), .ShortName = "PINE"})
+        Dim unit = _s.Post("Units", New With {.Name = "3C", .PropertyID = prop("PropertyID")})
+        Dim current = _s.Post("Tenants", New With {.FirstName = "Mo", .LastName = "Reed", .Status = "Current"})
+        Dim past = _s.Post("Tenants", New With {.FirstName = "Al", .LastName = "Vance", .Status = "Past"})
+        Dim lease = _s.Post("Leases", New With {.UnitID = unit("UnitID"), .PropertyID = prop("PropertyID"), .TenantID = current("TenantID"), .MoveOutDate = CType(Nothing, String),
+                                                .StartDate = "2025-07-01", .EndDate = "2026-06-30"})
+        _s.Post("Leases", New With {.UnitID = unit("UnitID"), .PropertyID = prop("PropertyID"), .TenantID = past("TenantID"), .MoveOutDate = "2024-06-30"})
+        Dim leases As New Leases()
+
+        Dim forUnit = leases.GetLeasesForUnit(_s.RestURL, _s.Token, CInt(unit("UnitID")))
+        Dim renewed = leases.RenewLease(_s.RestURL, _s.Token, CInt(lease("LeaseID")), CInt(unit("UnitID")), New Date(2026, 7, 1),
+                                        SignDate:=New Date(2026, 5, 1), EndDate:=New Date(2027, 6, 30))
+
+        Dim row = Assert.Single(forUnit.Rows.Cast(Of DataRow))
+        Assert.Equal(CInt(lease("LeaseID")), CInt(row("LeaseID")))
+        Assert.Equal("Reed", CStr(row("LastName")))
+        Assert.Equal("3C", CStr(row("Name")))
+        Assert.Equal(0, renewed.ReturnCode)
+        Dim renewal = Assert.Single(CType(_s.Get($"Leases/{lease("LeaseID")}?embeds=LeaseRenewals")("LeaseRenewals"), JArray))
+        Assert.Equal(New Date(2027, 6, 30), CDate(renewal("EndDate")))
+    End Sub
+
+    ' Job 33: a statement template run through its report for two tenants, one statement file each; a template
+    ' without recipients is refused.
+    <Fact>
+    Public Sub StatementTemplateRunsOneStatementPerTenant()
+        Dim first = _s.Post("Tenants", New With {.FirstName = "Eve", .LastName = "Moss", .Name = "Eve Moss", .Status = "Current"})
+        Dim second = _s.Post("Tenants", New With {.FirstName = "Gus", .LastName = "Hale", .Name = "Gus Hale", .Status = "Current"})
+        Dim report = _s.Post("Reports", New With {.Name = Unique("Tenant Statement "),
+                                                  .ReportParameters = {New With {.ReportParameter = New With {.Name = "StartDate"}}, New With {.ReportParameter = New With {.Name = "EndDate"}}}})
+        Dim form = _s.Post("CustomForms", New With {.Name = "Statement", .SystemReportID = report("ReportID")})
+        Dim recipients = {first, second}.Select(Function(t) New LetterRecipients With {.LetterRecipientID = CInt(t("TenantID"))}).ToList()
+        Dim statements As New Statements()
+
+        Dim runs = statements.RunStatementTemplate(_s.RestURL, _s.Token, recipients, CInt(form("CustomFormID")), New Date(2026, 1, 1), New Date(2026, 1, 31),
+                                                   "January", False, False, False, False, RentManagerAPIHelper.GetOptionsReturnType.ReturnTypePDFUrl, Guid.NewGuid())
+
+        Dim run = Assert.Single(runs)
+        Assert.Equal(0, run.ReturnCode)
+        Dim result = Newtonsoft.Json.JsonConvert.DeserializeObject(Of RunLetterStatementResponse)(run.ReturnDataAsJSON)
+        Assert.Equal(CInt(report("ReportID")), result.ReportID)
+        Assert.Equal({CInt(first("TenantID")), CInt(second("TenantID"))}, result.URLs.Select(Function(u) u.FileLinks(0).EntityKeyID).OrderBy(Function(i) i).ToArray())
+        Assert.Throws(Of ArgumentException)(Sub() statements.RunStatementTemplate(_s.RestURL, _s.Token, New List(Of LetterRecipients), CInt(form("CustomFormID")),
+                                                   New Date(2026, 1, 1), New Date(2026, 1, 31), "", False, False, False, False,
+                                                   RentManagerAPIHelper.GetOptionsReturnType.ReturnTypePDFUrl, Guid.NewGuid()))
+    End Sub
+
+    ' Job 34: an e-mail sent through Rent Manager; a bad token is refused.
+    <Fact>
+    Public Sub EmailIsSentThroughRentManager()
+        Dim subject = Unique("Your statement ")
+        Dim email As New Emails With {.ToAddresses = "tenant@example.test", .FromAddress = "office@example.test", .FromName = "Office",
+                                      .Subject = subject, .BodyText = "<p>Attached.</p>", .IsHTML = True}
+
+        Dim sent = email.SendEmail(_s.RestURL, _s.Token)
+        Dim refused = email.SendEmail(_s.RestURL, "not-a-token")
+
+        Assert.Equal(0, sent.ReturnCode)
+        Assert.Equal(-3, refused.ReturnCode)
+        Dim stored = Assert.Single(CType(_s.Get("Emails"), JArray).Where(Function(e) CStr(e("Subject")) = subject))
+        Assert.Equal("tenant@example.test", CStr(stored("ToAddresses")))
+    End Sub
 End Class

@@ -225,4 +225,21 @@ Public Class ServiceDatabaseJobsTests
         Assert.Equal(-1, provider.ExecuteSQLStatement(Nothing, refused, "update Client set QBDesktopCustomerID = 'x'"))
         Assert.Null(provider.GetDataTable(Nothing, refused, "select 1"))
     End Sub
+    ' Job 22: a service user added for a client with a hashed password, found by name; the same name again is refused.
+    <Fact>
+    Public Sub AlvinexUserIsAddedOnceForAClient()
+        Dim clientID = AddClient("Users Co")
+        Dim users As New AlvinexUser()
+
+        Dim added = users.AddUser(_s.Sql, clientID, "Pat", "", "O'Neil", "", "Ms", "pat@example.test", "pat", "s3cret", True, True)
+        Dim again = users.AddUser(_s.Sql, clientID, "Pat", "", "O'Neil", "", "Ms", "pat@example.test", "pat", "other", False, True)
+        Dim found = users.GetUserForClientAndUserName(_s.Sql, clientID, "pat")
+
+        Assert.Equal(0, added.ReturnCode)
+        Assert.Equal(-1, again.ReturnCode)
+        Dim row = Assert.Single(found.Rows.Cast(Of DataRow))
+        Assert.Equal(added.ReturnDataAsInteger, CInt(row("UserID")))
+        Assert.Equal("O'Neil", CStr(row("LastName")))
+        Assert.Equal(System.Security.Cryptography.SHA256.HashData(System.Text.Encoding.ASCII.GetBytes("s3cret")), CType(row("EncryptedPassword"), Byte()))
+    End Sub
 End Class
