@@ -410,4 +410,34 @@ Public Class RentManagerJobsTests
         Dim stored = Assert.Single(CType(_s.Get("Emails"), JArray).Where(Function(e) CStr(e("Subject")) = subject))
         Assert.Equal("tenant@example.test", CStr(stored("ToAddresses")))
     End Sub
+    ' Job 27: notes for two tenants, each with its stored letter from blob storage, posted in one request and matched
+    ' back by their meta tags; each file downloads again from its note.
+    <Fact>
+    Public Async Function HistoryNotesTakeTheirStoredLettersAlong() As Task
+        Dim notes As New List(Of HistoryAttachment)
+        Dim letters As New Dictionary(Of String, Byte())
+        For Each name In {"Ruth", "Saul"}
+            Dim tenant = _s.Post("Tenants", New With {.FirstName = name, .LastName = "Kerr", .Status = "Current"})
+            Dim tag = Unique("letter-")
+            letters(tag) = Encoding.ASCII.GetBytes("%PDF-1.4 letter for " & name)
+            Dim file = _s.PutBlob("letters", $"sent/{tag}.pdf", letters(tag))
+            notes.Add(New HistoryAttachment With {.ParentID = CInt(tenant("TenantID")), .Note = "Letter mailed to " & name, .HistoryDate = New Date(2026, 3, 2), .MetaTag = tag,
+                                                  .HistoryAttachments = New List(Of HistoryAttachmentDetail) From {
+                                                      New HistoryAttachmentDetail With {.File = New HistoryAttachmentFile With {.AzureFile = file, .MetaTag = tag}}}})
+        Next
+        Dim blobs As New Alvinex.Core.BlobStorage.BlobService(New Azure.Storage.Blobs.BlobServiceClient(_s.Blob))
+
+        Dim results = Await New Tenants().AddTenantHistoryNotes(blobs, _s.RestURL, _s.Token, notes)
+
+        Assert.Equal(2, results.Count)
+        For Each result In results
+            Assert.Equal(0, result.PFDataResponse.ReturnCode)
+            Assert.Equal(result.Request.MetaTag, result.Response.MetaTag)
+            Assert.Equal(result.Request.ParentID, result.Response.ParentID)
+            Dim links = New History().GetPictureURLs(_s.RestURL, _s.Token, result.Response.HistoryID.Value)
+            Dim downloaded As New MemoryStream()
+            Call New RentManagerAPIHelper().GetRentManagerFileAsMemoryStream(links.ReturnDataAsString, _s.Token, downloaded)
+            Assert.Equal(letters(result.Request.MetaTag), downloaded.ToArray())
+        Next
+    End Function
 End Class

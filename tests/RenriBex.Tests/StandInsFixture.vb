@@ -17,6 +17,7 @@ Public Class StandIns
     Public ReadOnly RmDb As String = Setting("ALVINEX_RMDB", "Server=127.0.0.1;Port=3306;Database=rentmanager;User ID=rentmanager;Password=rentmanager")
     ''' <summary>The token stubs/Hosts/appsettings.json lets in (RentManager:Tokens).</summary>
     Public ReadOnly Token As String = Setting("ALVINEX_RM_TOKEN", "rm-test-token")
+    Public ReadOnly Blob As String = Setting("ALVINEX_BLOB", "DefaultEndpointsProtocol=http;AccountName=devstoreaccount1;AccountKey=Eby8vdM02xNOcqFlqUwJPLlmEtlCDXJ1OUzFT50uSRZ6IFsuFq2UVErCz4I6tq/K1SZFPTOtr/KBHBeksoGMGw==;BlobEndpoint=http://127.0.0.1:10000/devstoreaccount1;")
     ''' <summary>DbBridge client 1 and its token in stubs/Hosts/appsettings.json (DbBridge:Clients).</summary>
     Public ReadOnly DbBridgeToken As String = Setting("ALVINEX_DBBRIDGE_TOKEN", "dbbridge-test-token")
     Public ReadOnly Property RestURL As String
@@ -86,6 +87,14 @@ Public Class StandIns
                 Return command.ExecuteScalar()
             End Using
         End Using
+    End Function
+
+    '''<summary>Stores bytes as a blob in the Azurite emulator and returns where they are.</summary>
+    Public Function PutBlob(container As String, name As String, bytes As Byte()) As Alvinex.Core.BlobStorage.AzureFileDefinition
+        Dim client = New Azure.Storage.Blobs.BlobServiceClient(Blob).GetBlobContainerClient(container)
+        client.CreateIfNotExists()
+        client.GetBlobClient(name).Upload(New BinaryData(bytes), overwrite:=True)
+        Return New Alvinex.Core.BlobStorage.AzureFileDefinition(container, name, IO.Path.GetFileName(name), "application/pdf")
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
