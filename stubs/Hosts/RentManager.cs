@@ -313,7 +313,7 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
         switch (segs.Count)
         {
             case 1:
-                if (get) return List(req, res, Table(res).Values.Select(Clone), o);
+                if (get) return List(req, res, AllRows(res).Select(Clone), o);
                 if (post) return body is null ? Error(400, "Nothing to save.") : JsonOut(Upsert(res, body, o, null));
                 break;
             case 2 when id is int key:
@@ -322,7 +322,7 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
                 if (post && body is JsonObject bo) { Set(bo, IdField(res), key); return JsonOut(Upsert(res, bo, o, null)); }
                 break;
             case 2 when Is(1, "Search") || Is(1, "GetByPost"):
-                if (get || post) return List(req, res, Table(res).Values.Select(Clone), o);
+                if (get || post) return List(req, res, AllRows(res).Select(Clone), o);
                 break;
             case 3 when id is int key && Is(2, "Search"):
                 if (!Table(res).TryGetValue(key, out var s)) return NotFound(res, key);
@@ -332,6 +332,18 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
                 return Sub(req, res, id, segs[^1], o, body, get, post, del);
         }
         return Error(405, $"{req.Method} is not served for {string.Join('/', segs)}.");
+    }
+
+    // A resource's own store, then the items other entities hold in a list of that name (an inspection's areas, ...),
+    // as Rent Manager serves those as a resource of their own too.
+    IEnumerable<JsonObject> AllRows(string res)
+    {
+        var own = Table(res);
+        var idField = IdField(res);
+        var held = tables.Where(t => !t.Key.Equals(Canon(res), IC)).SelectMany(t => t.Value.Values)
+            .SelectMany(e => Get(e, res) as JsonArray ?? []).OfType<JsonObject>()
+            .Where(c => !own.ContainsKey(Int(Get(c, idField))));
+        return own.Values.Concat(held);
     }
 
     IResult NotFound(string res, int id) => Error(404, $"{Singular(res)} {id} was not found.");
@@ -617,21 +629,29 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
                 if (res == "MakeReadyPosts" && Get(item, "CompletionDate") == null) item["CompletionDate"] = null;
                 table[id] = stored = item;
             }
-            foreach (var kv in stored.ToList())
-            {
-                if (kv.Value is not JsonArray children || !children.Any(c => c is JsonObject)) continue;
-                var childField = IdField(kv.Key);
-                foreach (var child in children.OfType<JsonObject>())
-                {
-                    var cid = Int(Get(child, childField));
-                    if (cid <= 0) Set(child, childField, NextChildId(kv.Key));
-                    else childIds[kv.Key] = Math.Max(childIds.GetValueOrDefault(kv.Key), cid);
-                    if (Int(Get(child, idField)) <= 0) Set(child, idField, id);
-                }
-            }
+            NumberChildren(stored, idField, id);
             saved.Add(Shape(res, Expand(res, Clone(stored), o), new Options { Embeds = o.Embeds }));
         }
         return single && saved.Count == 1 ? saved[0]!.DeepClone() : saved;
+    }
+
+    // Items held in lists get ids of their own and their parent's id, at every depth (an inspection's areas and the
+    // areas' items).
+    void NumberChildren(JsonObject parent, string parentIdField, int parentId)
+    {
+        foreach (var kv in parent.ToList())
+        {
+            if (kv.Value is not JsonArray children || !children.Any(c => c is JsonObject)) continue;
+            var childField = IdField(kv.Key);
+            foreach (var child in children.OfType<JsonObject>())
+            {
+                var cid = Int(Get(child, childField));
+                if (cid <= 0) Set(child, childField, cid = NextChildId(kv.Key));
+                else childIds[kv.Key] = Math.Max(childIds.GetValueOrDefault(kv.Key), cid);
+                if (Int(Get(child, parentIdField)) <= 0) Set(child, parentIdField, parentId);
+                NumberChildren(child, childField, cid);
+            }
+        }
     }
 
     IResult Sub(HttpRequest req, string res, int? id, string name, Options o, JsonNode? body, bool get, bool post, bool del)

@@ -440,4 +440,24 @@ Public Class RentManagerJobsTests
             Assert.Equal(letters(result.Request.MetaTag), downloaded.ToArray())
         Next
     End Function
+    ' Job 29: an inspection made from a template takes the template's areas; its action items are listed with their
+    ' picture counts.
+    <Fact>
+    Public Sub InspectionFromATemplateListsItsActionItems()
+        Dim template = _s.Post("InspectionTemplates", New With {.Name = Unique("Move-out "),
+            .InspectionAreas = {New With {.Name = "Kitchen", .InspectionAreaItems = {
+                New With {.Name = "Sink", .IsActionItem = True, .Status = "Damaged", .Note = "Leaks", .InspectionAreaItemAttachments = {New With {.FileID = 1}, New With {.FileID = 2}}},
+                New With {.Name = "Floor", .IsActionItem = False, .Status = "Good", .Note = "", .InspectionAreaItemAttachments = New Object() {}}}}}})
+        Dim inspection As New Inspection With {.Description = "Unit 7A move-out", .InspectionDate = New Date(2026, 3, 3), .ScheduledDate = New Date(2026, 3, 3)}
+
+        Dim created = inspection.CreateInspectionForTemplate(_s.RestURL, _s.Token, CInt(template("InspectionTemplateID")))
+        Dim inspectionID = CInt(JToken.Parse(created.ReturnDataAsJSON).SelectToken("$..InspectionID"))
+        Dim items = inspection.GetInspectionItemsForInspection(_s.RestURL, _s.Token, inspectionID)
+
+        Assert.Equal(0, created.ReturnCode)
+        Dim row = Assert.Single(items.Rows.Cast(Of DataRow))
+        Assert.Equal("Kitchen", CStr(row("Area")))
+        Assert.Equal("Sink", CStr(row("Item")))
+        Assert.Equal(2, CInt(row("Pics")))
+    End Sub
 End Class
