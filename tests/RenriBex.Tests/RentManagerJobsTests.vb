@@ -460,4 +460,46 @@ Public Class RentManagerJobsTests
         Assert.Equal("Sink", CStr(row("Item")))
         Assert.Equal(2, CInt(row("Pics")))
     End Sub
+    ' Job 28: open projects with their closed and total service issues, read from the Rent Manager database; closed
+    ' projects are left out.
+    <Fact>
+    Public Sub ProjectsComeWithTheirIssueProgressFromTheRentManagerDatabase()
+        Dim open = _s.NewId(), closed = _s.NewId()
+        Dim name = "Roof " & open.ToString()
+        _s.RmDbExecute("INSERT INTO servicemanagerprojects (ServiceManagerProjectID, Name, IsClosed, CreateDate) VALUES (@p0, @p2, 0, '2026-01-05'), (@p1, @p3, 1, '2025-01-05')",
+                       open, closed, name, "Old " & name)
+        _s.RmDbExecute("INSERT INTO servicemanagerissues (Title, IsClosed, ServiceManagerProjectID) VALUES ('Shingles', 1, @p0), ('Gutters', 0, @p0), ('Old', 1, @p1)", open, closed)
+
+        Dim projects = New Project().GetProjectsWithProgress(_s.RmDb)
+
+        Assert.DoesNotContain(projects.Rows.Cast(Of DataRow), Function(r) CInt(r("ServiceManagerProjectID")) = closed)
+        Dim row = projects.Rows.Cast(Of DataRow).Single(Function(r) CInt(r("ServiceManagerProjectID")) = open)
+        Assert.Equal(name, CStr(row("Name")))
+        Assert.Equal(1, CInt(row("CompleteWO")))
+        Assert.Equal(2, CInt(row("TotalWO")))
+    End Sub
+
+    ' Job 30: an invoice with its lines posted to the service's own Rent Manager, then its report as a PDF link.
+    <Fact>
+    Public Sub InvoiceIsCreatedAndItsReportLinked()
+        _s.Post("Reports", New With {.ReportID = 644, .Name = "Invoice"})
+        Dim client = _s.Post("Tenants", New With {.FirstName = "Client", .LastName = "Co", .Name = "Client Co", .Status = "Current"})
+        Dim invoice As New Invoice With {.AccountID = CInt(client("TenantID")), .PropertyID = 1, .InvoiceDate = New Date(2026, 3, 1), .DueDate = New Date(2026, 3, 31),
+                                         .Comment = "March mailing", .MetaTag = Unique("inv-"),
+                                         .InvoiceDetails = New List(Of InvoiceDetail) From {
+                                             New InvoiceDetail With {.ChargeTypeID = 4, .Comment = "Certified letters", .UnitCost = 8.5D, .Quantity = 2D},
+                                             New InvoiceDetail With {.ChargeTypeID = 5, .Comment = "Margin", .UnitCost = 1.25D, .Quantity = 2D}}}
+
+        Dim created = invoice.Create(_s.RestURL, _s.Token, ReturnInvoiceDetails:=True)
+        Dim answer = JToken.Parse(created.ReturnDataAsJSON)
+        Dim saved = If(TypeOf answer Is JArray, answer(0), answer)
+        Dim report = invoice.GetReport(_s.RestURL, _s.Token, CInt(saved("InvoiceID")))
+
+        Assert.Equal(0, created.ReturnCode)
+        Assert.All(saved("InvoiceDetails"), Sub(d) Assert.Equal(CInt(saved("InvoiceID")), CInt(d("InvoiceID"))))
+        Assert.Equal(0, report.ReturnCode)
+        Dim pdf As New MemoryStream()
+        Call New RentManagerAPIHelper().GetRentManagerFileAsMemoryStream(JToken.Parse(report.ReturnDataAsString).ToString(), _s.Token, pdf)
+        Assert.Equal("%PDF", Encoding.ASCII.GetString(pdf.ToArray(), 0, 4))
+    End Sub
 End Class
