@@ -661,7 +661,8 @@ Public MustInherit Class RentManagerRecipientListing
         End If
 
         ' Both a missing Color and an empty color Name become "Default".
-        If Not IsNothing(joRecipient("Color")) Then
+        ' A tenant without a color comes back with Color as a JSON null.
+        If TypeOf joRecipient("Color") Is JObject Then
             jtColor = joRecipient("Color")
             If Not IsNothing(jtColor("Name")) AndAlso Not String.IsNullOrEmpty(jtColor("Name")) Then
                 row("Color") = jtColor("Name")

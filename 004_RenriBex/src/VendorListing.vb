@@ -35,7 +35,8 @@ Public Class VendorListing
         dr("IsActive") = joRecipient("IsActive").ToString
         dr("Is1099") = joRecipient("Is1099").ToString
 
-        Dim vendor1099Category = joRecipient("Vendor1099Category")
+        ' A vendor without a 1099 category comes back as a JSON null, not as a missing key.
+        Dim vendor1099Category = TryCast(joRecipient("Vendor1099Category"), JObject)
         dr("Vendor1099Category") = If(vendor1099Category?("Description") IsNot Nothing,
                                         vendor1099Category("Description").ToString(), "")
 

@@ -122,9 +122,8 @@ Public Class RentManagerJobsTests
                                                    .PrimaryOwnerID = owner("OwnerID"), .RentChargeTypeItems = {New With {.ChargeTypeID = rent("ChargeTypeID")}}})
         Dim propertyID = CInt(prop("PropertyID"))
         Dim unitType = _s.Post("UnitTypes", New With {.Name = "Two bedroom", .IsOtherRentableItem = False})
-        Dim color = _s.Post("Colors", New With {.Name = "Blue"})
-        Dim owing = AddTenantWithLease(propertyID, CInt(unitType("UnitTypeID")), CInt(color("ColorID")), "Ada", "Stone", "4B")
-        Dim paidUp = AddTenantWithLease(propertyID, CInt(unitType("UnitTypeID")), CInt(color("ColorID")), "Ben", "Cole", "5C")
+        Dim owing = AddTenantWithLease(propertyID, CInt(unitType("UnitTypeID")), "Ada", "Stone", "4B")
+        Dim paidUp = AddTenantWithLease(propertyID, CInt(unitType("UnitTypeID")), "Ben", "Cole", "5C")
         _s.Post("Charges", New With {.AccountID = owing, .ChargeTypeID = rent("ChargeTypeID"), .Amount = 500D, .AmountAllocated = 200D, .PropertyID = propertyID, .TransactionDate = "2026-01-01", .IsFullyAllocated = False})
         _s.Post("Charges", New With {.AccountID = owing, .ChargeTypeID = fee("ChargeTypeID"), .Amount = 50D, .AmountAllocated = 0D, .PropertyID = propertyID, .TransactionDate = "2026-01-01", .IsFullyAllocated = False})
         _s.Post("Charges", New With {.AccountID = paidUp, .ChargeTypeID = rent("ChargeTypeID"), .Amount = 500D, .AmountAllocated = 450D, .PropertyID = propertyID, .TransactionDate = "2026-01-01", .IsFullyAllocated = False})
@@ -141,12 +140,12 @@ Public Class RentManagerJobsTests
         Assert.Equal("Two bedroom", CStr(row("UnitTypeName")))
         Assert.Equal(CStr(owner("Name")), CStr(row("Owner")))
         Assert.Equal("12 Birch Ln", CStr(row("Street")))
-        Assert.Equal("Blue", CStr(row("Color")))
+        Assert.Equal("Default", CStr(row("Color")))
     End Sub
 
-    Private Function AddTenantWithLease(propertyID As Integer, unitTypeID As Integer, colorID As Integer, first As String, last As String, unitName As String) As Integer
+    Private Function AddTenantWithLease(propertyID As Integer, unitTypeID As Integer, first As String, last As String, unitName As String) As Integer
         Dim unit = _s.Post("Units", New With {.Name = unitName, .PropertyID = propertyID, .UnitTypeID = unitTypeID})
-        Dim tenant = _s.Post("Tenants", New With {.FirstName = first, .LastName = last, .Name = first & " " & last, .Status = "Current", .PropertyID = propertyID, .ColorID = colorID,
+        Dim tenant = _s.Post("Tenants", New With {.FirstName = first, .LastName = last, .Name = first & " " & last, .Status = "Current", .PropertyID = propertyID,
                                                   .Addresses = {New With {.AddressTypeID = 1, .Street = "12 Birch Ln", .City = "Dayton", .State = "OH", .PostalCode = "45402", .IsPrimary = True}}})
         _s.Post("Leases", New With {.TenantID = tenant("TenantID"), .PropertyID = propertyID, .UnitID = unit("UnitID"), .StartDate = "2025-06-01", .EndDate = "2026-05-31"})
         Return CInt(tenant("TenantID"))
@@ -501,5 +500,38 @@ Public Class RentManagerJobsTests
         Dim pdf As New MemoryStream()
         Call New RentManagerAPIHelper().GetRentManagerFileAsMemoryStream(JToken.Parse(report.ReturnDataAsString).ToString(), _s.Token, pdf)
         Assert.Equal("%PDF", Encoding.ASCII.GetString(pdf.ToArray(), 0, 4))
+    End Sub
+    ' Job 24: the current location is the one named after the token ("token|location"); a location Rent Manager
+    ' does not have gives no row.
+    <Fact>
+    Public Sub CurrentLocationFollowsTheLocationInTheToken()
+        Dim locationID = _s.NewId()
+        _s.Post("Locations", New With {.LocationID = locationID, .Name = "North", .FriendlyName = "North Office"})
+        Dim locations As New Locations()
+
+        Dim current = locations.GetCurrentLocation(_s.RestURL, _s.Token & "|" & locationID.ToString())
+        Dim unknown = locations.GetCurrentLocation(_s.RestURL, _s.Token & "|" & (locationID + 500000).ToString())
+
+        Dim row = Assert.Single(current.Rows.Cast(Of DataRow))
+        Assert.Equal(locationID, CInt(row("LocationID")))
+        Assert.Equal("North Office", CStr(row("LocationFriendlyName")))
+        Assert.Empty(unknown.Rows)
+    End Sub
+
+    ' Job 25: the vendor listing of active vendors, one row each with its address of the asked type.
+    <Fact>
+    Public Sub VendorListingGivesActiveVendorsWithTheirMailingAddress()
+        Dim active = _s.Post("Vendors", New With {.Name = Unique("Active Vendor "), .IsActive = True, .Is1099 = True, .PaymentMethod = "Check",
+                                                  .Addresses = {New With {.AddressTypeID = 2, .Street = "1 Shop Rd", .City = "Kent", .State = "OH", .PostalCode = "44240", .IsPrimary = True},
+                                                                New With {.AddressTypeID = 3, .Street = "PO Box 9", .City = "Kent", .State = "OH", .PostalCode = "44241", .IsPrimary = False}}})
+        Dim inactive = _s.Post("Vendors", New With {.Name = Unique("Inactive Vendor "), .IsActive = False, .Addresses = New Object() {}})
+
+        Dim listing = New VendorListing(_s.RestURL, _s.Token, 3, "active").GetRecipients()
+
+        Dim row = listing.Rows.Cast(Of DataRow).Single(Function(r) CInt(r("VendorID")) = CInt(active("VendorID")))
+        Assert.Equal("PO Box 9", CStr(row("Street")))
+        Assert.Equal("44241", CStr(row("ZIP")))
+        Assert.Equal(CStr(active("Name")), CStr(row("Vendor")))
+        Assert.DoesNotContain(listing.Rows.Cast(Of DataRow), Function(r) CInt(r("VendorID")) = CInt(inactive("VendorID")))
     End Sub
 End Class
