@@ -186,7 +186,7 @@ Public MustInherit Class RentManagerProspectListing
         gom.Fields = "PrimaryOwner.Name,PrimaryOwnerID,PropertyID,ShortName"
         ' The trailing ";" left by ConvertPropertyListToString is removed before the list is sent
         ' as the filter.
-        gom.FilterExpression = strPropertyIDList.TrimEnd(";"c)
+        gom.FilterExpression = If(strPropertyIDList.Length > 0, "PropertyID,in,(" & strPropertyIDList & ")", String.Empty)
         ServiceName = "/Properties/Search"
 
         pfdr = RMAH.PostRentManagerData(Of PropertyInfo)(RestURL, APIToken, ServiceName, gom)
@@ -240,7 +240,8 @@ Public MustInherit Class RentManagerProspectListing
         End If
 
         ' "Default" is used when the recipient has no Color or its Name is empty.
-        If Not IsNothing(joRecipient("Color")) Then
+        ' A prospect without a color comes back with Color as a JSON null.
+        If TypeOf joRecipient("Color") Is Newtonsoft.Json.Linq.JObject Then
             jtColor = joRecipient("Color")
             If Not IsNothing(jtColor("Name")) AndAlso Not String.IsNullOrEmpty(CStr(jtColor("Name"))) Then
                 row("Color") = jtColor("Name")
@@ -300,6 +301,7 @@ Public MustInherit Class RentManagerProspectListing
         Public Property FirstName As String
         Public Property LastName As String
         Public Property Addresses As List(Of Address)
+        Public Property Color As Newtonsoft.Json.Linq.JObject
     End Class
 
     Protected Class PrimaryOwner

@@ -534,4 +534,25 @@ Public Class RentManagerJobsTests
         Assert.Equal(CStr(active("Name")), CStr(row("Vendor")))
         Assert.DoesNotContain(listing.Rows.Cast(Of DataRow), Function(r) CInt(r("VendorID")) = CInt(inactive("VendorID")))
     End Sub
+    ' Job 25: the prospect listing of a property's prospects in the asked statuses, each with its owner, address and
+    ' color (Default without one).
+    <Fact>
+    Public Sub ProspectListingGivesAPropertysProspectsInTheAskedStatuses()
+        Dim owner = _s.Post("Owners", New With {.Name = Unique("Owner ")})
+        Dim prop = _s.Post("Properties", New With {.Name = Unique("Aspen "), .ShortName = Unique("ASPEN"), .PrimaryOwnerID = owner("OwnerID")})
+        Dim propertyID = CInt(prop("PropertyID"))
+        Dim green = _s.Post("Colors", New With {.Name = "Green"})
+        Dim address = {New With {.AddressTypeID = 1, .Street = "8 Aspen Way", .City = "Lima", .State = "OH", .PostalCode = "45801", .IsPrimary = True}}
+        Dim hot = _s.Post("Prospects", New With {.FirstName = "Hal", .LastName = "Ames", .PropertyID = propertyID, .ProspectStatus = 2, .ColorID = green("ColorID"), .Addresses = address})
+        Dim warm = _s.Post("Prospects", New With {.FirstName = "Ida", .LastName = "Bell", .PropertyID = propertyID, .ProspectStatus = 2, .Addresses = address})
+        Dim cold = _s.Post("Prospects", New With {.FirstName = "Jon", .LastName = "Cope", .PropertyID = propertyID, .ProspectStatus = 5, .Addresses = address})
+
+        Dim listing = New ProspectListing(_s.RestURL, _s.Token, New List(Of Properties) From {New Properties With {.PropertyID = propertyID}},
+                                          New List(Of ProspectStatuses) From {New ProspectStatuses With {.ProspectStatusID = 2}}, 1).GetRecipientsForPropertiesAndStatuses()
+
+        Assert.Equal({"Hal Ames", "Ida Bell"}, listing.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Prospect"))).ToArray())
+        Assert.Equal({"Green", "Default"}, listing.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Color"))).ToArray())
+        Assert.All(listing.Rows.Cast(Of DataRow), Sub(r) Assert.Equal(CStr(owner("Name")), CStr(r("Owner"))))
+        Assert.All(listing.Rows.Cast(Of DataRow), Sub(r) Assert.Equal("8 Aspen Way", CStr(r("Street"))))
+    End Sub
 End Class
