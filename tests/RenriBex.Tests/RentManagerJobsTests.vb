@@ -555,4 +555,24 @@ Public Class RentManagerJobsTests
         Assert.All(listing.Rows.Cast(Of DataRow), Sub(r) Assert.Equal(CStr(owner("Name")), CStr(r("Owner"))))
         Assert.All(listing.Rows.Cast(Of DataRow), Sub(r) Assert.Equal("8 Aspen Way", CStr(r("Street"))))
     End Sub
+    ' Job 25: the owner listing of the asked owners in the asked statuses, names split as "Last, First", with balance
+    ' and address.
+    <Fact>
+    Public Sub OwnerListingGivesTheAskedOwnersWithNameBalanceAndAddress()
+        Dim address = {New With {.AddressTypeID = 1, .Street = "2 Elm St", .City = "Xenia", .State = "OH", .PostalCode = "45385", .IsPrimary = True}}
+        Dim active = _s.Post("Owners", New With {.Name = "Lane, Ivy", .Status = 1, .DefaultPayMethod = "ACH", .Addresses = address})
+        Dim inactive = _s.Post("Owners", New With {.Name = "Moss, Eli", .Status = 2, .Addresses = address})
+        _s.Post("Charges", New With {.AccountID = active("OwnerID"), .Amount = 120D, .AmountAllocated = 20D, .TransactionDate = "2026-02-01"})
+
+        Dim listing = New OwnerListing(_s.RestURL, _s.Token, {active, inactive}.Select(Function(o) New Owners With {.OwnerID = CInt(o("OwnerID"))}).ToList(),
+                                       New List(Of OwnerStatuses) From {New OwnerStatuses With {.OwnerStatusID = 1}}, 1).GetRecipientsForOwnersAndStatuses()
+
+        Dim row = Assert.Single(listing.Rows.Cast(Of DataRow))
+        Assert.Equal(CInt(active("OwnerID")), CInt(row("OwnerID")))
+        Assert.Equal("Ivy", CStr(row("FirstName")))
+        Assert.Equal("Lane", CStr(row("LastName")))
+        Assert.Equal(100D, CDec(row("Balance")))
+        Assert.Equal("ACH", CStr(row("PaymentMethod")))
+        Assert.Equal("2 Elm St", CStr(row("Street")))
+    End Sub
 End Class
