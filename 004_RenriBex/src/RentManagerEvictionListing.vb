@@ -622,7 +622,8 @@ Public MustInherit Class RentManagerEvictionListing
         Else
             row("StatementMethod") = "UseSystemDefault"
         End If
-        If Not IsNothing(joRecipient("Color")) Then
+        ' A tenant without a color comes back with Color as a JSON null.
+        If TypeOf joRecipient("Color") Is JObject Then
             joColor = joRecipient("Color")
             ' A missing color or color name is shown as Default.
             If Not IsNothing(joColor("Name")) AndAlso Not String.IsNullOrEmpty(CStr(joColor("Name"))) Then

@@ -430,7 +430,8 @@ Public MustInherit Class RentManagerViolationListing
             row("StatementMethod") = "UseSystemDefault"
         End If
         ' A missing color, or one without a name, is written as "Default".
-        If Not IsNothing(joRecipient("Color")) Then
+        ' A tenant without a color comes back with Color as a JSON null.
+        If TypeOf joRecipient("Color") Is JObject Then
             joColor = joRecipient("Color")
             If Not IsNothing(joColor("Name")) AndAlso Not String.IsNullOrEmpty(joColor("Name")) Then
                 row("Color") = joColor("Name")

@@ -575,4 +575,29 @@ Public Class RentManagerJobsTests
         Assert.Equal("ACH", CStr(row("PaymentMethod")))
         Assert.Equal("2 Elm St", CStr(row("Street")))
     End Sub
+    ' Job 25: the eviction listing: tenants with an eviction for the asked reason, each with its lease's unit and the
+    ' property's owner.
+    <Fact>
+    Public Sub EvictionListingGivesTheTenantsUnderEviction()
+        Dim owner = _s.Post("Owners", New With {.Name = Unique("Owner ")})
+        Dim prop = _s.Post("Properties", New With {.Name = Unique("Willow "), .ShortName = Unique("WILLOW"), .IsActive = True, .PrimaryOwnerID = owner("OwnerID")})
+        Dim propertyID = CInt(prop("PropertyID"))
+        Dim reason = _s.Post("EvictionReasons", New With {.Name = Unique("Non-payment ")})
+        Dim otherReason = _s.Post("EvictionReasons", New With {.Name = Unique("Noise ")})
+        Dim evicted = AddTenantWithLease(propertyID, 0, "Kai", "Ross", "9D")
+        Dim other = AddTenantWithLease(propertyID, 0, "Lou", "Penn", "9E")
+        _s.Post("Evictions", New With {.CustomerID = evicted, .EvictionReasonID = reason("EvictionReasonID"), .StartDate = "2026-02-01"})
+        _s.Post("Evictions", New With {.CustomerID = other, .EvictionReasonID = otherReason("EvictionReasonID"), .StartDate = "2026-02-01"})
+
+        Dim result = New Evictions().GetEvictionsForProperties(_s.RestURL, _s.Token,
+            New Evictions.GetEvictionsParms With {.EvictionReasonIDs = New List(Of Integer) From {CInt(reason("EvictionReasonID"))}, .IncludeTenant = True},
+            New List(Of Properties) From {New Properties With {.PropertyID = propertyID}}, 0, New List(Of UdfListingHelper.UdfColMapKey))
+
+        Dim row = Assert.Single(result.Item1.Rows.Cast(Of DataRow))
+        Assert.Equal(evicted, CInt(row("TenantID")))
+        Assert.Equal("Kai Ross", CStr(row("Resident")))
+        Assert.Equal("9D", CStr(row("Unit")))
+        Assert.Equal(CStr(owner("Name")), CStr(row("Owner")))
+        Assert.Equal("12 Birch Ln", CStr(row("Street")))
+    End Sub
 End Class
