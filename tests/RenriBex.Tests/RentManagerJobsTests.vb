@@ -600,4 +600,25 @@ Public Class RentManagerJobsTests
         Assert.Equal(CStr(owner("Name")), CStr(row("Owner")))
         Assert.Equal("12 Birch Ln", CStr(row("Street")))
     End Sub
+    ' Job 25: the violation listing: open violations at a property, one row each with its tenant and unit.
+    <Fact>
+    Public Sub ViolationListingGivesOpenViolationsWithTheirTenant()
+        Dim owner = _s.Post("Owners", New With {.Name = Unique("Owner ")})
+        Dim prop = _s.Post("Properties", New With {.Name = Unique("Hazel "), .ShortName = Unique("HAZEL"), .IsActive = True, .PrimaryOwnerID = owner("OwnerID")})
+        Dim propertyID = CInt(prop("PropertyID"))
+        Dim tenantID = AddTenantWithLease(propertyID, 0, "Max", "Orr", "2F")
+        Dim unit = _s.Post("Units", New With {.Name = "2F", .PropertyID = propertyID})
+        _s.Post("Violations", New With {.TenantID = tenantID, .PropertyID = propertyID, .UnitID = unit("UnitID"), .IsClosed = False, .ViolationDate = "2026-02-10"})
+        _s.Post("Violations", New With {.TenantID = tenantID, .PropertyID = propertyID, .UnitID = unit("UnitID"), .IsClosed = True, .ViolationDate = "2025-02-10"})
+
+        Dim result = New Violations().GetViolationsForProperties(_s.RestURL, _s.Token,
+            New Violations.GetViolationsParms With {.PropertyIDs = New List(Of Integer) From {propertyID}, .IsClosed = False, .IncludeTenant = True, .IncludeUnit = True},
+            0, New List(Of UdfListingHelper.UdfColMapKey))
+
+        Dim row = Assert.Single(result.Item1.Rows.Cast(Of DataRow))
+        Assert.Equal(tenantID, CInt(row("TenantID")))
+        Assert.Equal("12 Birch Ln", CStr(row("Street")))
+        Assert.Equal(CStr(owner("Name")), CStr(row("Owner")))
+        Assert.Equal("Default", CStr(row("Color")))
+    End Sub
 End Class
