@@ -250,7 +250,7 @@ Public Class Letters
         Return ReturnLetterTemplateType
 
     End Function
-    Public Function RunLetterTemplates(RestURL As String, APIToken As String, Recipients As IEnumerable(Of LetterRecipients), LetterTemplateID As Integer, ReturnType As RentManagerAPIHelper.GetOptionsReturnType, SendMailTransactionLogID As Guid, Optional batchSize As Integer = 25, Optional maxDegreeOfParallelism As Integer = 5, Optional logger As Microsoft.Extensions.Logging.ILogger = Nothing, Optional LetterTemplateType As String = Nothing) As IList(Of PFDataResponse)
+    Public Function RunLetterTemplates(Of TRecipient)(RestURL As String, APIToken As String, Recipients As IEnumerable(Of TRecipient), LetterTemplateID As Integer, ReturnType As RentManagerAPIHelper.GetOptionsReturnType, SendMailTransactionLogID As Guid, Optional batchSize As Integer = 25, Optional maxDegreeOfParallelism As Integer = 5, Optional logger As Microsoft.Extensions.Logging.ILogger = Nothing, Optional LetterTemplateType As String = Nothing) As IList(Of PFDataResponse)
 
         '  Procedure sends a single letter to multiple recipients in batches
         If logger Is Nothing Then logger = Microsoft.Extensions.Logging.Abstractions.NullLogger.Instance
@@ -281,7 +281,7 @@ Public Class Letters
                 ' batch's zero-based position in the sequence.
                 Parallel.ForEach(Recipients.Batch(batchSize),
                                  New ParallelOptions With {.MaxDegreeOfParallelism = maxDegreeOfParallelism},
-                                 Sub(batchRecipients As IEnumerable(Of LetterRecipients), state As ParallelLoopState, index As Integer)
+                                 Sub(batchRecipients As IEnumerable(Of TRecipient), state As ParallelLoopState, index As Integer)
 
 
                                      Dim RunTheReport As New PFDataResponse
@@ -299,9 +299,9 @@ Public Class Letters
                                      ' LetterRecipientID. RecipientInfo must be set for every
                                      ' recipient on this path.
                                      If LetterTemplateType IsNot Nothing AndAlso LetterTemplateType = "Violation" Then
-                                         RunLetterTemplateRequestBody.EntityKeyIDs = batchRecipients.Select(Function(x) If(x.RecipientInfo.AlternateEntityID Is Nothing OrElse x.RecipientInfo.AlternateEntityID.Value = 0, x.LetterRecipientID, x.RecipientInfo.AlternateEntityID.Value)).ToList
+                                         RunLetterTemplateRequestBody.EntityKeyIDs = batchRecipients.Select(Function(x As Object) If(x.RecipientInfo.AlternateEntityID Is Nothing OrElse x.RecipientInfo.AlternateEntityID = 0, CInt(x.LetterRecipientID), CInt(x.RecipientInfo.AlternateEntityID))).ToList
                                      Else
-                                         RunLetterTemplateRequestBody.EntityKeyIDs = batchRecipients.Select(Function(x) x.LetterRecipientID).ToList
+                                         RunLetterTemplateRequestBody.EntityKeyIDs = batchRecipients.Select(Function(x As Object) CInt(x.LetterRecipientID)).ToList
                                      End If
 
                                      Dim postData = Newtonsoft.Json.JsonConvert.SerializeObject(RunLetterTemplateRequestBody)

@@ -23,7 +23,7 @@ Public Class Statements
     ''' Returns one response per batch on success, or a single failed response when the template,
     ''' report ID or parameter lookup fails. The list follows completion order, not batch order.
     ''' </summary>
-    Public Function RunStatementTemplate(RestURL As String, APIToken As String, Recipients As IEnumerable(Of LetterRecipients),
+    Public Function RunStatementTemplate(Of TRecipient)(RestURL As String, APIToken As String, Recipients As IEnumerable(Of TRecipient),
                                          StatementTemplateID As Integer, StartDate As DateTime, EndDate As DateTime,
                                          Comments As String, ShowUnpostedPerDayLateFeesToDay As Boolean,
                                          ShowDailyInterestLoans As Boolean, ShowMeterReadingsAndUsage As Boolean,
@@ -84,7 +84,7 @@ Public Class Statements
                 Dim postUrl = $"/Reports/{SystemStatementID}/RunReportSeparate?GetOptions={GetOptionsAsString}"
 
                 ' Batch recipients, loop and generate the statements.
-                Parallel.ForEach(Recipients.Select(Function(x) x.LetterRecipientID).BatchByNonRepeatingPartition(batchSize),
+                Parallel.ForEach(Recipients.Select(Function(x As Object) CInt(x.LetterRecipientID)).BatchByNonRepeatingPartition(batchSize),
                                  New ParallelOptions With {.MaxDegreeOfParallelism = maxDegreeOfParallelism},
                                  Sub(batchRecipients As IEnumerable(Of Integer), state As ParallelLoopState, index As Integer)
                                      ' A failed post is recorded in that batch's own response and
