@@ -235,7 +235,7 @@ Public Class AddressWizardLetterGenerator(Of TLetterRecipient As LetterRecipient
             AssignErrorToEachRecipient(recipientsResultMap, rmSuccessStatus, "Unable to split source file attachment into letters.")
         End If
 
-        Return recipientsResultMap
+        Return New SortedDictionary(Of TLetterRecipient, MailFuzeResult)(recipientsResultMap.ToDictionary(Function(kv) CType(CObj(kv.Key), TLetterRecipient), Function(kv) kv.Value))
 
     End Function
 
