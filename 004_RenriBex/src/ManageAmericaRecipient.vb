@@ -21,8 +21,8 @@ Public Class ManageAmericaRecipient
     Public Property Street1 As String Implements IManageAmericaRecipient.Street1
     Public Property Street2 As String Implements IManageAmericaRecipient.Street2
     Public Property City As String Implements IManageAmericaRecipient.City
-    Public Property State As String Implements IManageAmericaRecipient.State
-    Public Property Zip As String Implements IManageAmericaRecipient.Zip
+    Public Overrides Property State As String Implements IManageAmericaRecipient.State
+    Public Overrides Property Zip As String Implements IManageAmericaRecipient.Zip
     Public Property ReturnAddress As ReturnAddress Implements IManageAmericaRecipient.ReturnAddress
 
     ''' <summary>
@@ -120,7 +120,7 @@ Public Class ManageAmericaRecipient
     ''' <summary>
     ''' Excluded from JSON so the address is serialized only once, as Street1.
     ''' </summary>
-    <JsonIgnore()> Public Property Street As String Implements IMailRecipient.Street
+    <JsonIgnore()> Public Overrides Property Street As String Implements IMailRecipient.Street
         Get
             Return Street1
         End Get

@@ -29,7 +29,7 @@ Public Class RentvineMassLetterRecipient
     Public Property LetterID As Integer Implements IRentvineMassLetterRecipient.LetterID
     Public Property ReturnAddress As ReturnAddress Implements IRentvineMassLetterRecipient.ReturnAddress
 
-    Public Property Street As String Implements IMailRecipient.Street
+    Public Overrides Property Street As String Implements IMailRecipient.Street
         Get
             Return Address
         End Get
@@ -38,7 +38,7 @@ Public Class RentvineMassLetterRecipient
         End Set
     End Property
 
-    Public Property State As String Implements IMailRecipient.State
+    Public Overrides Property State As String Implements IMailRecipient.State
         Get
             Return StateID
         End Get
@@ -47,7 +47,7 @@ Public Class RentvineMassLetterRecipient
         End Set
     End Property
 
-    Public Property Zip As String Implements IMailRecipient.Zip
+    Public Overrides Property Zip As String Implements IMailRecipient.Zip
         Get
             Return PostalCode
         End Get
