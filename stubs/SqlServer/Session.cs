@@ -224,7 +224,8 @@ public sealed class Session
     {
         if (!_inTx) throw new TSqlException(3902, $"The {(commit ? "COMMIT" : "ROLLBACK")} TRANSACTION request has no corresponding BEGIN TRANSACTION.");
         if (commit && --_txDepth > 0) return;
-        Exec(commit ? "COMMIT" : "ROLLBACK");
+        try { Exec(commit ? "COMMIT" : "ROLLBACK"); }
+        catch (SqliteException) when (!commit && _db.Connection.IsAutocommit()) { } // SQLite already rolled back
         _inTx = false;
         _txDepth = 0;
         _out.Items.Add(new TransactionChange(false, commit, _txId));
@@ -427,6 +428,12 @@ public sealed class Session
     }
 }
 
+static class SqliteConnectionExtensions
+{
+    /// <summary>True when no transaction is open on the connection.</summary>
+    public static bool IsAutocommit(this SqliteConnection c) => SQLitePCL.raw.sqlite3_get_autocommit(c.Handle) != 0;
+}
+
 /// <summary>Turns a SQLite reader into a result set typed as SQL Server would type it.</summary>
 static class ResultBuilder
 {
@@ -451,7 +458,8 @@ static class ResultBuilder
         for (int i = 0; i < n; i++)
         {
             string name = r.GetName(i);
-            if (name.Contains('(') || name.Contains(' ') || name.StartsWith('@') || name.Contains('\'')) name = "";
+            // An expression without an alias has no name in SQL Server.
+            if (name.Contains('(') || name.Contains('"') || name.StartsWith('@') || name.Contains('\'') || double.TryParse(name, out _)) name = "";
             string type = t.Hints.TryGetValue(i, out var h) ? h : decl[i] ?? (t.NamedHints.TryGetValue(name, out var nh) ? nh : null);
             if (type != null && type.EndsWith("_real", StringComparison.OrdinalIgnoreCase)) type = type[..^5];
             if (type != null && Database.BaseType(type) is "decimal" or "numeric" && !type.Contains(','))
