@@ -35,15 +35,24 @@ public sealed class TdsSession
                 if ((status & 0x18) != 0) _session.Reset();
                 var w = new TokenWriter();
                 if ((status & 0x18) != 0) w.EnvChange(18, Array.Empty<byte>(), Array.Empty<byte>(), binary: true);
-                switch (type)
+                if (type == PktPrelogin) { await SendAsync(Prelogin(payload)); continue; }
+                try
                 {
-                    case PktPrelogin: await SendAsync(Prelogin(payload)); continue;
-                    case PktLogin7: Login(payload, w); break;
-                    case PktSqlBatch: SqlBatch(payload, w); break;
-                    case PktRpc: Rpc(payload, w); break;
-                    case PktTransaction: Transaction(payload, w); break;
-                    case PktAttention: w.Done(0x20, 0, 0); break;
-                    default: w.Error(0, $"TDS packet type {type} is not handled.", 20); w.Done(0x02, 0, 0); break;
+                    switch (type)
+                    {
+                        case PktLogin7: Login(payload, w); break;
+                        case PktSqlBatch: SqlBatch(payload, w); break;
+                        case PktRpc: Rpc(payload, w); break;
+                        case PktTransaction: Transaction(payload, w); break;
+                        case PktAttention: w.Done(0x20, 0, 0); break;
+                        default: w.Error(0, $"TDS packet type {type} is not handled.", 20); w.Done(0x02, 0, 0); break;
+                    }
+                }
+                catch (Exception e) when (e is NotSupportedException or ArgumentException or IndexOutOfRangeException or FormatException)
+                {
+                    w = new TokenWriter();
+                    w.Error(8009, "The stand-in could not read the request: " + e.Message, 16);
+                    w.Done(0x02, 0, 0);
                 }
                 await SendAsync(w.ToArray());
             }
