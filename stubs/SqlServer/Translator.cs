@@ -541,6 +541,8 @@ public sealed class Translator
                         continue;
                     }
                     var v = _s.FindVar(x.Text) ?? throw new TSqlException(137, $"Must declare the scalar variable \"{x.Text}\".");
+                    if (track && inList && startOfItem && depth == 0 && v.Table == null && (i + 1 >= b || t[i + 1].Kind == TK.Comma || t[i + 1].IsName))
+                        Hints[item] = v.Type;
                     Emit(v.Table != null ? "temp." + Quote(v.Table) : x.Text.ToLowerInvariant());
                     continue;
                 }
