@@ -339,7 +339,8 @@ public sealed class Translator
                     k++;
                     while (k + 1 < b && t[k + 1].Kind == TK.Dot) k += 2;
                     if (k + 1 < b && t[k + 1].Kind == TK.LP) k = MatchParen(t, k + 1);
-                    while (k + 1 < b && t[k + 1].Is("ON")) { k += 3; if (k < b && (t[k].Is("ACTION") || t[k].Is("NULL") || t[k].Is("DEFAULT"))) { } else k--; k++; }
+                    // ON DELETE|UPDATE CASCADE | NO ACTION | SET NULL | SET DEFAULT
+                    while (k + 3 < b && t[k + 1].Is("ON")) { k += 3; if (t[k].Is("NO") || t[k].Is("SET")) k++; }
                 }
             }
             info.Columns.Add((name, type, identity));
