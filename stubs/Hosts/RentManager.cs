@@ -80,7 +80,14 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
         return t;
     }
 
-    int NextId(string res) { var t = Table(res); return t.Count == 0 ? 1 : t.Keys.Max() + 1; }
+    // Tenants, owners, prospects and vendors are accounts in Rent Manager and share one run of ids, so an AccountID
+    // names one of them only.
+    static readonly string[] AccountResources = ["Tenants", "Owners", "Prospects", "Vendors"];
+    int NextId(string res)
+    {
+        var group = AccountResources.Contains(Canon(res), StringComparer.OrdinalIgnoreCase) ? AccountResources : [Canon(res)];
+        return group.Select(Table).Where(t => t.Count > 0).Select(t => t.Keys.Max()).DefaultIfEmpty(0).Max() + 1;
+    }
 
     // Ids of items held inside their parent (BillDetails, HistoryAttachments, Addresses, ...), counted per list name.
     readonly Dictionary<string, int> childIds = new(StringComparer.OrdinalIgnoreCase);
