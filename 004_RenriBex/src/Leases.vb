@@ -91,6 +91,7 @@ Public Class Leases
 
         ResponseDataTable.Rows.Add(NewDataRow)
       Next
+      PFResponse.ReturnDataAsDataTable = ResponseDataTable
     End If
 
     Return PFResponse

@@ -332,8 +332,9 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
                 if (get || post) return List(req, res, AllRows(res).Select(Clone), o);
                 break;
             case 3 when id is int key && Is(2, "Search"):
+                // One entity searched by its id answers as that entity, not as a list.
                 if (!Table(res).TryGetValue(key, out var s)) return NotFound(res, key);
-                return List(req, res, new[] { Clone(s) }, o);
+                return JsonOut(Shape(res, Expand(res, Clone(s), o), o));
             case 2:
             case 3 when id != null:
                 return Sub(req, res, id, segs[^1], o, body, get, post, del);

@@ -621,4 +621,49 @@ Public Class RentManagerJobsTests
         Assert.Equal(CStr(owner("Name")), CStr(row("Owner")))
         Assert.Equal("Default", CStr(row("Color")))
     End Sub
+    ' Job 26: a user-defined field's choices, one row per entry of its combo list; an unknown field gives none.
+    <Fact>
+    Public Sub UserDefinedFieldGivesItsComboListChoices()
+        Dim field = _s.Post("UserDefinedFields", New With {.Name = Unique("Lease type "), .ParentType = "Tenant", .FieldType = "ComboBox", .ComboList = "Annual|Month to month||Seasonal",
+                                                          .DefaultValue = "Annual", .IsRequired = False, .PrecisionValue = 0, .SortOrder = 1})
+        Dim fields As New UserDefinedFields()
+
+        Dim choices = fields.GetUserDefinedFieldComboList(_s.RestURL, _s.Token, CInt(field("UserDefinedFieldID")))
+        Dim unknown = fields.GetUserDefinedFieldComboList(_s.RestURL, _s.Token, 987654321)
+
+        Assert.Equal({"Annual", "Month to month", "", "Seasonal"}, choices.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Value"))).ToArray())
+        Assert.Equal(3, CInt(choices.Rows(3)("Index")))
+        Assert.Empty(unknown.Rows)
+    End Sub
+
+    ' Job 24: the property a unit belongs to.
+    <Fact>
+    Public Sub UnitKnowsItsProperty()
+        Dim prop = _s.Post("Properties", New With {.Name = Unique("Linden "), .ShortName = "LINDEN"})
+        Dim unit = _s.Post("Units", New With {.Name = "5B", .PropertyID = prop("PropertyID")})
+
+        Dim table = New Properties().GetPropertyForUnit(_s.RestURL, _s.Token, CInt(unit("UnitID")))
+
+        Dim row = Assert.Single(table.Rows.Cast(Of DataRow))
+        Assert.Equal(CInt(prop("PropertyID")), CInt(row("PropertyID")))
+        Assert.Equal("LINDEN", CStr(row("ShortName")))
+    End Sub
+    ' Job 24: a tenant's current leases as a table with property and unit; an ended lease is left out.
+    <Fact>
+    Public Sub TenantsCurrentLeasesComeWithPropertyAndUnit()
+        Dim prop = _s.Post("Properties", New With {.Name = Unique("Maple "), .ShortName = "MAPLE"})
+        Dim unit = _s.Post("Units", New With {.Name = "4C", .PropertyID = prop("PropertyID")})
+        Dim oldUnit = _s.Post("Units", New With {.Name = "1A", .PropertyID = prop("PropertyID")})
+        Dim tenant = _s.Post("Tenants", New With {.FirstName = "Bo", .LastName = "Lin", .Status = "Current"})
+        Dim lease = _s.Post("Leases", New With {.TenantID = tenant("TenantID"), .PropertyID = prop("PropertyID"), .UnitID = unit("UnitID"), .MoveInDate = "2025-03-01", .MoveOutDate = CType(Nothing, String)})
+        _s.Post("Leases", New With {.TenantID = tenant("TenantID"), .PropertyID = prop("PropertyID"), .UnitID = oldUnit("UnitID"), .MoveInDate = "2023-03-01", .MoveOutDate = "2025-02-28"})
+
+        Dim current = New Leases().GetCurrentLeasesForTenant(_s.RestURL, _s.Token, CInt(tenant("TenantID")))
+
+        Assert.Equal(0, current.ReturnCode)
+        Dim row = Assert.Single(current.ReturnDataAsDataTable.Rows.Cast(Of DataRow))
+        Assert.Equal(CInt(lease("LeaseID")), CInt(row("LeaseID")))
+        Assert.Equal("4C", CStr(row("UnitName")))
+        Assert.Equal("MAPLE", CStr(row("PropertyShortName")))
+    End Sub
 End Class
