@@ -111,6 +111,81 @@ Public Class RentManagerJobsTests
 
         Assert.Equal({"A1 (MAPLE)", "B2 (MAPLE)"}, units.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PropertyUnit"))).ToArray())
     End Sub
+
+    ' Job 24: a unit's current lease (not its ended one) with its tenant, then renewed to a new end date.
+    <Fact>
+    Public Sub UnitsCurrentLeaseIsListedAndRenewed()
+        Dim prop = _s.Post("Properties", New With {.Name = Unique("Pine "), .ShortName = "PINE"})
+        Dim unit = _s.Post("Units", New With {.Name = "3C", .PropertyID = prop("PropertyID")})
+        Dim current = _s.Post("Tenants", New With {.FirstName = "Mo", .LastName = "Reed", .Status = "Current"})
+        Dim past = _s.Post("Tenants", New With {.FirstName = "Al", .LastName = "Vance", .Status = "Past"})
+        Dim lease = _s.Post("Leases", New With {.UnitID = unit("UnitID"), .PropertyID = prop("PropertyID"), .TenantID = current("TenantID"), .MoveOutDate = CType(Nothing, String),
+                                                .StartDate = "2025-07-01", .EndDate = "2026-06-30"})
+        _s.Post("Leases", New With {.UnitID = unit("UnitID"), .PropertyID = prop("PropertyID"), .TenantID = past("TenantID"), .MoveOutDate = "2024-06-30"})
+        Dim leases As New Leases()
+
+        Dim forUnit = leases.GetLeasesForUnit(_s.RestURL, _s.Token, CInt(unit("UnitID")))
+        Dim renewed = leases.RenewLease(_s.RestURL, _s.Token, CInt(lease("LeaseID")), CInt(unit("UnitID")), New Date(2026, 7, 1),
+                                        SignDate:=New Date(2026, 5, 1), EndDate:=New Date(2027, 6, 30))
+
+        Dim row = Assert.Single(forUnit.Rows.Cast(Of DataRow))
+        Assert.Equal(CInt(lease("LeaseID")), CInt(row("LeaseID")))
+        Assert.Equal("Reed", CStr(row("LastName")))
+        Assert.Equal("3C", CStr(row("Name")))
+        Assert.Equal(0, renewed.ReturnCode)
+        Dim renewal = Assert.Single(CType(_s.Get($"Leases/{lease("LeaseID")}?embeds=LeaseRenewals")("LeaseRenewals"), JArray))
+        Assert.Equal(New Date(2027, 6, 30), CDate(renewal("EndDate")))
+    End Sub
+
+    ' Job 24: the current location is the one named after the token ("token|location"); a location Rent Manager
+    ' does not have gives no row.
+    <Fact>
+    Public Sub CurrentLocationFollowsTheLocationInTheToken()
+        Dim locationID = _s.NewId()
+        _s.Post("Locations", New With {.LocationID = locationID, .Name = "North", .FriendlyName = "North Office"})
+        Dim locations As New Locations()
+
+        Dim current = locations.GetCurrentLocation(_s.RestURL, _s.Token & "|" & locationID.ToString())
+        Dim unknown = locations.GetCurrentLocation(_s.RestURL, _s.Token & "|" & (locationID + 500000).ToString())
+
+        Dim row = Assert.Single(current.Rows.Cast(Of DataRow))
+        Assert.Equal(locationID, CInt(row("LocationID")))
+        Assert.Equal("North Office", CStr(row("LocationFriendlyName")))
+        Assert.Empty(unknown.Rows)
+    End Sub
+
+    ' Job 24: the property a unit belongs to.
+    <Fact>
+    Public Sub UnitKnowsItsProperty()
+        Dim prop = _s.Post("Properties", New With {.Name = Unique("Linden "), .ShortName = "LINDEN"})
+        Dim unit = _s.Post("Units", New With {.Name = "5B", .PropertyID = prop("PropertyID")})
+
+        Dim table = New Properties().GetPropertyForUnit(_s.RestURL, _s.Token, CInt(unit("UnitID")))
+
+        Dim row = Assert.Single(table.Rows.Cast(Of DataRow))
+        Assert.Equal(CInt(prop("PropertyID")), CInt(row("PropertyID")))
+        Assert.Equal("LINDEN", CStr(row("ShortName")))
+    End Sub
+
+    ' Job 24: a tenant's current leases as a table with property and unit; an ended lease is left out.
+    <Fact>
+    Public Sub TenantsCurrentLeasesComeWithPropertyAndUnit()
+        Dim prop = _s.Post("Properties", New With {.Name = Unique("Maple "), .ShortName = "MAPLE"})
+        Dim unit = _s.Post("Units", New With {.Name = "4C", .PropertyID = prop("PropertyID")})
+        Dim oldUnit = _s.Post("Units", New With {.Name = "1A", .PropertyID = prop("PropertyID")})
+        Dim tenant = _s.Post("Tenants", New With {.FirstName = "Bo", .LastName = "Lin", .Status = "Current"})
+        Dim lease = _s.Post("Leases", New With {.TenantID = tenant("TenantID"), .PropertyID = prop("PropertyID"), .UnitID = unit("UnitID"), .MoveInDate = "2025-03-01", .MoveOutDate = CType(Nothing, String)})
+        _s.Post("Leases", New With {.TenantID = tenant("TenantID"), .PropertyID = prop("PropertyID"), .UnitID = oldUnit("UnitID"), .MoveInDate = "2023-03-01", .MoveOutDate = "2025-02-28"})
+
+        Dim current = New Leases().GetCurrentLeasesForTenant(_s.RestURL, _s.Token, CInt(tenant("TenantID")))
+
+        Assert.Equal(0, current.ReturnCode)
+        Dim row = Assert.Single(current.ReturnDataAsDataTable.Rows.Cast(Of DataRow))
+        Assert.Equal(CInt(lease("LeaseID")), CInt(row("LeaseID")))
+        Assert.Equal("4C", CStr(row("UnitName")))
+        Assert.Equal("MAPLE", CStr(row("PropertyShortName")))
+    End Sub
+
     ' Job 25: the tenant listing a mailing starts from, one row per tenant lease with owner, unit, address and rent
     ' balance; a tenant whose rent balance is under the threshold is left out.
     <Fact>
@@ -151,6 +226,114 @@ Public Class RentManagerJobsTests
         Return CInt(tenant("TenantID"))
     End Function
 
+    ' Job 25: the vendor listing of active vendors, one row each with its address of the asked type.
+    <Fact>
+    Public Sub VendorListingGivesActiveVendorsWithTheirMailingAddress()
+        Dim active = _s.Post("Vendors", New With {.Name = Unique("Active Vendor "), .IsActive = True, .Is1099 = True, .PaymentMethod = "Check",
+                                                  .Addresses = {New With {.AddressTypeID = 2, .Street = "1 Shop Rd", .City = "Kent", .State = "OH", .PostalCode = "44240", .IsPrimary = True},
+                                                                New With {.AddressTypeID = 3, .Street = "PO Box 9", .City = "Kent", .State = "OH", .PostalCode = "44241", .IsPrimary = False}}})
+        Dim inactive = _s.Post("Vendors", New With {.Name = Unique("Inactive Vendor "), .IsActive = False, .Addresses = New Object() {}})
+
+        Dim listing = New VendorListing(_s.RestURL, _s.Token, 3, "active").GetRecipients()
+
+        Dim row = listing.Rows.Cast(Of DataRow).Single(Function(r) CInt(r("VendorID")) = CInt(active("VendorID")))
+        Assert.Equal("PO Box 9", CStr(row("Street")))
+        Assert.Equal("44241", CStr(row("ZIP")))
+        Assert.Equal(CStr(active("Name")), CStr(row("Vendor")))
+        Assert.DoesNotContain(listing.Rows.Cast(Of DataRow), Function(r) CInt(r("VendorID")) = CInt(inactive("VendorID")))
+    End Sub
+
+    ' Job 25: the prospect listing of a property's prospects in the asked statuses, each with its owner, address and
+    ' color (Default without one).
+    <Fact>
+    Public Sub ProspectListingGivesAPropertysProspectsInTheAskedStatuses()
+        Dim owner = _s.Post("Owners", New With {.Name = Unique("Owner ")})
+        Dim prop = _s.Post("Properties", New With {.Name = Unique("Aspen "), .ShortName = Unique("ASPEN"), .PrimaryOwnerID = owner("OwnerID")})
+        Dim propertyID = CInt(prop("PropertyID"))
+        Dim green = _s.Post("Colors", New With {.Name = "Green"})
+        Dim address = {New With {.AddressTypeID = 1, .Street = "8 Aspen Way", .City = "Lima", .State = "OH", .PostalCode = "45801", .IsPrimary = True}}
+        Dim hot = _s.Post("Prospects", New With {.FirstName = "Hal", .LastName = "Ames", .PropertyID = propertyID, .ProspectStatus = 2, .ColorID = green("ColorID"), .Addresses = address})
+        Dim warm = _s.Post("Prospects", New With {.FirstName = "Ida", .LastName = "Bell", .PropertyID = propertyID, .ProspectStatus = 2, .Addresses = address})
+        Dim cold = _s.Post("Prospects", New With {.FirstName = "Jon", .LastName = "Cope", .PropertyID = propertyID, .ProspectStatus = 5, .Addresses = address})
+
+        Dim listing = New ProspectListing(_s.RestURL, _s.Token, New List(Of Properties) From {New Properties With {.PropertyID = propertyID}},
+                                          New List(Of ProspectStatuses) From {New ProspectStatuses With {.ProspectStatusID = 2}}, 1).GetRecipientsForPropertiesAndStatuses()
+
+        Assert.Equal({"Hal Ames", "Ida Bell"}, listing.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Prospect"))).ToArray())
+        Assert.Equal({"Green", "Default"}, listing.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Color"))).ToArray())
+        Assert.All(listing.Rows.Cast(Of DataRow), Sub(r) Assert.Equal(CStr(owner("Name")), CStr(r("Owner"))))
+        Assert.All(listing.Rows.Cast(Of DataRow), Sub(r) Assert.Equal("8 Aspen Way", CStr(r("Street"))))
+    End Sub
+
+    ' Job 25: the owner listing of the asked owners in the asked statuses, names split as "Last, First", with balance
+    ' and address.
+    <Fact>
+    Public Sub OwnerListingGivesTheAskedOwnersWithNameBalanceAndAddress()
+        Dim address = {New With {.AddressTypeID = 1, .Street = "2 Elm St", .City = "Xenia", .State = "OH", .PostalCode = "45385", .IsPrimary = True}}
+        Dim active = _s.Post("Owners", New With {.Name = "Lane, Ivy", .Status = 1, .DefaultPayMethod = "ACH", .Addresses = address})
+        Dim inactive = _s.Post("Owners", New With {.Name = "Moss, Eli", .Status = 2, .Addresses = address})
+        _s.Post("Charges", New With {.AccountID = active("OwnerID"), .Amount = 120D, .AmountAllocated = 20D, .TransactionDate = "2026-02-01"})
+
+        Dim listing = New OwnerListing(_s.RestURL, _s.Token, {active, inactive}.Select(Function(o) New Owners With {.OwnerID = CInt(o("OwnerID"))}).ToList(),
+                                       New List(Of OwnerStatuses) From {New OwnerStatuses With {.OwnerStatusID = 1}}, 1).GetRecipientsForOwnersAndStatuses()
+
+        Dim row = Assert.Single(listing.Rows.Cast(Of DataRow))
+        Assert.Equal(CInt(active("OwnerID")), CInt(row("OwnerID")))
+        Assert.Equal("Ivy", CStr(row("FirstName")))
+        Assert.Equal("Lane", CStr(row("LastName")))
+        Assert.Equal(100D, CDec(row("Balance")))
+        Assert.Equal("ACH", CStr(row("PaymentMethod")))
+        Assert.Equal("2 Elm St", CStr(row("Street")))
+    End Sub
+
+    ' Job 25: the eviction listing: tenants with an eviction for the asked reason, each with its lease's unit and the
+    ' property's owner.
+    <Fact>
+    Public Sub EvictionListingGivesTheTenantsUnderEviction()
+        Dim owner = _s.Post("Owners", New With {.Name = Unique("Owner ")})
+        Dim prop = _s.Post("Properties", New With {.Name = Unique("Willow "), .ShortName = Unique("WILLOW"), .IsActive = True, .PrimaryOwnerID = owner("OwnerID")})
+        Dim propertyID = CInt(prop("PropertyID"))
+        Dim reason = _s.Post("EvictionReasons", New With {.Name = Unique("Non-payment ")})
+        Dim otherReason = _s.Post("EvictionReasons", New With {.Name = Unique("Noise ")})
+        Dim evicted = AddTenantWithLease(propertyID, 0, "Kai", "Ross", "9D")
+        Dim other = AddTenantWithLease(propertyID, 0, "Lou", "Penn", "9E")
+        _s.Post("Evictions", New With {.CustomerID = evicted, .EvictionReasonID = reason("EvictionReasonID"), .StartDate = "2026-02-01"})
+        _s.Post("Evictions", New With {.CustomerID = other, .EvictionReasonID = otherReason("EvictionReasonID"), .StartDate = "2026-02-01"})
+
+        Dim result = New Evictions().GetEvictionsForProperties(_s.RestURL, _s.Token,
+            New Evictions.GetEvictionsParms With {.EvictionReasonIDs = New List(Of Integer) From {CInt(reason("EvictionReasonID"))}, .IncludeTenant = True},
+            New List(Of Properties) From {New Properties With {.PropertyID = propertyID}}, 0, New List(Of UdfListingHelper.UdfColMapKey))
+
+        Dim row = Assert.Single(result.Item1.Rows.Cast(Of DataRow))
+        Assert.Equal(evicted, CInt(row("TenantID")))
+        Assert.Equal("Kai Ross", CStr(row("Resident")))
+        Assert.Equal("9D", CStr(row("Unit")))
+        Assert.Equal(CStr(owner("Name")), CStr(row("Owner")))
+        Assert.Equal("12 Birch Ln", CStr(row("Street")))
+    End Sub
+
+    ' Job 25: the violation listing: open violations at a property, one row each with its tenant and unit.
+    <Fact>
+    Public Sub ViolationListingGivesOpenViolationsWithTheirTenant()
+        Dim owner = _s.Post("Owners", New With {.Name = Unique("Owner ")})
+        Dim prop = _s.Post("Properties", New With {.Name = Unique("Hazel "), .ShortName = Unique("HAZEL"), .IsActive = True, .PrimaryOwnerID = owner("OwnerID")})
+        Dim propertyID = CInt(prop("PropertyID"))
+        Dim tenantID = AddTenantWithLease(propertyID, 0, "Max", "Orr", "2F")
+        Dim unit = _s.Post("Units", New With {.Name = "2F", .PropertyID = propertyID})
+        _s.Post("Violations", New With {.TenantID = tenantID, .PropertyID = propertyID, .UnitID = unit("UnitID"), .IsClosed = False, .ViolationDate = "2026-02-10"})
+        _s.Post("Violations", New With {.TenantID = tenantID, .PropertyID = propertyID, .UnitID = unit("UnitID"), .IsClosed = True, .ViolationDate = "2025-02-10"})
+
+        Dim result = New Violations().GetViolationsForProperties(_s.RestURL, _s.Token,
+            New Violations.GetViolationsParms With {.PropertyIDs = New List(Of Integer) From {propertyID}, .IsClosed = False, .IncludeTenant = True, .IncludeUnit = True},
+            0, New List(Of UdfListingHelper.UdfColMapKey))
+
+        Dim row = Assert.Single(result.Item1.Rows.Cast(Of DataRow))
+        Assert.Equal(tenantID, CInt(row("TenantID")))
+        Assert.Equal("12 Birch Ln", CStr(row("Street")))
+        Assert.Equal(CStr(owner("Name")), CStr(row("Owner")))
+        Assert.Equal("Default", CStr(row("Color")))
+    End Sub
+
     ' Job 26: a contact created on a tenant with a user-defined value, then found by its tenant with that value.
     <Fact>
     Public Sub ContactIsCreatedOnATenantAndFoundWithItsUserDefinedValue()
@@ -188,6 +371,22 @@ Public Class RentManagerJobsTests
         Assert.Equal(tenantID, CInt(value("ParentID")))
         Assert.Equal("2026-07-01", CStr(value("Value")))
     End Sub
+
+    ' Job 26: a user-defined field's choices, one row per entry of its combo list; an unknown field gives none.
+    <Fact>
+    Public Sub UserDefinedFieldGivesItsComboListChoices()
+        Dim field = _s.Post("UserDefinedFields", New With {.Name = Unique("Lease type "), .ParentType = "Tenant", .FieldType = "ComboBox", .ComboList = "Annual|Month to month||Seasonal",
+                                                          .DefaultValue = "Annual", .IsRequired = False, .PrecisionValue = 0, .SortOrder = 1})
+        Dim fields As New UserDefinedFields()
+
+        Dim choices = fields.GetUserDefinedFieldComboList(_s.RestURL, _s.Token, CInt(field("UserDefinedFieldID")))
+        Dim unknown = fields.GetUserDefinedFieldComboList(_s.RestURL, _s.Token, 987654321)
+
+        Assert.Equal({"Annual", "Month to month", "", "Seasonal"}, choices.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Value"))).ToArray())
+        Assert.Equal(3, CInt(choices.Rows(3)("Index")))
+        Assert.Empty(unknown.Rows)
+    End Sub
+
     ' Job 27: a note on a tenant's history, a file attached to it and fetched back by its download link; a file that
     ' is not there is refused before anything is sent.
     <Fact>
@@ -215,6 +414,37 @@ Public Class RentManagerJobsTests
         IO.File.Delete(file)
     End Sub
 
+    ' Job 27: notes for two tenants, each with its stored letter from blob storage, posted in one request and matched
+    ' back by their meta tags; each file downloads again from its note.
+    <Fact>
+    Public Async Function HistoryNotesTakeTheirStoredLettersAlong() As Task
+        Dim notes As New List(Of HistoryAttachment)
+        Dim letters As New Dictionary(Of String, Byte())
+        For Each name In {"Ruth", "Saul"}
+            Dim tenant = _s.Post("Tenants", New With {.FirstName = name, .LastName = "Kerr", .Status = "Current"})
+            Dim tag = Unique("letter-")
+            letters(tag) = Encoding.ASCII.GetBytes("%PDF-1.4 letter for " & name)
+            Dim file = _s.PutBlob("letters", $"sent/{tag}.pdf", letters(tag))
+            notes.Add(New HistoryAttachment With {.ParentID = CInt(tenant("TenantID")), .Note = "Letter mailed to " & name, .HistoryDate = New Date(2026, 3, 2), .MetaTag = tag,
+                                                  .HistoryAttachments = New List(Of HistoryAttachmentDetail) From {
+                                                      New HistoryAttachmentDetail With {.File = New HistoryAttachmentFile With {.AzureFile = file, .MetaTag = tag}}}})
+        Next
+        Dim blobs As New Alvinex.Core.BlobStorage.BlobService(New Azure.Storage.Blobs.BlobServiceClient(_s.Blob))
+
+        Dim results = Await New Tenants().AddTenantHistoryNotes(blobs, _s.RestURL, _s.Token, notes)
+
+        Assert.Equal(2, results.Count)
+        For Each result In results
+            Assert.Equal(0, result.PFDataResponse.ReturnCode)
+            Assert.Equal(result.Request.MetaTag, result.Response.MetaTag)
+            Assert.Equal(result.Request.ParentID, result.Response.ParentID)
+            Dim links = New History().GetPictureURLs(_s.RestURL, _s.Token, result.Response.HistoryID.Value)
+            Dim downloaded As New MemoryStream()
+            Call New RentManagerAPIHelper().GetRentManagerFileAsMemoryStream(links.ReturnDataAsString, _s.Token, downloaded)
+            Assert.Equal(letters(result.Request.MetaTag), downloaded.ToArray())
+        Next
+    End Function
+
     ' Job 28: a service issue created for a user and a work order on it, both read back.
     <Fact>
     Public Sub ServiceIssueIsCreatedAndReadWithItsWorkOrder()
@@ -239,6 +469,26 @@ Public Class RentManagerJobsTests
         Assert.Equal(10D, CDec(row("Price")))
         Assert.Equal(CStr(vendor("Name")), CStr(row("Vendor")))
     End Sub
+
+    ' Job 28: open projects with their closed and total service issues, read from the Rent Manager database; closed
+    ' projects are left out.
+    <Fact>
+    Public Sub ProjectsComeWithTheirIssueProgressFromTheRentManagerDatabase()
+        Dim open = _s.NewId(), closed = _s.NewId()
+        Dim name = "Roof " & open.ToString()
+        _s.RmDbExecute("INSERT INTO servicemanagerprojects (ServiceManagerProjectID, Name, IsClosed, CreateDate) VALUES (@p0, @p2, 0, '2026-01-05'), (@p1, @p3, 1, '2025-01-05')",
+                       open, closed, name, "Old " & name)
+        _s.RmDbExecute("INSERT INTO servicemanagerissues (Title, IsClosed, ServiceManagerProjectID) VALUES ('Shingles', 1, @p0), ('Gutters', 0, @p0), ('Old', 1, @p1)", open, closed)
+
+        Dim projects = New Project().GetProjectsWithProgress(_s.RmDb)
+
+        Assert.DoesNotContain(projects.Rows.Cast(Of DataRow), Function(r) CInt(r("ServiceManagerProjectID")) = closed)
+        Dim row = projects.Rows.Cast(Of DataRow).Single(Function(r) CInt(r("ServiceManagerProjectID")) = open)
+        Assert.Equal(name, CStr(row("Name")))
+        Assert.Equal(1, CInt(row("CompleteWO")))
+        Assert.Equal(2, CInt(row("TotalWO")))
+    End Sub
+
     ' Job 29: a make-ready assigned to a unit's lease shows as open on that unit; another unit has none.
     <Fact>
     Public Sub MakeReadyPostedForAUnitIsListedOpenForIt()
@@ -259,6 +509,27 @@ Public Class RentManagerJobsTests
         Assert.Equal(New Date(2026, 3, 1), CDate(row("StartDate")))
         Assert.True(IsDBNull(row("CompletionDate")))
         Assert.Empty(forOtherUnit.Rows)
+    End Sub
+
+    ' Job 29: an inspection made from a template takes the template's areas; its action items are listed with their
+    ' picture counts.
+    <Fact>
+    Public Sub InspectionFromATemplateListsItsActionItems()
+        Dim template = _s.Post("InspectionTemplates", New With {.Name = Unique("Move-out "),
+            .InspectionAreas = {New With {.Name = "Kitchen", .InspectionAreaItems = {
+                New With {.Name = "Sink", .IsActionItem = True, .Status = "Damaged", .Note = "Leaks", .InspectionAreaItemAttachments = {New With {.FileID = 1}, New With {.FileID = 2}}},
+                New With {.Name = "Floor", .IsActionItem = False, .Status = "Good", .Note = "", .InspectionAreaItemAttachments = New Object() {}}}}}})
+        Dim inspection As New Inspection With {.Description = "Unit 7A move-out", .InspectionDate = New Date(2026, 3, 3), .ScheduledDate = New Date(2026, 3, 3)}
+
+        Dim created = inspection.CreateInspectionForTemplate(_s.RestURL, _s.Token, CInt(template("InspectionTemplateID")))
+        Dim inspectionID = CInt(JToken.Parse(created.ReturnDataAsJSON).SelectToken("$..InspectionID"))
+        Dim items = inspection.GetInspectionItemsForInspection(_s.RestURL, _s.Token, inspectionID)
+
+        Assert.Equal(0, created.ReturnCode)
+        Dim row = Assert.Single(items.Rows.Cast(Of DataRow))
+        Assert.Equal("Kitchen", CStr(row("Area")))
+        Assert.Equal("Sink", CStr(row("Item")))
+        Assert.Equal(2, CInt(row("Pics")))
     End Sub
 
     ' Job 30: charges posted for a tenant and read back for that tenant.
@@ -301,6 +572,31 @@ Public Class RentManagerJobsTests
         Assert.All(details, Sub(d) Assert.Equal(CInt(saved("BillID")), CInt(d("BillID"))))
         Assert.Equal(12.5D, details.Sum(Function(d) CDec(d("Amount"))))
     End Sub
+
+    ' Job 30: an invoice with its lines posted to the service's own Rent Manager, then its report as a PDF link.
+    <Fact>
+    Public Sub InvoiceIsCreatedAndItsReportLinked()
+        _s.Post("Reports", New With {.ReportID = 644, .Name = "Invoice"})
+        Dim client = _s.Post("Tenants", New With {.FirstName = "Client", .LastName = "Co", .Name = "Client Co", .Status = "Current"})
+        Dim invoice As New Invoice With {.AccountID = CInt(client("TenantID")), .PropertyID = 1, .InvoiceDate = New Date(2026, 3, 1), .DueDate = New Date(2026, 3, 31),
+                                         .Comment = "March mailing", .MetaTag = Unique("inv-"),
+                                         .InvoiceDetails = New List(Of InvoiceDetail) From {
+                                             New InvoiceDetail With {.ChargeTypeID = 4, .Comment = "Certified letters", .UnitCost = 8.5D, .Quantity = 2D},
+                                             New InvoiceDetail With {.ChargeTypeID = 5, .Comment = "Margin", .UnitCost = 1.25D, .Quantity = 2D}}}
+
+        Dim created = invoice.Create(_s.RestURL, _s.Token, ReturnInvoiceDetails:=True)
+        Dim answer = JToken.Parse(created.ReturnDataAsJSON)
+        Dim saved = If(TypeOf answer Is JArray, answer(0), answer)
+        Dim report = invoice.GetReport(_s.RestURL, _s.Token, CInt(saved("InvoiceID")))
+
+        Assert.Equal(0, created.ReturnCode)
+        Assert.All(saved("InvoiceDetails"), Sub(d) Assert.Equal(CInt(saved("InvoiceID")), CInt(d("InvoiceID"))))
+        Assert.Equal(0, report.ReturnCode)
+        Dim pdf As New MemoryStream()
+        Call New RentManagerAPIHelper().GetRentManagerFileAsMemoryStream(JToken.Parse(report.ReturnDataAsString).ToString(), _s.Token, pdf)
+        Assert.Equal("%PDF", Encoding.ASCII.GetString(pdf.ToArray(), 0, 4))
+    End Sub
+
     ' Job 33: a letter template run for two tenants gives one merged PDF per tenant behind its file link; a run with
     ' nobody to write to is refused.
     <Fact>
@@ -323,50 +619,6 @@ Public Class RentManagerJobsTests
         Assert.Equal("%PDF", Encoding.ASCII.GetString(pdf.ToArray(), 0, 4))
         Assert.Throws(Of ArgumentException)(Sub() letters.RunLetterTemplates(_s.RestURL, _s.Token, New List(Of LetterRecipients), CInt(template("LetterTemplateID")),
                                                                              RentManagerAPIHelper.GetOptionsReturnType.ReturnTypePDFUrl, Guid.NewGuid()))
-    End Sub
-
-    ' Job 34: a text to a tenant goes to each of its contacts' text-ready numbers only.
-    <Fact>
-    Public Sub TextIsSentToTheTenantsTextReadyNumbers()
-        Dim tenant = _s.Post("Tenants", New With {.FirstName = "Ana", .LastName = "Cruz", .Name = "Ana Cruz", .Status = "Current"})
-        Dim tenantID = CInt(tenant("TenantID"))
-        _s.Post("Contacts", New With {.TenantID = tenantID, .ParentID = tenantID, .ParentType = "Tenant", .FirstName = "Ana", .LastName = "Cruz", .IsPrimary = True,
-                                      .PhoneNumbers = {New With {.PhoneNumber = "(937) 555-0101", .StrippedPhoneNumber = "9375550101", .IsPrimary = True, .IsTextReady = True},
-                                                       New With {.PhoneNumber = "(937) 555-0199", .StrippedPhoneNumber = "9375550199", .IsPrimary = False, .IsTextReady = False}}})
-
-        Dim sent = New Tenants().SendText(_s.RestURL, _s.Token, tenantID, "Your package arrived.", TextableNumbersOnly:=True)
-
-        Dim result = Assert.Single(sent)
-        Assert.Equal(0, result.PFDataRsp.ReturnCode)
-        Assert.Equal("(937) 555-0101", result.PhoneNumber)
-        Dim texts = CType(_s.Get($"TextMessagingConversations?filters=ParentID,eq,{tenantID}"), JArray)
-        Dim text = Assert.Single(texts)
-        Assert.Equal("9375550101", CStr(text("PhoneNumber")))
-        Assert.Equal("Your package arrived.", CStr(text("Message")))
-    End Sub
-    ' Job 24: a unit's current lease (not its ended one) with its tenant, then renewed to a new end date.
-    <Fact>
-    Public Sub UnitsCurrentLeaseIsListedAndRenewed()
-        Dim prop = _s.Post("Properties", New With {.Name = Unique("Pine "), .ShortName = "PINE"})
-        Dim unit = _s.Post("Units", New With {.Name = "3C", .PropertyID = prop("PropertyID")})
-        Dim current = _s.Post("Tenants", New With {.FirstName = "Mo", .LastName = "Reed", .Status = "Current"})
-        Dim past = _s.Post("Tenants", New With {.FirstName = "Al", .LastName = "Vance", .Status = "Past"})
-        Dim lease = _s.Post("Leases", New With {.UnitID = unit("UnitID"), .PropertyID = prop("PropertyID"), .TenantID = current("TenantID"), .MoveOutDate = CType(Nothing, String),
-                                                .StartDate = "2025-07-01", .EndDate = "2026-06-30"})
-        _s.Post("Leases", New With {.UnitID = unit("UnitID"), .PropertyID = prop("PropertyID"), .TenantID = past("TenantID"), .MoveOutDate = "2024-06-30"})
-        Dim leases As New Leases()
-
-        Dim forUnit = leases.GetLeasesForUnit(_s.RestURL, _s.Token, CInt(unit("UnitID")))
-        Dim renewed = leases.RenewLease(_s.RestURL, _s.Token, CInt(lease("LeaseID")), CInt(unit("UnitID")), New Date(2026, 7, 1),
-                                        SignDate:=New Date(2026, 5, 1), EndDate:=New Date(2027, 6, 30))
-
-        Dim row = Assert.Single(forUnit.Rows.Cast(Of DataRow))
-        Assert.Equal(CInt(lease("LeaseID")), CInt(row("LeaseID")))
-        Assert.Equal("Reed", CStr(row("LastName")))
-        Assert.Equal("3C", CStr(row("Name")))
-        Assert.Equal(0, renewed.ReturnCode)
-        Dim renewal = Assert.Single(CType(_s.Get($"Leases/{lease("LeaseID")}?embeds=LeaseRenewals")("LeaseRenewals"), JArray))
-        Assert.Equal(New Date(2027, 6, 30), CDate(renewal("EndDate")))
     End Sub
 
     ' Job 33: a statement template run through its report for two tenants, one statement file each; a template
@@ -394,6 +646,26 @@ Public Class RentManagerJobsTests
                                                    RentManagerAPIHelper.GetOptionsReturnType.ReturnTypePDFUrl, Guid.NewGuid()))
     End Sub
 
+    ' Job 34: a text to a tenant goes to each of its contacts' text-ready numbers only.
+    <Fact>
+    Public Sub TextIsSentToTheTenantsTextReadyNumbers()
+        Dim tenant = _s.Post("Tenants", New With {.FirstName = "Ana", .LastName = "Cruz", .Name = "Ana Cruz", .Status = "Current"})
+        Dim tenantID = CInt(tenant("TenantID"))
+        _s.Post("Contacts", New With {.TenantID = tenantID, .ParentID = tenantID, .ParentType = "Tenant", .FirstName = "Ana", .LastName = "Cruz", .IsPrimary = True,
+                                      .PhoneNumbers = {New With {.PhoneNumber = "(937) 555-0101", .StrippedPhoneNumber = "9375550101", .IsPrimary = True, .IsTextReady = True},
+                                                       New With {.PhoneNumber = "(937) 555-0199", .StrippedPhoneNumber = "9375550199", .IsPrimary = False, .IsTextReady = False}}})
+
+        Dim sent = New Tenants().SendText(_s.RestURL, _s.Token, tenantID, "Your package arrived.", TextableNumbersOnly:=True)
+
+        Dim result = Assert.Single(sent)
+        Assert.Equal(0, result.PFDataRsp.ReturnCode)
+        Assert.Equal("(937) 555-0101", result.PhoneNumber)
+        Dim texts = CType(_s.Get($"TextMessagingConversations?filters=ParentID,eq,{tenantID}"), JArray)
+        Dim text = Assert.Single(texts)
+        Assert.Equal("9375550101", CStr(text("PhoneNumber")))
+        Assert.Equal("Your package arrived.", CStr(text("Message")))
+    End Sub
+
     ' Job 34: an e-mail sent through Rent Manager; a bad token is refused.
     <Fact>
     Public Sub EmailIsSentThroughRentManager()
@@ -408,262 +680,5 @@ Public Class RentManagerJobsTests
         Assert.Equal(-3, refused.ReturnCode)
         Dim stored = Assert.Single(CType(_s.Get("Emails"), JArray).Where(Function(e) CStr(e("Subject")) = subject))
         Assert.Equal("tenant@example.test", CStr(stored("ToAddresses")))
-    End Sub
-    ' Job 27: notes for two tenants, each with its stored letter from blob storage, posted in one request and matched
-    ' back by their meta tags; each file downloads again from its note.
-    <Fact>
-    Public Async Function HistoryNotesTakeTheirStoredLettersAlong() As Task
-        Dim notes As New List(Of HistoryAttachment)
-        Dim letters As New Dictionary(Of String, Byte())
-        For Each name In {"Ruth", "Saul"}
-            Dim tenant = _s.Post("Tenants", New With {.FirstName = name, .LastName = "Kerr", .Status = "Current"})
-            Dim tag = Unique("letter-")
-            letters(tag) = Encoding.ASCII.GetBytes("%PDF-1.4 letter for " & name)
-            Dim file = _s.PutBlob("letters", $"sent/{tag}.pdf", letters(tag))
-            notes.Add(New HistoryAttachment With {.ParentID = CInt(tenant("TenantID")), .Note = "Letter mailed to " & name, .HistoryDate = New Date(2026, 3, 2), .MetaTag = tag,
-                                                  .HistoryAttachments = New List(Of HistoryAttachmentDetail) From {
-                                                      New HistoryAttachmentDetail With {.File = New HistoryAttachmentFile With {.AzureFile = file, .MetaTag = tag}}}})
-        Next
-        Dim blobs As New Alvinex.Core.BlobStorage.BlobService(New Azure.Storage.Blobs.BlobServiceClient(_s.Blob))
-
-        Dim results = Await New Tenants().AddTenantHistoryNotes(blobs, _s.RestURL, _s.Token, notes)
-
-        Assert.Equal(2, results.Count)
-        For Each result In results
-            Assert.Equal(0, result.PFDataResponse.ReturnCode)
-            Assert.Equal(result.Request.MetaTag, result.Response.MetaTag)
-            Assert.Equal(result.Request.ParentID, result.Response.ParentID)
-            Dim links = New History().GetPictureURLs(_s.RestURL, _s.Token, result.Response.HistoryID.Value)
-            Dim downloaded As New MemoryStream()
-            Call New RentManagerAPIHelper().GetRentManagerFileAsMemoryStream(links.ReturnDataAsString, _s.Token, downloaded)
-            Assert.Equal(letters(result.Request.MetaTag), downloaded.ToArray())
-        Next
-    End Function
-    ' Job 29: an inspection made from a template takes the template's areas; its action items are listed with their
-    ' picture counts.
-    <Fact>
-    Public Sub InspectionFromATemplateListsItsActionItems()
-        Dim template = _s.Post("InspectionTemplates", New With {.Name = Unique("Move-out "),
-            .InspectionAreas = {New With {.Name = "Kitchen", .InspectionAreaItems = {
-                New With {.Name = "Sink", .IsActionItem = True, .Status = "Damaged", .Note = "Leaks", .InspectionAreaItemAttachments = {New With {.FileID = 1}, New With {.FileID = 2}}},
-                New With {.Name = "Floor", .IsActionItem = False, .Status = "Good", .Note = "", .InspectionAreaItemAttachments = New Object() {}}}}}})
-        Dim inspection As New Inspection With {.Description = "Unit 7A move-out", .InspectionDate = New Date(2026, 3, 3), .ScheduledDate = New Date(2026, 3, 3)}
-
-        Dim created = inspection.CreateInspectionForTemplate(_s.RestURL, _s.Token, CInt(template("InspectionTemplateID")))
-        Dim inspectionID = CInt(JToken.Parse(created.ReturnDataAsJSON).SelectToken("$..InspectionID"))
-        Dim items = inspection.GetInspectionItemsForInspection(_s.RestURL, _s.Token, inspectionID)
-
-        Assert.Equal(0, created.ReturnCode)
-        Dim row = Assert.Single(items.Rows.Cast(Of DataRow))
-        Assert.Equal("Kitchen", CStr(row("Area")))
-        Assert.Equal("Sink", CStr(row("Item")))
-        Assert.Equal(2, CInt(row("Pics")))
-    End Sub
-    ' Job 28: open projects with their closed and total service issues, read from the Rent Manager database; closed
-    ' projects are left out.
-    <Fact>
-    Public Sub ProjectsComeWithTheirIssueProgressFromTheRentManagerDatabase()
-        Dim open = _s.NewId(), closed = _s.NewId()
-        Dim name = "Roof " & open.ToString()
-        _s.RmDbExecute("INSERT INTO servicemanagerprojects (ServiceManagerProjectID, Name, IsClosed, CreateDate) VALUES (@p0, @p2, 0, '2026-01-05'), (@p1, @p3, 1, '2025-01-05')",
-                       open, closed, name, "Old " & name)
-        _s.RmDbExecute("INSERT INTO servicemanagerissues (Title, IsClosed, ServiceManagerProjectID) VALUES ('Shingles', 1, @p0), ('Gutters', 0, @p0), ('Old', 1, @p1)", open, closed)
-
-        Dim projects = New Project().GetProjectsWithProgress(_s.RmDb)
-
-        Assert.DoesNotContain(projects.Rows.Cast(Of DataRow), Function(r) CInt(r("ServiceManagerProjectID")) = closed)
-        Dim row = projects.Rows.Cast(Of DataRow).Single(Function(r) CInt(r("ServiceManagerProjectID")) = open)
-        Assert.Equal(name, CStr(row("Name")))
-        Assert.Equal(1, CInt(row("CompleteWO")))
-        Assert.Equal(2, CInt(row("TotalWO")))
-    End Sub
-
-    ' Job 30: an invoice with its lines posted to the service's own Rent Manager, then its report as a PDF link.
-    <Fact>
-    Public Sub InvoiceIsCreatedAndItsReportLinked()
-        _s.Post("Reports", New With {.ReportID = 644, .Name = "Invoice"})
-        Dim client = _s.Post("Tenants", New With {.FirstName = "Client", .LastName = "Co", .Name = "Client Co", .Status = "Current"})
-        Dim invoice As New Invoice With {.AccountID = CInt(client("TenantID")), .PropertyID = 1, .InvoiceDate = New Date(2026, 3, 1), .DueDate = New Date(2026, 3, 31),
-                                         .Comment = "March mailing", .MetaTag = Unique("inv-"),
-                                         .InvoiceDetails = New List(Of InvoiceDetail) From {
-                                             New InvoiceDetail With {.ChargeTypeID = 4, .Comment = "Certified letters", .UnitCost = 8.5D, .Quantity = 2D},
-                                             New InvoiceDetail With {.ChargeTypeID = 5, .Comment = "Margin", .UnitCost = 1.25D, .Quantity = 2D}}}
-
-        Dim created = invoice.Create(_s.RestURL, _s.Token, ReturnInvoiceDetails:=True)
-        Dim answer = JToken.Parse(created.ReturnDataAsJSON)
-        Dim saved = If(TypeOf answer Is JArray, answer(0), answer)
-        Dim report = invoice.GetReport(_s.RestURL, _s.Token, CInt(saved("InvoiceID")))
-
-        Assert.Equal(0, created.ReturnCode)
-        Assert.All(saved("InvoiceDetails"), Sub(d) Assert.Equal(CInt(saved("InvoiceID")), CInt(d("InvoiceID"))))
-        Assert.Equal(0, report.ReturnCode)
-        Dim pdf As New MemoryStream()
-        Call New RentManagerAPIHelper().GetRentManagerFileAsMemoryStream(JToken.Parse(report.ReturnDataAsString).ToString(), _s.Token, pdf)
-        Assert.Equal("%PDF", Encoding.ASCII.GetString(pdf.ToArray(), 0, 4))
-    End Sub
-    ' Job 24: the current location is the one named after the token ("token|location"); a location Rent Manager
-    ' does not have gives no row.
-    <Fact>
-    Public Sub CurrentLocationFollowsTheLocationInTheToken()
-        Dim locationID = _s.NewId()
-        _s.Post("Locations", New With {.LocationID = locationID, .Name = "North", .FriendlyName = "North Office"})
-        Dim locations As New Locations()
-
-        Dim current = locations.GetCurrentLocation(_s.RestURL, _s.Token & "|" & locationID.ToString())
-        Dim unknown = locations.GetCurrentLocation(_s.RestURL, _s.Token & "|" & (locationID + 500000).ToString())
-
-        Dim row = Assert.Single(current.Rows.Cast(Of DataRow))
-        Assert.Equal(locationID, CInt(row("LocationID")))
-        Assert.Equal("North Office", CStr(row("LocationFriendlyName")))
-        Assert.Empty(unknown.Rows)
-    End Sub
-
-    ' Job 25: the vendor listing of active vendors, one row each with its address of the asked type.
-    <Fact>
-    Public Sub VendorListingGivesActiveVendorsWithTheirMailingAddress()
-        Dim active = _s.Post("Vendors", New With {.Name = Unique("Active Vendor "), .IsActive = True, .Is1099 = True, .PaymentMethod = "Check",
-                                                  .Addresses = {New With {.AddressTypeID = 2, .Street = "1 Shop Rd", .City = "Kent", .State = "OH", .PostalCode = "44240", .IsPrimary = True},
-                                                                New With {.AddressTypeID = 3, .Street = "PO Box 9", .City = "Kent", .State = "OH", .PostalCode = "44241", .IsPrimary = False}}})
-        Dim inactive = _s.Post("Vendors", New With {.Name = Unique("Inactive Vendor "), .IsActive = False, .Addresses = New Object() {}})
-
-        Dim listing = New VendorListing(_s.RestURL, _s.Token, 3, "active").GetRecipients()
-
-        Dim row = listing.Rows.Cast(Of DataRow).Single(Function(r) CInt(r("VendorID")) = CInt(active("VendorID")))
-        Assert.Equal("PO Box 9", CStr(row("Street")))
-        Assert.Equal("44241", CStr(row("ZIP")))
-        Assert.Equal(CStr(active("Name")), CStr(row("Vendor")))
-        Assert.DoesNotContain(listing.Rows.Cast(Of DataRow), Function(r) CInt(r("VendorID")) = CInt(inactive("VendorID")))
-    End Sub
-    ' Job 25: the prospect listing of a property's prospects in the asked statuses, each with its owner, address and
-    ' color (Default without one).
-    <Fact>
-    Public Sub ProspectListingGivesAPropertysProspectsInTheAskedStatuses()
-        Dim owner = _s.Post("Owners", New With {.Name = Unique("Owner ")})
-        Dim prop = _s.Post("Properties", New With {.Name = Unique("Aspen "), .ShortName = Unique("ASPEN"), .PrimaryOwnerID = owner("OwnerID")})
-        Dim propertyID = CInt(prop("PropertyID"))
-        Dim green = _s.Post("Colors", New With {.Name = "Green"})
-        Dim address = {New With {.AddressTypeID = 1, .Street = "8 Aspen Way", .City = "Lima", .State = "OH", .PostalCode = "45801", .IsPrimary = True}}
-        Dim hot = _s.Post("Prospects", New With {.FirstName = "Hal", .LastName = "Ames", .PropertyID = propertyID, .ProspectStatus = 2, .ColorID = green("ColorID"), .Addresses = address})
-        Dim warm = _s.Post("Prospects", New With {.FirstName = "Ida", .LastName = "Bell", .PropertyID = propertyID, .ProspectStatus = 2, .Addresses = address})
-        Dim cold = _s.Post("Prospects", New With {.FirstName = "Jon", .LastName = "Cope", .PropertyID = propertyID, .ProspectStatus = 5, .Addresses = address})
-
-        Dim listing = New ProspectListing(_s.RestURL, _s.Token, New List(Of Properties) From {New Properties With {.PropertyID = propertyID}},
-                                          New List(Of ProspectStatuses) From {New ProspectStatuses With {.ProspectStatusID = 2}}, 1).GetRecipientsForPropertiesAndStatuses()
-
-        Assert.Equal({"Hal Ames", "Ida Bell"}, listing.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Prospect"))).ToArray())
-        Assert.Equal({"Green", "Default"}, listing.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Color"))).ToArray())
-        Assert.All(listing.Rows.Cast(Of DataRow), Sub(r) Assert.Equal(CStr(owner("Name")), CStr(r("Owner"))))
-        Assert.All(listing.Rows.Cast(Of DataRow), Sub(r) Assert.Equal("8 Aspen Way", CStr(r("Street"))))
-    End Sub
-    ' Job 25: the owner listing of the asked owners in the asked statuses, names split as "Last, First", with balance
-    ' and address.
-    <Fact>
-    Public Sub OwnerListingGivesTheAskedOwnersWithNameBalanceAndAddress()
-        Dim address = {New With {.AddressTypeID = 1, .Street = "2 Elm St", .City = "Xenia", .State = "OH", .PostalCode = "45385", .IsPrimary = True}}
-        Dim active = _s.Post("Owners", New With {.Name = "Lane, Ivy", .Status = 1, .DefaultPayMethod = "ACH", .Addresses = address})
-        Dim inactive = _s.Post("Owners", New With {.Name = "Moss, Eli", .Status = 2, .Addresses = address})
-        _s.Post("Charges", New With {.AccountID = active("OwnerID"), .Amount = 120D, .AmountAllocated = 20D, .TransactionDate = "2026-02-01"})
-
-        Dim listing = New OwnerListing(_s.RestURL, _s.Token, {active, inactive}.Select(Function(o) New Owners With {.OwnerID = CInt(o("OwnerID"))}).ToList(),
-                                       New List(Of OwnerStatuses) From {New OwnerStatuses With {.OwnerStatusID = 1}}, 1).GetRecipientsForOwnersAndStatuses()
-
-        Dim row = Assert.Single(listing.Rows.Cast(Of DataRow))
-        Assert.Equal(CInt(active("OwnerID")), CInt(row("OwnerID")))
-        Assert.Equal("Ivy", CStr(row("FirstName")))
-        Assert.Equal("Lane", CStr(row("LastName")))
-        Assert.Equal(100D, CDec(row("Balance")))
-        Assert.Equal("ACH", CStr(row("PaymentMethod")))
-        Assert.Equal("2 Elm St", CStr(row("Street")))
-    End Sub
-    ' Job 25: the eviction listing: tenants with an eviction for the asked reason, each with its lease's unit and the
-    ' property's owner.
-    <Fact>
-    Public Sub EvictionListingGivesTheTenantsUnderEviction()
-        Dim owner = _s.Post("Owners", New With {.Name = Unique("Owner ")})
-        Dim prop = _s.Post("Properties", New With {.Name = Unique("Willow "), .ShortName = Unique("WILLOW"), .IsActive = True, .PrimaryOwnerID = owner("OwnerID")})
-        Dim propertyID = CInt(prop("PropertyID"))
-        Dim reason = _s.Post("EvictionReasons", New With {.Name = Unique("Non-payment ")})
-        Dim otherReason = _s.Post("EvictionReasons", New With {.Name = Unique("Noise ")})
-        Dim evicted = AddTenantWithLease(propertyID, 0, "Kai", "Ross", "9D")
-        Dim other = AddTenantWithLease(propertyID, 0, "Lou", "Penn", "9E")
-        _s.Post("Evictions", New With {.CustomerID = evicted, .EvictionReasonID = reason("EvictionReasonID"), .StartDate = "2026-02-01"})
-        _s.Post("Evictions", New With {.CustomerID = other, .EvictionReasonID = otherReason("EvictionReasonID"), .StartDate = "2026-02-01"})
-
-        Dim result = New Evictions().GetEvictionsForProperties(_s.RestURL, _s.Token,
-            New Evictions.GetEvictionsParms With {.EvictionReasonIDs = New List(Of Integer) From {CInt(reason("EvictionReasonID"))}, .IncludeTenant = True},
-            New List(Of Properties) From {New Properties With {.PropertyID = propertyID}}, 0, New List(Of UdfListingHelper.UdfColMapKey))
-
-        Dim row = Assert.Single(result.Item1.Rows.Cast(Of DataRow))
-        Assert.Equal(evicted, CInt(row("TenantID")))
-        Assert.Equal("Kai Ross", CStr(row("Resident")))
-        Assert.Equal("9D", CStr(row("Unit")))
-        Assert.Equal(CStr(owner("Name")), CStr(row("Owner")))
-        Assert.Equal("12 Birch Ln", CStr(row("Street")))
-    End Sub
-    ' Job 25: the violation listing: open violations at a property, one row each with its tenant and unit.
-    <Fact>
-    Public Sub ViolationListingGivesOpenViolationsWithTheirTenant()
-        Dim owner = _s.Post("Owners", New With {.Name = Unique("Owner ")})
-        Dim prop = _s.Post("Properties", New With {.Name = Unique("Hazel "), .ShortName = Unique("HAZEL"), .IsActive = True, .PrimaryOwnerID = owner("OwnerID")})
-        Dim propertyID = CInt(prop("PropertyID"))
-        Dim tenantID = AddTenantWithLease(propertyID, 0, "Max", "Orr", "2F")
-        Dim unit = _s.Post("Units", New With {.Name = "2F", .PropertyID = propertyID})
-        _s.Post("Violations", New With {.TenantID = tenantID, .PropertyID = propertyID, .UnitID = unit("UnitID"), .IsClosed = False, .ViolationDate = "2026-02-10"})
-        _s.Post("Violations", New With {.TenantID = tenantID, .PropertyID = propertyID, .UnitID = unit("UnitID"), .IsClosed = True, .ViolationDate = "2025-02-10"})
-
-        Dim result = New Violations().GetViolationsForProperties(_s.RestURL, _s.Token,
-            New Violations.GetViolationsParms With {.PropertyIDs = New List(Of Integer) From {propertyID}, .IsClosed = False, .IncludeTenant = True, .IncludeUnit = True},
-            0, New List(Of UdfListingHelper.UdfColMapKey))
-
-        Dim row = Assert.Single(result.Item1.Rows.Cast(Of DataRow))
-        Assert.Equal(tenantID, CInt(row("TenantID")))
-        Assert.Equal("12 Birch Ln", CStr(row("Street")))
-        Assert.Equal(CStr(owner("Name")), CStr(row("Owner")))
-        Assert.Equal("Default", CStr(row("Color")))
-    End Sub
-    ' Job 26: a user-defined field's choices, one row per entry of its combo list; an unknown field gives none.
-    <Fact>
-    Public Sub UserDefinedFieldGivesItsComboListChoices()
-        Dim field = _s.Post("UserDefinedFields", New With {.Name = Unique("Lease type "), .ParentType = "Tenant", .FieldType = "ComboBox", .ComboList = "Annual|Month to month||Seasonal",
-                                                          .DefaultValue = "Annual", .IsRequired = False, .PrecisionValue = 0, .SortOrder = 1})
-        Dim fields As New UserDefinedFields()
-
-        Dim choices = fields.GetUserDefinedFieldComboList(_s.RestURL, _s.Token, CInt(field("UserDefinedFieldID")))
-        Dim unknown = fields.GetUserDefinedFieldComboList(_s.RestURL, _s.Token, 987654321)
-
-        Assert.Equal({"Annual", "Month to month", "", "Seasonal"}, choices.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Value"))).ToArray())
-        Assert.Equal(3, CInt(choices.Rows(3)("Index")))
-        Assert.Empty(unknown.Rows)
-    End Sub
-
-    ' Job 24: the property a unit belongs to.
-    <Fact>
-    Public Sub UnitKnowsItsProperty()
-        Dim prop = _s.Post("Properties", New With {.Name = Unique("Linden "), .ShortName = "LINDEN"})
-        Dim unit = _s.Post("Units", New With {.Name = "5B", .PropertyID = prop("PropertyID")})
-
-        Dim table = New Properties().GetPropertyForUnit(_s.RestURL, _s.Token, CInt(unit("UnitID")))
-
-        Dim row = Assert.Single(table.Rows.Cast(Of DataRow))
-        Assert.Equal(CInt(prop("PropertyID")), CInt(row("PropertyID")))
-        Assert.Equal("LINDEN", CStr(row("ShortName")))
-    End Sub
-    ' Job 24: a tenant's current leases as a table with property and unit; an ended lease is left out.
-    <Fact>
-    Public Sub TenantsCurrentLeasesComeWithPropertyAndUnit()
-        Dim prop = _s.Post("Properties", New With {.Name = Unique("Maple "), .ShortName = "MAPLE"})
-        Dim unit = _s.Post("Units", New With {.Name = "4C", .PropertyID = prop("PropertyID")})
-        Dim oldUnit = _s.Post("Units", New With {.Name = "1A", .PropertyID = prop("PropertyID")})
-        Dim tenant = _s.Post("Tenants", New With {.FirstName = "Bo", .LastName = "Lin", .Status = "Current"})
-        Dim lease = _s.Post("Leases", New With {.TenantID = tenant("TenantID"), .PropertyID = prop("PropertyID"), .UnitID = unit("UnitID"), .MoveInDate = "2025-03-01", .MoveOutDate = CType(Nothing, String)})
-        _s.Post("Leases", New With {.TenantID = tenant("TenantID"), .PropertyID = prop("PropertyID"), .UnitID = oldUnit("UnitID"), .MoveInDate = "2023-03-01", .MoveOutDate = "2025-02-28"})
-
-        Dim current = New Leases().GetCurrentLeasesForTenant(_s.RestURL, _s.Token, CInt(tenant("TenantID")))
-
-        Assert.Equal(0, current.ReturnCode)
-        Dim row = Assert.Single(current.ReturnDataAsDataTable.Rows.Cast(Of DataRow))
-        Assert.Equal(CInt(lease("LeaseID")), CInt(row("LeaseID")))
-        Assert.Equal("4C", CStr(row("UnitName")))
-        Assert.Equal("MAPLE", CStr(row("PropertyShortName")))
     End Sub
 End Class

@@ -19,6 +19,24 @@ Public Class ServiceDatabaseJobsTests
         Return clientID
     End Function
 
+    ' Job 22: a service user added for a client with a hashed password, found by name; the same name again is refused.
+    <Fact>
+    Public Sub AlvinexUserIsAddedOnceForAClient()
+        Dim clientID = AddClient("Users Co")
+        Dim users As New AlvinexUser()
+
+        Dim added = users.AddUser(_s.Sql, clientID, "Pat", "", "O'Neil", "", "Ms", "pat@example.test", "pat", "s3cret", True, True)
+        Dim again = users.AddUser(_s.Sql, clientID, "Pat", "", "O'Neil", "", "Ms", "pat@example.test", "pat", "other", False, True)
+        Dim found = users.GetUserForClientAndUserName(_s.Sql, clientID, "pat")
+
+        Assert.Equal(0, added.ReturnCode)
+        Assert.Equal(-1, again.ReturnCode)
+        Dim row = Assert.Single(found.Rows.Cast(Of DataRow))
+        Assert.Equal(added.ReturnDataAsInteger, CInt(row("UserID")))
+        Assert.Equal("O'Neil", CStr(row("LastName")))
+        Assert.Equal(System.Security.Cryptography.SHA256.HashData(System.Text.Encoding.ASCII.GetBytes("s3cret")), CType(row("EncryptedPassword"), Byte()))
+    End Sub
+
     ' Job 23: the client's return address from its company and state; an unknown client gives none.
     <Fact>
     Public Sub ClientInfoComesFromTheClientsCompany()
@@ -124,6 +142,7 @@ Public Class ServiceDatabaseJobsTests
         Assert.Equal(0, processed.ReturnCode)
         Assert.Empty(afterProcessing.Rows)
     End Sub
+
     ' Job 35: a PopDoc job through its steps: begun, handed out once for its first step, recorded at Preflight with
     ' the payload it resumes from, its outside request noted, then ended.
     <Fact>
@@ -207,6 +226,7 @@ Public Class ServiceDatabaseJobsTests
         Assert.Equal(CStr(vendor("VendorID")), inRentManager.ExternalEntityID)
         Assert.False(empty.IsSuccess)
     End Function
+
     ' Job 36: statements and queries sent through DbBridge to the service's database; a wrong token gets neither.
     <Fact>
     Public Sub DataProviderRunsSqlOverDbBridge()
@@ -224,22 +244,5 @@ Public Class ServiceDatabaseJobsTests
         Assert.Equal("Bridge Co", CStr(row("CompanyName")))
         Assert.Equal(-1, provider.ExecuteSQLStatement(Nothing, refused, "update Client set QBDesktopCustomerID = 'x'"))
         Assert.Null(provider.GetDataTable(Nothing, refused, "select 1"))
-    End Sub
-    ' Job 22: a service user added for a client with a hashed password, found by name; the same name again is refused.
-    <Fact>
-    Public Sub AlvinexUserIsAddedOnceForAClient()
-        Dim clientID = AddClient("Users Co")
-        Dim users As New AlvinexUser()
-
-        Dim added = users.AddUser(_s.Sql, clientID, "Pat", "", "O'Neil", "", "Ms", "pat@example.test", "pat", "s3cret", True, True)
-        Dim again = users.AddUser(_s.Sql, clientID, "Pat", "", "O'Neil", "", "Ms", "pat@example.test", "pat", "other", False, True)
-        Dim found = users.GetUserForClientAndUserName(_s.Sql, clientID, "pat")
-
-        Assert.Equal(0, added.ReturnCode)
-        Assert.Equal(-1, again.ReturnCode)
-        Dim row = Assert.Single(found.Rows.Cast(Of DataRow))
-        Assert.Equal(added.ReturnDataAsInteger, CInt(row("UserID")))
-        Assert.Equal("O'Neil", CStr(row("LastName")))
-        Assert.Equal(System.Security.Cryptography.SHA256.HashData(System.Text.Encoding.ASCII.GetBytes("s3cret")), CType(row("EncryptedPassword"), Byte()))
     End Sub
 End Class
