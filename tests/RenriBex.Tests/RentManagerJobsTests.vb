@@ -597,6 +597,19 @@ Public Class RentManagerJobsTests
         Assert.Equal("%PDF", Encoding.ASCII.GetString(pdf.ToArray(), 0, 4))
     End Sub
 
+    ' Job 30: a bill's due date from its term: the term's day of the next month (December into January), or the
+    ' term's net days; an unknown term leaves the date as it is.
+    <Fact>
+    Public Sub BillDueDateFollowsTheTerm()
+        Dim monthDay = _s.Post("Terms", New With {.Name = Unique("15th "), .IsActive = True, .MonthDay = 15, .NetDays = 0, .NetMonths = 0})
+        Dim netDays = _s.Post("Terms", New With {.Name = Unique("Net 30 "), .IsActive = True, .MonthDay = 0, .NetDays = 30, .NetMonths = 0})
+        Dim terms As New BillTerms()
+
+        Assert.Equal(New Date(2027, 1, 15), terms.GetDueDateForTerm(_s.RestURL, _s.Token, New Date(2026, 12, 20), CInt(monthDay("TermID"))))
+        Assert.Equal(New Date(2026, 4, 4), terms.GetDueDateForTerm(_s.RestURL, _s.Token, New Date(2026, 3, 5), CInt(netDays("TermID"))))
+        Assert.Equal(New Date(2026, 3, 5), terms.GetDueDateForTerm(_s.RestURL, _s.Token, New Date(2026, 3, 5), 987654321))
+    End Sub
+
     ' Job 33: a letter template run for two tenants gives one merged PDF per tenant behind its file link; a run with
     ' nobody to write to is refused.
     <Fact>

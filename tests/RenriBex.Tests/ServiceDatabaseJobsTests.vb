@@ -37,6 +37,19 @@ Public Class ServiceDatabaseJobsTests
         Assert.Equal(System.Security.Cryptography.SHA256.HashData(System.Text.Encoding.ASCII.GetBytes("s3cret")), CType(row("EncryptedPassword"), Byte()))
     End Sub
 
+    ' Job 22: the modules a client has, loaded from the service's database and asked one by one.
+    <Fact>
+    Public Sub ClientModulesAreLoadedAndAsked()
+        Dim clientID = AddClient("Modules Co")
+        _s.SqlExecute("INSERT INTO ClientModule (ClientID, ModuleID) VALUES (@p0, 3), (@p0, 7), (@p1, 9)", clientID, clientID + 1)
+        Dim security As New Security()
+
+        security.ClientModules = security.GetClientModules(_s.Sql, clientID)
+
+        Assert.True(security.HasModule(7))
+        Assert.False(security.HasModule(9))
+    End Sub
+
     ' Job 23: the client's return address from its company and state; an unknown client gives none.
     <Fact>
     Public Sub ClientInfoComesFromTheClientsCompany()
