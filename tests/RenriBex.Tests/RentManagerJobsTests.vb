@@ -489,6 +489,32 @@ Public Class RentManagerJobsTests
         Assert.Equal(2, CInt(row("TotalWO")))
     End Sub
 
+    ' Job 28: technicians' hours in a date range, billed per vendor at each technician's rate, from the Rent Manager
+    ' database; the management company's own vendor and hours outside the range are left out.
+    <Fact>
+    Public Sub TechTimesAreBilledPerVendorAtEachTechniciansRate()
+        Dim rateField = _s.NewId(), vendorField = _s.NewId()
+        Dim contractor = _s.NewId(), company = _s.NewId()
+        Dim ann = _s.NewId(), bob = _s.NewId(), cy = _s.NewId(), issue = _s.NewId()
+        _s.RmDbExecute("INSERT INTO accounts (AccountID, AccountType, Name) VALUES (@p0, 3, @p2), (@p1, 3, 'Our Company')", contractor, company, "Contractor " & contractor.ToString())
+        _s.RmDbExecute("INSERT INTO users (UserID, UserName) VALUES (@p0, 'ann'), (@p1, 'bob'), (@p2, 'cy')", ann, bob, cy)
+        _s.RmDbExecute("INSERT INTO userdefinedvalues (UserDefinedFieldID, EntityKeyID, UDFValue) VALUES " &
+                       "(@p0, @p2, '40'), (@p1, @p2, @p5), (@p0, @p3, '25.5'), (@p1, @p3, @p5), (@p0, @p4, '30'), (@p1, @p4, @p6)",
+                       rateField, vendorField, ann, bob, cy, contractor.ToString(), company.ToString())
+        _s.RmDbExecute("INSERT INTO servicemanagerissues (ServiceManagerIssueID, Title) VALUES (@p0, 'Boiler')", issue)
+        _s.RmDbExecute("INSERT INTO servicemanagertechtimes (ServiceManagerIssueID, UserID, CheckInTime, CheckOutTime, Hours) VALUES " &
+                       "(@p0, @p1, '2026-03-02 08:00', '2026-03-02 10:30', 2.5), (@p0, @p2, '2026-03-31 09:00', '2026-03-31 11:00', 2), " &
+                       "(@p0, @p3, '2026-03-03 08:00', '2026-03-03 09:00', 1), (@p0, @p1, '2026-04-01 08:00', '2026-04-01 09:00', 1)",
+                       issue, ann, bob, cy)
+
+        Dim byVendor = New ServiceManagerTechTimes().GetTechTimesForDateRangeByVendor(_s.RmDb, New Date(2026, 3, 1), New Date(2026, 3, 31), rateField, vendorField, company)
+
+        Dim row = Assert.Single(byVendor.Rows.Cast(Of DataRow))
+        Assert.Equal(contractor, CInt(row("VendorID")))
+        Assert.Equal(4.5D, CDec(row("Hours")))
+        Assert.Equal(151D, CDec(row("Amount")))
+    End Sub
+
     ' Job 29: a make-ready assigned to a unit's lease shows as open on that unit; another unit has none.
     <Fact>
     Public Sub MakeReadyPostedForAUnitIsListedOpenForIt()
