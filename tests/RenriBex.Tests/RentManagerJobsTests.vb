@@ -636,6 +636,31 @@ Public Class RentManagerJobsTests
         Assert.Equal(New Date(2026, 3, 5), terms.GetDueDateForTerm(_s.RestURL, _s.Token, New Date(2026, 3, 5), 987654321))
     End Sub
 
+    ' Job 30: the service's own property becomes a vendor in the client's Rent Manager, with the property's primary
+    ' address, e-mail and phone and the first address and phone types by sort order.
+    <Fact>
+    Public Sub ServicePropertyBecomesAVendorInTheClientsRentManager()
+        Dim name = Unique("Alvinex Mail Services ")
+        Dim prop = _s.Post("Properties", New With {.Name = name, .ShortName = "ALVX", .Email = "billing@alvinex.test", .TaxID = "11-111",
+            .Addresses = {New With {.AddressTypeID = 1, .Address = "500 Mail Rd, Columbus, OH 43004", .Street = "500 Mail Rd", .City = "Columbus", .State = "OH", .PostalCode = "43004", .IsPrimary = True}},
+            .PhoneNumbers = {New With {.PhoneNumberTypeID = 1, .PhoneNumber = "(614) 555-0100", .Extension = "", .StrippedPhoneNumber = "6145550100", .IsPrimary = True}}})
+        Dim billing = _s.Post("AddressTypes", New With {.Name = "Billing", .ParentType = "Vendor", .SortOrder = 2})
+        Dim remit = _s.Post("AddressTypes", New With {.Name = "Remit", .ParentType = "Vendor", .SortOrder = 1})
+        Dim office = _s.Post("PhoneNumberTypes", New With {.Name = "Office", .ParentType = "Vendor", .SortOrder = 1})
+
+        Dim created = New PFAdminSystem().CreateAlvinexVendorForClient(_s.RestURL, _s.Token, _s.RestURL, _s.Token, CInt(prop("PropertyID")))
+
+        Assert.Equal(0, created.ReturnCode)
+        Assert.Equal(name, created.ReturnDataAsString)
+        Dim vendor = Assert.Single(CType(_s.Get($"Vendors?filters=Name,eq,{Uri.EscapeDataString(name)}&embeds=Addresses,Contact,Contact.PhoneNumbers"), JArray))
+        Assert.Equal("ACH", CStr(vendor("PaymentMethod")))
+        Dim address = Assert.Single(vendor("Addresses"))
+        Assert.Equal(CInt(remit("AddressTypeID")), CInt(address("AddressTypeID")))
+        Assert.Equal("500 Mail Rd", CStr(address("Street")))
+        Assert.Equal("billing@alvinex.test", CStr(vendor("Contact")("Email")))
+        Assert.Equal(CInt(office("PhoneNumberTypeID")), CInt(vendor("Contact")("PhoneNumbers")(0)("PhoneNumberTypeID")))
+    End Sub
+
     ' Job 33: a letter template run for two tenants gives one merged PDF per tenant behind its file link; a run with
     ' nobody to write to is refused.
     <Fact>
