@@ -644,9 +644,12 @@ Public Class RentManagerJobsTests
         Dim prop = _s.Post("Properties", New With {.Name = name, .ShortName = "ALVX", .Email = "billing@alvinex.test", .TaxID = "11-111",
             .Addresses = {New With {.AddressTypeID = 1, .Address = "500 Mail Rd, Columbus, OH 43004", .Street = "500 Mail Rd", .City = "Columbus", .State = "OH", .PostalCode = "43004", .IsPrimary = True}},
             .PhoneNumbers = {New With {.PhoneNumberTypeID = 1, .PhoneNumber = "(614) 555-0100", .Extension = "", .StrippedPhoneNumber = "6145550100", .IsPrimary = True}}})
-        Dim billing = _s.Post("AddressTypes", New With {.Name = "Billing", .ParentType = "Vendor", .SortOrder = 2})
-        Dim remit = _s.Post("AddressTypes", New With {.Name = "Remit", .ParentType = "Vendor", .SortOrder = 1})
-        Dim office = _s.Post("PhoneNumberTypes", New With {.Name = "Office", .ParentType = "Vendor", .SortOrder = 1})
+        ' Sort orders below those of any types stored before, so these come first however often the stand-in was used.
+        Dim first = {"Vendors/AddressTypes", "Vendors/PhoneNumberTypes"}.SelectMany(Function(path) CType(_s.Get(path), JArray)) _
+                        .Select(Function(t) CInt(If(t("SortOrder"), 0))).DefaultIfEmpty(0).Min() - 10
+        _s.Post("AddressTypes", New With {.Name = "Billing", .ParentType = "Vendor", .SortOrder = first + 1})
+        Dim remit = _s.Post("AddressTypes", New With {.Name = "Remit", .ParentType = "Vendor", .SortOrder = first})
+        Dim office = _s.Post("PhoneNumberTypes", New With {.Name = "Office", .ParentType = "Vendor", .SortOrder = first})
 
         Dim created = New PFAdminSystem().CreateAlvinexVendorForClient(_s.RestURL, _s.Token, _s.RestURL, _s.Token, CInt(prop("PropertyID")))
 
