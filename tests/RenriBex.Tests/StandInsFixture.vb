@@ -27,8 +27,8 @@ Public Class StandIns
     End Property
 
     Private ReadOnly _http As New HttpClient()
-    ' Keys in the databases outlive a run; each run starts from its own range.
-    Private _nextId As Integer = CInt(DateTime.UtcNow.Ticks \ TimeSpan.TicksPerSecond Mod 100000) * 1000
+    ' Keys in the databases outlive a run; each run starts from its own range (the second it started, in a 23-day cycle).
+    Private _nextId As Integer = CInt(DateTime.UtcNow.Ticks \ TimeSpan.TicksPerSecond Mod 2000000) * 1000
 
     Private Shared Function Setting(name As String, fallback As String) As String
         Dim value = Environment.GetEnvironmentVariable(name)
