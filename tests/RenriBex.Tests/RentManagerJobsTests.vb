@@ -713,6 +713,25 @@ Public Class RentManagerJobsTests
                                                    RentManagerAPIHelper.GetOptionsReturnType.ReturnTypePDFUrl, Guid.NewGuid()))
     End Sub
 
+    ' Job 33: the tenant document packets and the letters of one packet in their order.
+    <Fact>
+    Public Sub DocumentPacketListsItsLettersInOrder()
+        Dim notice = _s.Post("LetterTemplates", New With {.Name = Unique("Notice "), .LetterTemplateType = "Customer", .Description = "Notice to vacate", .SortOrder = 1})
+        Dim cover = _s.Post("LetterTemplates", New With {.Name = Unique("Cover "), .LetterTemplateType = "Customer", .Description = "Cover letter", .SortOrder = 2})
+        Dim packet = _s.Post("DocumentPackets", New With {.Name = Unique("Move-out packet "), .ParentType = 1, .DocumentPacketType = "Letters", .SortOrder = 1,
+                                                          .Documents = {New With {.LetterTemplateID = notice("LetterTemplateID"), .SortOrder = 2},
+                                                                        New With {.LetterTemplateID = cover("LetterTemplateID"), .SortOrder = 1}}})
+        _s.Post("DocumentPackets", New With {.Name = Unique("Owner packet "), .ParentType = 2})
+        Dim packets As New DocumentPackets()
+
+        Dim forTenants = packets.GetDocumentPackets(_s.RestURL, _s.Token, Letters.LetterTemplateTypes.LetterTemplateTypeTenant)
+        Dim packetLetters = packets.GetDocumentPacketLetters(_s.RestURL, _s.Token, CInt(packet("DocumentPacketID")))
+
+        Assert.Contains(forTenants.Rows.Cast(Of DataRow), Function(r) CInt(r("DocumentPacketID")) = CInt(packet("DocumentPacketID")))
+        Assert.DoesNotContain(forTenants.Rows.Cast(Of DataRow), Function(r) CStr(r("Name")).StartsWith("Owner packet"))
+        Assert.Equal({CStr(cover("Name")), CStr(notice("Name"))}, packetLetters.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Name"))).ToArray())
+    End Sub
+
     ' Job 34: a text to a tenant goes to each of its contacts' text-ready numbers only.
     <Fact>
     Public Sub TextIsSentToTheTenantsTextReadyNumbers()
