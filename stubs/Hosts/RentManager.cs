@@ -1125,6 +1125,7 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
             foreach (var (title, lines) in documents)
             {
                 var page = doc.AddPage();
+                page.Size = PdfSharp.PageSize.Letter; // Rent Manager prints US Letter (PDFsharp's default is A4)
                 var gfx = XGraphics.FromPdfPage(page);
                 double y = 60;
                 gfx.DrawString(title, titleFont, XBrushes.Black, new XPoint(50, y));
@@ -1135,6 +1136,7 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
                     {
                         gfx.Dispose();
                         page = doc.AddPage();
+                        page.Size = PdfSharp.PageSize.Letter;
                         gfx = XGraphics.FromPdfPage(page);
                         y = 60;
                     }
