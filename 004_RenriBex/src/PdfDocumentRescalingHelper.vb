@@ -278,7 +278,7 @@ Public Class PdfDocumentRescalingHelper
                                     scaledFileStream.Position = 0
                                     ' The result overwrites the source blob in place and keeps
                                     ' the original content type. The save cannot be cancelled.
-                                    Await _blobService.SaveAsync(New BlobStorage.SaveBlobStreamRequest(scaledFileStream, sourceFile.Container, sourceFile.Blob, fileType), Threading.CancellationToken.None)
+                                    Await _blobService.SaveAsync(New BlobStorage.SaveBlobStreamRequest(scaledFileStream, sourceFile.Container, sourceFile.Blob, fileType, True), Threading.CancellationToken.None)
                                 End Using
                             End Using
                         End Using

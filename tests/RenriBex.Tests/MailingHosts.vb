@@ -33,7 +33,7 @@ Friend Module MailingHosts
     Private ReadOnly Containers As New Lazy(Of BlobServiceClient)(
         Function()
             Dim client As New BlobServiceClient(BlobConnection)
-            For Each name In {"working", "letters", "preview", "mailing", "confirmations"}
+            For Each name In {"working", "uploads", "sending", "letters", "preview"}
                 client.GetBlobContainerClient(name).CreateIfNotExists()
             Next
             Return client
@@ -91,6 +91,15 @@ Friend Module MailingHosts
                 Return If(TypeOf saved Is JArray, CType(saved(0), JObject), CType(saved, JObject))
             End Using
         End Using
+    End Function
+
+    ''' <summary>Puts a PDF where the service keeps uploaded attachments (uploads/{id}/ with its meta.json) and hands back its id.</summary>
+    Public Async Function UploadAttachment(pdf As Byte()) As Task(Of Guid)
+        Dim id = Guid.NewGuid()
+        Dim meta = New JObject From {{"FileGuid", id}, {"FileName", "letter.pdf"}, {"FileNameWithoutExtension", "letter"}, {"FileType", "pdf"}, {"FileSize", pdf.Length}, {"ContentType", "application/pdf"}}
+        Await Blobs().SaveAsync(New SaveBlobStreamRequest(New System.IO.MemoryStream(Encoding.UTF8.GetBytes(meta.ToString())), "uploads", $"{id}/meta.json", "application/json"))
+        Await SaveBlob("uploads", $"{id}/letter.pdf", pdf)
+        Return id
     End Function
 
 End Module
