@@ -33,7 +33,7 @@ Friend Module MailingHosts
     Private ReadOnly Containers As New Lazy(Of BlobServiceClient)(
         Function()
             Dim client As New BlobServiceClient(BlobConnection)
-            For Each name In {"working", "uploads", "sending", "letters", "preview"}
+            For Each name In {"working", "uploads", "sending", "letters", "preview", "mailings"}
                 client.GetBlobContainerClient(name).CreateIfNotExists()
             Next
             Return client
@@ -100,6 +100,55 @@ Friend Module MailingHosts
         Await Blobs().SaveAsync(New SaveBlobStreamRequest(New System.IO.MemoryStream(Encoding.UTF8.GetBytes(meta.ToString())), "uploads", $"{id}/meta.json", "application/json"))
         Await SaveBlob("uploads", $"{id}/letter.pdf", pdf)
         Return id
+    End Function
+
+    ''' <summary>
+    ''' Mails a letter to one recipient at the Click2Mail stand-in through the project's own calls, in
+    ''' the order C2MSingleApi.runComplete makes them (document, address list, job, submit), and hands
+    ''' back the submitted job's id.
+    ''' </summary>
+    Public Function SubmitC2MJob(pdf As Byte(), firstName As String, lastName As String, street As String, city As String, state As String, zip As String,
+                                 Optional mailClass As String = "First Class", Optional clientUniqueID As String = "Client") As Integer
+        Dim name = $"Project={clientUniqueID};Document=Notice;Recipient={firstName} {lastName}"
+        Dim file = System.IO.Path.GetTempFileName()
+        System.IO.File.WriteAllBytes(file, pdf)
+        Dim document = New C2MDocument.document().CreateDocument(C2MUrl, C2MAuth, name, "Letter 8.5 x 11", "pdf", file, True)
+        Assert.Equal(0, document.Click2MailStatus)
+        Dim list = New C2MAddressList.addressList().CreateAddressList(C2MUrl, C2MAuth, name, firstName, lastName, street, "", "", city, state, zip)
+        Assert.Equal(3, list.Click2MailStatus)
+        Dim job = New C2MJob.job().CreateJob(C2MUrl, C2MAuth, "Letter 8.5 x 11", "Address on Separate Page", "Next Day", "#10 Double Window",
+            "Black and White", "White 24#", "Printing One side", mailClass, document.Click2MailID, list.Click2MailID, 0,
+            "Sunrise Property Management", "", "100 Main St", "", "Springfield", "IL", "62701", 1)
+        Assert.Equal(0, job.Click2MailStatus)
+        Dim submitted = New C2MJob.job().SubmitJob(C2MUrl, C2MAuth, job.Click2MailID, "Invoice")
+        Assert.Equal(0, submitted.Click2MailStatus)
+        Return job.Click2MailID
+    End Function
+
+    ''' <summary>The tracking number the mail house gave the job's piece (IMB or IMPB), read from its tracking reply.</summary>
+    Public Function C2MTrackingNumber(jobId As Integer, trackingType As String) As String
+        Using request As New HttpRequestMessage(HttpMethod.Get, $"{C2MUrl}/molpro/jobs/{jobId}/tracking?trackingType={trackingType}")
+            request.Headers.Add("Authorization", "Basic " & C2MAuth)
+            Using response = Http.Send(request)
+                Dim xml = System.Xml.Linq.XDocument.Parse(response.Content.ReadAsStringAsync().Result)
+                Return xml.Descendants("barCode").First().Value
+            End Using
+        End Using
+    End Function
+
+    ''' <summary>A send-mail row for the job as SendMail keeps it, so the job's location and send date can be found.</summary>
+    Public Function RecordSendMail(jobId As Integer, locationId As Integer, createdOn As DateTime) As Guid
+        Dim sendMailId = Guid.NewGuid()
+        Using connection As New Microsoft.Data.SqlClient.SqlConnection(SqlConnection), command = connection.CreateCommand()
+            connection.Open()
+            command.CommandText = "INSERT INTO SendMail (ID, ClientID, LocationID, CreatedOn) VALUES (@ID, 1, @LocationID, @CreatedOn)"
+            command.Parameters.AddWithValue("@ID", sendMailId)
+            command.Parameters.AddWithValue("@LocationID", locationId)
+            command.Parameters.AddWithValue("@CreatedOn", createdOn)
+            command.ExecuteNonQuery()
+        End Using
+        Call New C2MJobHelper().SaveJob(SqlConnection, jobId, Guid.NewGuid(), Nothing, Alvinex.Core.Common.Application.MailFuze, SendMail.SendMailSource.RentManagerTenant, sendMailId, "user-1", 1)
+        Return sendMailId
     End Function
 
 End Module

@@ -1,0 +1,71 @@
+Imports System.IO
+Imports Microsoft.Extensions.Logging.Abstractions
+
+Public Class MailStatusTests
+
+    Private Shared ReadOnly SentOn As New DateTime(2026, 5, 6, 10, 0, 0)
+
+    ''' <summary>A mailed job whose letter was kept where the service keeps letters after sending.</summary>
+    Private Shared Async Function MailedJob(lastName As String, Optional mailClass As String = "First Class") As Task(Of (JobId As Integer, SendMailId As Guid))
+        Dim letter = MakePdf(1)
+        Dim jobId = SubmitC2MJob(letter, "Dana", lastName, "12 Oak St", "Springfield", "IL", "62704", mailClass)
+        Dim sendMailId = RecordSendMail(jobId, 1, SentOn)
+        Dim stored = $"{SentOn:yyyy}/{SentOn:MM}/{SentOn:dd}/{Guid.NewGuid()}.pdf"
+        Await SaveBlob("mailings", stored, letter)
+        Await LetterPersistenceHelper.MoveToMailingStorageStructure(Blobs(), New Alvinex.Core.BlobStorage.AzureFileDefinition("mailings", stored), True, sendMailId, jobId, NullLogger.Instance)
+        Return (jobId, sendMailId)
+    End Function
+
+    ' Job 16: the confirmation of mailing of each job (its page from Click2Mail's job, address list
+    ' and IMB tracking) is put before the letter that was mailed, and all are merged into one preview.
+    <Fact>
+    Public Async Function ConfirmationOfMailingShowsEachJobsTrackingNumber() As Task
+        Dim first = Await MailedJob("Confirm")
+        Dim second = Await MailedJob("Confirmed")
+        Dim storage = Directory.CreateTempSubdirectory("com").FullName
+        Directory.CreateDirectory(Path.Combine(storage, "preview"))
+        Dim transaction = Guid.NewGuid()
+        Dim request As New ConfirmationOfMailingRequest With {.JobStatuses = {
+            New JobStatusRequest With {.ID = first.JobId, .RecipientName = "Dana Confirm"},
+            New JobStatusRequest With {.ID = second.JobId, .RecipientName = "Dana Confirmed"}}}
+
+        Dim helper As New ConfirmationOfMailingHelper(Blobs(), Blobs(), transaction, False, SqlConnection, RentManagerUrl, RentManagerToken,
+            C2MUrl, C2MAuth, request, "Failed", "Success", storage)
+        Dim result = Await helper.Process(Function(location) 1)
+
+        Assert.True(result.Item1.IsSuccess, result.Item1.Message)
+        Assert.Equal(2, result.Item2.Count)
+        Dim preview = File.ReadAllBytes(Path.Combine(storage, "preview", $"{transaction}.pdf"))
+        Assert.Equal(4, PageCount(preview))
+        Dim text = PdfText(preview)
+        Assert.Contains("Confirmation of Mailing", text)
+        Assert.Contains("Name: DANA CONFIRMED Address: 12 OAK ST", text)
+        Assert.Contains($"IMB# {C2MTrackingNumber(first.JobId, "IMB")}", text)
+        Assert.Contains($"IMB# {C2MTrackingNumber(second.JobId, "IMB")}", text)
+    End Function
+
+    ' Job 17: the electronic return receipts of certified jobs are fetched from Click2Mail and merged
+    ' into one preview, each showing its piece's IMPB number; a job without a receipt is reported
+    ' failed without stopping the others.
+    <Fact>
+    Public Async Function ReturnReceiptsOfCertifiedJobsAreMerged() As Task
+        Dim certified = Await MailedJob("Receipt", "First Class Certified")
+        Dim plain = Await MailedJob("NoReceipt")
+        Dim storage = Directory.CreateTempSubdirectory("err").FullName
+        Directory.CreateDirectory(Path.Combine(storage, "preview"))
+        Dim transaction = Guid.NewGuid()
+        Dim request As New ElectronicReturnReceiptRequest With {.JobStatuses = {
+            New JobStatusRequest With {.ID = certified.JobId, .RecipientName = "Dana Receipt"},
+            New JobStatusRequest With {.ID = plain.JobId, .RecipientName = "Dana NoReceipt"}}}
+
+        Dim helper As New ElectronicReturnReceiptHelper(Blobs(), Blobs(), transaction, False, SqlConnection, RentManagerUrl, RentManagerToken,
+            C2MUrl, C2MAuth, request, "Failed", "Success", storage)
+        Dim result = helper.Process(Function(location) 1)
+
+        Assert.True(result.Item1.IsSuccess, result.Item1.Message)
+        Assert.Equal({"Success", "Failed"}, result.Item2.Select(Function(r) r.ApiResponse))
+        Dim preview = File.ReadAllBytes(Path.Combine(storage, "preview", $"{transaction}.pdf"))
+        Assert.Contains(C2MTrackingNumber(certified.JobId, "IMPB"), PdfText(preview))
+    End Function
+
+End Class
