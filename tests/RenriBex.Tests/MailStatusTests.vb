@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Newtonsoft.Json.Linq
 Imports Microsoft.Extensions.Logging.Abstractions
 
 Public Class MailStatusTests
@@ -66,6 +67,39 @@ Public Class MailStatusTests
         Assert.Equal({"Success", "Failed"}, result.Item2.Select(Function(r) r.ApiResponse))
         Dim preview = File.ReadAllBytes(Path.Combine(storage, "preview", $"{transaction}.pdf"))
         Assert.Contains(C2MTrackingNumber(certified.JobId, "IMPB"), PdfText(preview))
+    End Function
+
+    ' Job 18: a prepared receipt is attached to the history of the Rent Manager tenant its job was
+    ' mailed to (the job's recorded recipient and source), under the location's mailing category; a
+    ' job mailed from the Address Wizard has no record to attach to.
+    <Fact>
+    Public Async Function ReceiptsAreAttachedToTheTenantsHistory() As Task
+        Dim tenantId As Integer = PostRentManager("Tenants", New JObject From {{"FirstName", "Dana"}, {"LastName", "History"}})("TenantID")
+        Dim jobs = {New Random().Next(1_000_000, 2_000_000), New Random().Next(2_000_000, 3_000_000)}
+        RecordSendMail(jobs(0), 1, SentOn, tenantId.ToString())
+        RecordSendMail(jobs(1), 1, SentOn, Nothing, SendMail.SendMailSource.AddressWizard)
+        Dim transaction = Guid.NewGuid()
+        Dim results As New Dictionary(Of Integer, ElectronicReturnReceiptResult)
+        For Each jobId In jobs
+            ' The receipt as the preparing step leaves it: a file named by its local path in the target storage's working area.
+            Dim receipt As New Uri($"file:///mailstatus/{transaction}/ERR_{jobId}.pdf")
+            Await SaveBlob("working", receipt.LocalPath, MakePdf(1))
+            results.Add(jobId, New ElectronicReturnReceiptResult With {
+                .JobStatus = New JobStatusRequest With {.ID = jobId, .RecipientName = "Dana History", .DocumentName = "Notice"},
+                .PreparationResult = New PFResult(Of Uri) With {.IsSuccess = True, .Value = receipt},
+                .AttachNotesResult = New PFResult, .MailingHistoryCategoryID = 7})
+        Next
+
+        Dim helper As New MailStatusAttachmentHelper(Of ElectronicReturnReceiptResult)(Blobs(), transaction, SqlConnection, RentManagerUrl,
+            RentManagerToken, "Failed", "Success", "Electronic Return Receipt")
+        Dim attached = Await helper.Process(results)
+
+        Assert.Equal({(jobs(0), True), (jobs(1), False)}, attached.Select(Function(r) (r.Recipient.JobStatus.ID, r.IsSuccess)).OrderBy(Function(r) r.Item1))
+        Assert.Contains("the source is the Address Wizard", attached.Single(Function(r) Not r.IsSuccess).ConclusionMessage)
+        Dim notes = GetRentManager($"Tenants/{tenantId}/HistoryNotes?embeds=HistoryAttachments")
+        Dim note = Assert.Single(notes)
+        Assert.Equal(("Electronic Return Receipt - Notice", 7), (note("Note").ToString(), CInt(note("HistoryCategoryID"))))
+        Assert.Single(note("HistoryAttachments"))
     End Function
 
 End Class

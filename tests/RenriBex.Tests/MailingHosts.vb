@@ -79,6 +79,18 @@ Friend Module MailingHosts
         End Using
     End Function
 
+    ''' <summary>Reads a list from the Rent Manager stand-in.</summary>
+    Public Function GetRentManager(path As String) As JArray
+        Using request As New HttpRequestMessage(HttpMethod.Get, $"{RentManagerUrl}/{path}")
+            request.Headers.Add("X-RM12Api-ApiToken", RentManagerToken.Split("|"c)(0))
+            Using response = Http.Send(request)
+                Dim text = response.Content.ReadAsStringAsync().Result
+                Assert.True(response.IsSuccessStatusCode, text)
+                Return JArray.Parse(text)
+            End Using
+        End Using
+    End Function
+
     ''' <summary>Stores a record in the Rent Manager stand-in and hands back what it saved (with its new id).</summary>
     Public Function PostRentManager(resource As String, record As JObject) As JObject
         Using request As New HttpRequestMessage(HttpMethod.Post, $"{RentManagerUrl}/{resource}")
@@ -137,7 +149,8 @@ Friend Module MailingHosts
     End Function
 
     ''' <summary>A send-mail row for the job as SendMail keeps it, so the job's location and send date can be found.</summary>
-    Public Function RecordSendMail(jobId As Integer, locationId As Integer, createdOn As DateTime) As Guid
+    Public Function RecordSendMail(jobId As Integer, locationId As Integer, createdOn As DateTime, Optional externalRecipientID As String = Nothing,
+                                   Optional source As SendMail.SendMailSource = SendMail.SendMailSource.RentManagerTenant) As Guid
         Dim sendMailId = Guid.NewGuid()
         Using connection As New Microsoft.Data.SqlClient.SqlConnection(SqlConnection), command = connection.CreateCommand()
             connection.Open()
@@ -147,7 +160,7 @@ Friend Module MailingHosts
             command.Parameters.AddWithValue("@CreatedOn", createdOn)
             command.ExecuteNonQuery()
         End Using
-        Call New C2MJobHelper().SaveJob(SqlConnection, jobId, Guid.NewGuid(), Nothing, Alvinex.Core.Common.Application.MailFuze, SendMail.SendMailSource.RentManagerTenant, sendMailId, "user-1", 1)
+        Call New C2MJobHelper().SaveJob(SqlConnection, jobId, Guid.NewGuid(), externalRecipientID, Alvinex.Core.Common.Application.MailFuze, source, sendMailId, "user-1", 1)
         Return sendMailId
     End Function
 
