@@ -102,4 +102,24 @@ Public Class MailStatusTests
         Assert.Single(note("HistoryAttachments"))
     End Function
 
+    ' Job 19: the USPS certified mail tracking page of a certified job shows its IMPB number and the
+    ' recipient as Click2Mail standardised it; a job the mail house does not know gives no page.
+    <Fact>
+    Public Async Function CertifiedMailTrackingShowsTheImpbNumber() As Task
+        Dim job = Await MailedJob("Certified", "First Class Certified")
+        Dim mail As New Mail
+
+        Using output As New MemoryStream, unknown As New MemoryStream
+            Dim result = Await mail.GenerateUspsCertifiedMailTracking(output, C2MUrl, C2MAuth, job.JobId)
+            Dim missing = Await mail.GenerateUspsCertifiedMailTracking(unknown, C2MUrl, C2MAuth, 99)
+
+            Assert.True(result.IsSuccess, result.Message)
+            Dim text = PdfText(output.ToArray())
+            Assert.Contains($"IMPB# {C2MTrackingNumber(job.JobId, "IMPB")}", text)
+            Assert.Contains("Name: DANA CERTIFIED Address: 12 OAK ST City/State/Zip: SPRINGFIELD, IL 62704", text)
+            Assert.Contains("Mail Class: First Class Certified", text)
+            Assert.False(missing.IsSuccess)
+        End Using
+    End Function
+
 End Class
