@@ -257,6 +257,9 @@ Public Class PdfDocumentRescalingHelper
                                             ' use the target size.
                                             newPage.SetMediaBox(targetSize)
                                             newPage.SetCropBox(targetSize)
+                                            ' The new page takes the source page's rotation, so a
+                                            ' turned page is shown on the target paper upright.
+                                            newPage.SetRotation(page.GetRotation())
 
                                             ' xScale, yScale are the multiples you wish to scale width, height by 
                                             Dim pdfCanvas As PdfCanvas = New PdfCanvas(newPage)
