@@ -18,7 +18,8 @@ Public Class MailStatusTests
     End Function
 
     ' Job 16: the confirmation of mailing of each job (its page from Click2Mail's job, address list
-    ' and IMB tracking) is put before the letter that was mailed, and all are merged into one preview.
+    ' and IMB tracking) is put before the letter that was mailed, and all are merged into one preview;
+    ' a job Click2Mail does not know is left out.
     <Fact>
     Public Async Function ConfirmationOfMailingShowsEachJobsTrackingNumber() As Task
         Dim first = Await MailedJob("Confirm")
@@ -28,14 +29,15 @@ Public Class MailStatusTests
         Dim transaction = Guid.NewGuid()
         Dim request As New ConfirmationOfMailingRequest With {.JobStatuses = {
             New JobStatusRequest With {.ID = first.JobId, .RecipientName = "Dana Confirm"},
-            New JobStatusRequest With {.ID = second.JobId, .RecipientName = "Dana Confirmed"}}}
+            New JobStatusRequest With {.ID = second.JobId, .RecipientName = "Dana Confirmed"},
+            New JobStatusRequest With {.ID = 77, .RecipientName = "Unknown Job"}}}
 
         Dim helper As New ConfirmationOfMailingHelper(Blobs(), Blobs(), transaction, False, SqlConnection, RentManagerUrl, RentManagerToken,
             C2MUrl, C2MAuth, request, "Failed", "Success", storage)
         Dim result = Await helper.Process(Function(location) 1)
 
         Assert.True(result.Item1.IsSuccess, result.Item1.Message)
-        Assert.Equal(2, result.Item2.Count)
+        Assert.Equal({first.JobId, second.JobId}, result.Item2.Select(Function(r) r.Recipient.JobStatus.ID).Order())
         Dim preview = File.ReadAllBytes(Path.Combine(storage, "preview", $"{transaction}.pdf"))
         Assert.Equal(4, PageCount(preview))
         Dim text = PdfText(preview)

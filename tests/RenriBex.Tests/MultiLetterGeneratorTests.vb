@@ -1,5 +1,6 @@
 Imports Alvinex.Core.Models.MailFuze
 Imports Alvinex.Core.Models.Utilities.PdfUtilities
+Imports System.IO
 Imports Newtonsoft.Json.Linq
 
 Public Class MultiLetterGeneratorTests
@@ -40,6 +41,40 @@ Public Class MultiLetterGeneratorTests
             End Using
         Next
         Assert.Equal(8, PageCount(Await ReadBlob("letters", $"{transaction}.pdf")))
+    End Function
+
+    ' A merge file holds every recipient's letter in recipient order; it is split evenly, and
+    ' when its pages do not divide among the recipients every recipient fails.
+    <Fact>
+    Public Async Function MergeFileIsSplitAmongTheRecipientsInOrder() As Task
+        Dim recipients = Enumerable.Range(1, 2).Select(Function(i) New RentManagerExtendedLetterRecipients With {.RecipientID = Guid.NewGuid(), .LastName = $"Merge{i}"}).ToList()
+        Dim constraints As New DocumentDimensionsConstraints With {.ValidDocumentDimensions = True}
+        Dim run = Async Function(file As Byte()) As Task(Of SortedDictionary(Of RentManagerExtendedLetterRecipients, Alvinex.Core.Models.Common.MailFuzeResult))
+                      Dim part As New LetterPart With {.Type = LetterPartType.MergeFile, .IsMergeFile = True, .FixedFileId = Await UploadAttachment(file)}
+                      Return Await New MultiLetterGenerator(Of RentManagerExtendedLetterRecipients)(Blobs(), Nothing, RentManagerUrl, RentManagerToken,
+                          Guid.NewGuid(), {part}, constraints, "letters", New DateTime(2026, 3, 5), recipients).Run(False, Nothing)
+                  End Function
+        ' Two Letter pages for the first recipient, then two shorter ones for the second.
+        Dim mergeFile As Byte()
+        Using doc As New PdfSharp.Pdf.PdfDocument, ms As New MemoryStream
+            For Each height In {792, 792, 700, 700}
+                doc.AddPage().Height = PdfSharp.Drawing.XUnit.FromPoint(height)
+            Next
+            doc.Save(ms, False)
+            mergeFile = ms.ToArray()
+        End Using
+
+        Dim split = Await run(mergeFile)
+        Dim unbalanced = Await run(MakePdf(3))
+
+        For Each recipient In recipients
+            Dim result = split(recipient)
+            Assert.True(result.IsSuccess, result.Message)
+            Using pdf = UglyToad.PdfPig.PdfDocument.Open(Await ReadBlob("letters", result.Value.Blob))
+                Assert.Equal(If(recipient Is recipients(0), {792.0, 792.0}, {700.0, 700.0}), pdf.GetPages().Select(Function(p) Math.Round(p.Height)))
+            End Using
+        Next
+        Assert.All(unbalanced.Values, Sub(r) Assert.Equal((False, "Page count mismatch; The number of pages / recipient in the merge file don't balance."), (r.IsSuccess, r.Message)))
     End Function
 
 End Class
