@@ -15,10 +15,18 @@ mkdir -p "$STANDINS_DIR"
 
 running() { [ -f "$STANDINS_DIR/$1.pid" ] && kill -0 "$(cat "$STANDINS_DIR/$1.pid")" 2>/dev/null; }
 
+# stop NAME: TERM, and KILL if it has not exited after 5 s (Azurite closes its port but may linger)
 stop() {
-  if running "$1"; then kill "$(cat "$STANDINS_DIR/$1.pid")" && echo "stopped $1"; fi
-  rm -f "$STANDINS_DIR/$1.pid"
+  running "$1" || { rm -f "$STANDINS_DIR/$1.pid"; return 0; }
+  local pid; pid="$(cat "$STANDINS_DIR/$1.pid")"
+  kill "$pid"
+  for _ in $(seq 1 10); do kill -0 "$pid" 2>/dev/null || break; sleep 0.5; done
+  kill -0 "$pid" 2>/dev/null && kill -9 "$pid"
+  rm -f "$STANDINS_DIR/$1.pid"; echo "stopped $1"
 }
+
+# in_use NAME URL: something not started here already answers at URL
+in_use() { curl -s -o /dev/null "$2" && { echo "$2 is taken by another process; set the port variables above" >&2; return 0; }; return 1; }
 
 # wait_for NAME URL: until the URL gives any HTTP answer (60 s at most)
 wait_for() {
@@ -37,7 +45,7 @@ if [ "${1:-}" = "stop" ]; then
 fi
 
 # Azurite
-if ! running azurite; then
+if ! running azurite && ! in_use azurite "http://127.0.0.1:$AZURITE_BLOB_PORT/"; then
   [ -x "$ROOT/node_modules/.bin/azurite-blob" ] || (cd "$ROOT" && npm ci --no-audit --no-fund)
   mkdir -p "$STANDINS_DIR/azurite"
   "$ROOT/node_modules/.bin/azurite-blob" --blobHost 127.0.0.1 --blobPort "$AZURITE_BLOB_PORT" \
@@ -46,7 +54,7 @@ if ! running azurite; then
 fi
 
 # stubs/Hosts (run from its output folder, so its appsettings.json is read)
-if ! running hosts; then
+if ! running hosts && ! in_use hosts "$HOSTS_URL/"; then
   dotnet build "$ROOT/stubs/Hosts/Hosts.csproj" -c Release -o "$STANDINS_DIR/hosts-bin" -v q -nologo >"$STANDINS_DIR/hosts-build.log" 2>&1 \
     || { cat "$STANDINS_DIR/hosts-build.log" >&2; exit 1; }
   (cd "$STANDINS_DIR/hosts-bin" && exec dotnet Hosts.dll --urls "$HOSTS_URL" >"$STANDINS_DIR/hosts.log" 2>&1) &

@@ -5,5 +5,6 @@ var builder = WebApplication.CreateBuilder(args);
 var app = builder.Build();
 
 app.MapGet("/", () => "stand-in hosts");
+app.MapRentvine();
 
 app.Run();
