@@ -6,5 +6,6 @@ var app = builder.Build();
 
 app.MapGet("/", () => "stand-in hosts");
 app.MapRentvine();
+app.MapManageAmerica();
 
 app.Run();
