@@ -20,8 +20,8 @@ public static class ManageAmerica
         ["batches"] = "batchId",
         ["documents"] = "documentId",
         ["templates"] = "templateId",
-        ["users"] = "userId",
-        ["managers"] = "userId",
+        ["users"] = "userKey",
+        ["managers"] = "userKey",
         ["communities"] = "communityId",
         ["notes"] = "noteId",
     };
@@ -30,14 +30,14 @@ public static class ManageAmerica
     {
         var settings = app.Configuration.GetSection("ManageAmerica");
         var prefix = settings["PathPrefix"] ?? "/manageamerica";
-        var store = new ConcurrentDictionary<string, ConcurrentDictionary<int, JsonObject>>();
-        var contents = new ConcurrentDictionary<int, byte[]>();
+        var store = new ConcurrentDictionary<string, ConcurrentDictionary<string, JsonObject>>();
+        var contents = new ConcurrentDictionary<string, byte[]>();
         var tokens = new ConcurrentDictionary<string, (string UserKey, DateTime Expires)>();
         var faults = new FaultQueue();
         int nextId = 1000;
 
-        ConcurrentDictionary<int, JsonObject> Of(string collection) => store.GetOrAdd(collection, _ => new());
-        List<JsonObject> All(string collection) => Of(collection).OrderBy(p => p.Key).Select(p => (JsonObject)p.Value.DeepClone()).ToList();
+        ConcurrentDictionary<string, JsonObject> Of(string collection) => store.GetOrAdd(collection, _ => new());
+        List<JsonObject> All(string collection) => Of(collection).OrderBy(p => int.TryParse(p.Key, out var n) ? n : int.MaxValue).ThenBy(p => p.Key).Select(p => (JsonObject)p.Value.DeepClone()).ToList();
 
         // The token service: client credentials and the user key the token is for.
         var auth = app.MapGroup(settings["AuthPathPrefix"] ?? "/manageamerica-auth");
@@ -88,7 +88,7 @@ public static class ManageAmerica
             var body = await JsonNode.ParseAsync(request.Body);
             foreach (var record in (body is JsonArray array ? array.ToList() : new List<JsonNode?> { body }).OfType<JsonObject>())
             {
-                if ((int?)record[idField] is not int id)
+                if (record[idField]?.ToString() is not { Length: > 0 } id)
                 {
                     return Rentvine.Error(400, $"A {collection} record needs {idField}");
                 }
@@ -117,7 +117,7 @@ public static class ManageAmerica
                 .Select(b => { b["documentCount"] = DocumentsOf((int)b["batchId"]!).Count; return b; })));
         api.MapGet("/api/v1/Batch/{batchId:int}", (int batchId, HttpRequest request) =>
         {
-            if (!Of("batches").TryGetValue(batchId, out var stored))
+            if (!Of("batches").TryGetValue(batchId.ToString(), out var stored))
             {
                 return Rentvine.Error(404, $"Batch {batchId} not found");
             }
@@ -139,12 +139,12 @@ public static class ManageAmerica
 
         // Documents: list (filtered by their batch's date and user), one file, a batch's files as one zip.
         api.MapGet("/api/v1/Document", (string? sinceDate, string? ofUser) =>
-            Json(All("documents").Where(d => Of("batches").TryGetValue((int?)d["batchId"] ?? 0, out var b) && Since(b, sinceDate) && OfUser(b, ofUser))
+            Json(All("documents").Where(d => Of("batches").TryGetValue(d["batchId"]?.ToString() ?? "", out var b) && Since(b, sinceDate) && OfUser(b, ofUser))
                 .Select(PublicDocument)));
         api.MapGet("/api/v1/Document/{batchId:int}/{documentId:int}", (int batchId, int documentId) =>
         {
-            if (!Of("documents").TryGetValue(documentId, out var document) || (int?)document["batchId"] != batchId
-                || !contents.TryGetValue(documentId, out var bytes))
+            if (!Of("documents").TryGetValue(documentId.ToString(), out var document) || (int?)document["batchId"] != batchId
+                || !contents.TryGetValue(documentId.ToString(), out var bytes))
             {
                 return Rentvine.Error(404, $"Document {documentId} not found in batch {batchId}");
             }
@@ -152,7 +152,7 @@ public static class ManageAmerica
         });
         api.MapGet("/api/v1/Document/{batchId:int}", (int batchId) =>
         {
-            if (!Of("batches").ContainsKey(batchId))
+            if (!Of("batches").ContainsKey(batchId.ToString()))
             {
                 return Rentvine.Error(404, $"Batch {batchId} not found");
             }
@@ -161,7 +161,7 @@ public static class ManageAmerica
             {
                 foreach (var document in Of("documents").Values.Where(d => (int?)d["batchId"] == batchId).OrderBy(d => (int?)d["documentId"]))
                 {
-                    if (contents.TryGetValue((int)document["documentId"]!, out var bytes))
+                    if (contents.TryGetValue(document["documentId"]!.ToString(), out var bytes))
                     {
                         using var entry = archive.CreateEntry(FileName(document)).Open();
                         entry.Write(bytes);
@@ -174,7 +174,7 @@ public static class ManageAmerica
         // A note on a document: multipart form with "notes" and an optional "file".
         api.MapPost("/api/v1/Document/notes/{documentId:int}", async (int documentId, HttpRequest request) =>
         {
-            if (!Of("documents").ContainsKey(documentId))
+            if (!Of("documents").ContainsKey(documentId.ToString()))
             {
                 return Rentvine.Error(404, $"Document {documentId} not found");
             }
@@ -195,7 +195,7 @@ public static class ManageAmerica
                 note["fileName"] = file.FileName;
                 note["fileSize"] = file.Length;
             }
-            Of("notes")[(int)note["noteId"]!] = note;
+            Of("notes")[note["noteId"]!.ToString()] = note;
             return Json(note.DeepClone());
         });
 
@@ -203,8 +203,7 @@ public static class ManageAmerica
         api.MapGet("/api/v1/Template", (string? sinceDate, string? ofUser) =>
             Json(All("templates").Where(t => Since(t, sinceDate) && OfUser(t, ofUser))));
         api.MapGet("/api/v1/Users", (int? communityID) =>
-            Json(All("users").Where(u => communityID is null || (u["communityIds"] as JsonArray)?.Any(c => (int?)c == communityID) == true
-                                                              || (int?)u["communityId"] == communityID)));
+            Json(All("users").Where(u => communityID is null || (u["communities"] as JsonArray)?.Any(c => (int?)c == communityID) == true)));
         api.MapGet("/api/v1/Managers", () => Json(All("managers")));
         api.MapGet("/api/v1/Community", (string? ofUser) =>
             Json(All("communities").Where(c => ofUser is null
