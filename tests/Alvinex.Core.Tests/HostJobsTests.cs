@@ -88,6 +88,8 @@ Select Cast(SCOPE_IDENTITY() As int)",
         services.AddTransient<LeaseService>();
         services.AddTransient<OwnerService>();
         services.AddTransient<FileService>();
+        services.AddTransient<MassLetterService>();
+        services.AddTransient<ContactService>();
         services.AddTransient<CombinedLetterService>();
         services.AddTransient<CombinedNoteService>();
 
@@ -271,6 +273,39 @@ public class HostJobsTests : IClassFixture<StandIns>
     }
 
     [Fact]
+    public async Task Rentvine_MassLetter_ListsRecipientsTheirAddressesAndSavesTheLetterIntoBlobStorage()
+    {
+        int bulk = _run + 60, contact = _run + 61;
+        var uploaded = await _hosts.Rentvine<FileService>().UploadFile(new MemoryStream("%PDF bulk"u8.ToArray()), $"bulk-{_run}.pdf");
+        await _hosts.Seed("rentvine", "bulkLetters", new JsonArray(
+            new JsonObject { ["bulkLetter"] = new JsonObject { ["bulkLetterID"] = $"{bulk}", ["letterTemplateID"] = $"{_run}", ["isProcessed"] = "1", ["fileID"] = uploaded!.File!.FileID } },
+            new JsonObject { ["bulkLetter"] = new JsonObject { ["bulkLetterID"] = $"{bulk + 1}", ["letterTemplateID"] = $"{_run + 1}", ["isProcessed"] = "0" } }));
+        await _hosts.Seed("rentvine", $"bulkLetterRecipients/{bulk}", new JsonArray(new JsonObject
+        {
+            ["letter"] = new JsonObject { ["letterID"] = $"{bulk + 2}", ["bulkLetterID"] = $"{bulk}" },
+            ["contact"] = new JsonObject { ["contactID"] = $"{contact}", ["name"] = "Cy Reed" },
+        }));
+        await _hosts.Seed("rentvine", $"contactAddresses/{contact}", new JsonArray(new JsonObject
+        {
+            ["contactAddressID"] = "1", ["contactID"] = $"{contact}", ["isPrimary"] = "1", ["address"] = "9 Pine Rd", ["city"] = "Reno", ["stateID"] = "NV", ["postalCode"] = "89501",
+        }));
+        var massLetters = _hosts.Rentvine<MassLetterService>();
+
+        var listed = await massLetters.GetMassLetters(new MassLetterQueryParameters { LetterTemplateIDs = new() { $"{_run}" } });
+        var recipient = Assert.Single((await massLetters.GetMassLetterRecipients(bulk))!);
+        var address = Assert.Single((await _hosts.Rentvine<ContactService>().GetContactAddresses(int.Parse(recipient.Contact.ContactID))));
+        var saved = await _hosts.Rentvine<CombinedLetterService>().GetMassLetter(_hosts.Blobs, _hosts.Container, "bulk", "acme", bulk);
+        var unprocessed = await _hosts.Rentvine<CombinedLetterService>().GetMassLetter(_hosts.Blobs, _hosts.Container, "bulk", "acme", bulk + 1);
+
+        Assert.Equal($"{bulk}", Assert.Single(listed!).BulkLetter.BulkLetterID);
+        Assert.Equal("Cy Reed", recipient.Contact.Name);
+        Assert.Equal("Reno", address.City);
+        Assert.True(saved.IsSuccess, saved.Message);
+        Assert.Equal("%PDF bulk", await _hosts.ReadBlob($"bulk/bulk-{_run}.pdf"));
+        Assert.False(unprocessed.IsSuccess);
+    }
+
+    [Fact]
     public async Task Rentvine_AddNoteWithFile_UploadsTheBlobAndAttachesItToTheNote()
     {
         var file = new AzureFileDefinition(_hosts.Container, $"notes/receipt-{_run}.pdf", contentType: "application/pdf");
@@ -346,8 +381,11 @@ public class HostJobsTests : IClassFixture<StandIns>
         await SeedBatch(batch, 3);
 
         var result = await _hosts.Dcc<DccDocumentService>().GetAllDocumentsInBatch(_hosts.Blobs, _hosts.Container, "dcc", batch);
+        var one = await _hosts.Dcc<DccDocumentService>().GetDocument(_hosts.Blobs, _hosts.Container, "dcc-one", "acme", batch, batch + 3);
 
         Assert.True(result.IsSuccess, result.Message);
+        Assert.True(one.IsSuccess, one.Message);
+        Assert.Equal($"%PDF {batch + 3}", await _hosts.ReadBlob($"dcc-one/doc-{batch + 3}.pdf"));
         Assert.Equal(new[] { $"dcc/doc-{batch + 1}.pdf", $"dcc/doc-{batch + 2}.pdf", $"dcc/doc-{batch + 3}.pdf" },
             result.Value!.Select(r => r.Value!.Blob));
         Assert.Equal($"%PDF {batch + 2}", await _hosts.ReadBlob($"dcc/doc-{batch + 2}.pdf"));
