@@ -398,12 +398,18 @@ public class HostJobsTests : IClassFixture<StandIns>
         await SeedBatch(batch, 1);
         var documents = _hosts.Dcc<DccDocumentService>();
 
+        var receipt = new AzureFileDefinition(_hosts.Container, $"dcc-notes/receipt-{_run}.pdf", contentType: "application/pdf");
+        await _hosts.Blobs.SaveAsync(new SaveBlobStreamRequest(new MemoryStream("%PDF receipt"u8.ToArray()), receipt), default);
+
         var added = await documents.AddNote(batch + 1, $"Mailed certified {_run}");
+        var withFile = await documents.AddNote(_hosts.Blobs, receipt, batch + 1, $"Receipt {_run}");
         var unknown = await documents.AddNote(batch + 9, "lost");
 
         Assert.True(added.IsSuccess, added.Message);
-        Assert.Contains(await _hosts.Stored("manageamerica", "notes"),
-            n => (int)n!["documentId"]! == batch + 1 && n["notes"]!.ToString() == $"Mailed certified {_run}");
+        Assert.True(withFile.IsSuccess, withFile.Message);
+        var notes = await _hosts.Stored("manageamerica", "notes");
+        Assert.Contains(notes, n => (int)n!["documentId"]! == batch + 1 && n["notes"]!.ToString() == $"Mailed certified {_run}");
+        Assert.Contains(notes, n => n!["notes"]!.ToString() == $"Receipt {_run}" && n["fileName"]!.ToString() == $"receipt-{_run}.pdf");
         Assert.False(unknown.IsSuccess);
         Assert.Contains($"Document {batch + 9} not found", unknown.Message);
     }
