@@ -222,10 +222,11 @@ public static class ManageAmerica
 
     private static string FileName(JsonObject document) => document["fileName"]?.ToString() ?? $"{document["documentId"]}.pdf";
 
-    // sinceDate comes as MM-dd-yyyy and keeps records created on or after it.
+    // sinceDate comes as MM-dd-yyyy and keeps records created on or after it (a sinceDate in another form keeps none).
     private static bool Since(JsonObject record, string? sinceDate) =>
         sinceDate is null || (DateTime.TryParse(record["createdDate"]?.ToString(), CultureInfo.InvariantCulture, out var created)
-                              && created.Date >= DateTime.ParseExact(sinceDate, "MM-dd-yyyy", CultureInfo.InvariantCulture));
+                              && DateTime.TryParseExact(sinceDate, "MM-dd-yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out var since)
+                              && created.Date >= since);
 
     private static bool OfUser(JsonObject record, string? ofUser) =>
         string.IsNullOrEmpty(ofUser) || record["userKey"]?.ToString() == ofUser || record["createdBy"]?.ToString() == ofUser;

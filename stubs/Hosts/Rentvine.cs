@@ -119,7 +119,15 @@ public static class Rentvine
         // Bulk letters.
         api.MapGet("/api/manager/letters/bulk", (int? page, int? pageSize, string? dateTimeCreatedMin, string? objectTypeIDs, string? letterTemplateIDs) =>
         {
-            var since = dateTimeCreatedMin is null ? (DateTime?)null : DateTime.Parse(dateTimeCreatedMin, CultureInfo.InvariantCulture);
+            DateTime? since = null;
+            if (dateTimeCreatedMin is not null)
+            {
+                if (!DateTime.TryParse(dateTimeCreatedMin, CultureInfo.InvariantCulture, out var min))
+                {
+                    return Error(400, $"dateTimeCreatedMin '{dateTimeCreatedMin}' is not a date");
+                }
+                since = min;
+            }
             var letters = Where("bulkLetters", r =>
             {
                 var letter = r["bulkLetter"]!;
