@@ -101,6 +101,9 @@ Select Cast(SCOPE_IDENTITY() As int)",
         services.AddTransient<DccBatchService>();
         services.AddTransient<DccDocumentService>();
         services.AddTransient<DccCommunityService>();
+        services.AddTransient<DccTemplateService>();
+        services.AddTransient<DccUserService>();
+        services.AddTransient<DccManagerService>();
         return services.BuildServiceProvider();
     }
 
@@ -433,6 +436,28 @@ Values (@AddressID, @ClientID, @CommunityID, 'Elm Court', 'B1', '1 Elm St', 'Aus
         var stored = Assert.Single(fromDatabase);
         Assert.Equal(_run + 1, stored.CommunityId);
         Assert.Equal("1 Elm St", Assert.Single(stored.Addresses).Street);
+    }
+
+    [Fact]
+    public async Task Dcc_ListsTemplatesSinceADateOfAUser_UsersOfACommunity_AndManagers()
+    {
+        var author = Guid.NewGuid().ToString();
+        var (member, other, manager) = (Guid.NewGuid().ToString(), Guid.NewGuid().ToString(), Guid.NewGuid().ToString());
+        await _hosts.Seed("manageamerica", "templates", new JsonArray(
+            new JsonObject { ["templateId"] = _run + 1, ["templateName"] = "Notice", ["createdBy"] = author, ["createdDate"] = "2026-03-05T09:00:00" },
+            new JsonObject { ["templateId"] = _run + 2, ["templateName"] = "Old notice", ["createdBy"] = author, ["createdDate"] = "2025-01-05T09:00:00" }));
+        await _hosts.Seed("manageamerica", "users", new JsonArray(
+            new JsonObject { ["userKey"] = member, ["lastName"] = "Member", ["communities"] = new JsonArray(_run + 7) },
+            new JsonObject { ["userKey"] = other, ["lastName"] = "Other", ["communities"] = new JsonArray(_run + 8) }));
+        await _hosts.Seed("manageamerica", "managers", new JsonObject { ["userKey"] = manager, ["lastName"] = "Manager" });
+
+        var templates = await _hosts.Dcc<DccTemplateService>().GetTemplates(new DateTime(2026, 3, 1), author);
+        var users = await _hosts.Dcc<DccUserService>().GetUsers(_run + 7);
+        var managers = await _hosts.Dcc<DccManagerService>().GetUsers();
+
+        Assert.Equal("Notice", Assert.Single(templates).TemplateName);
+        Assert.Equal(member, Assert.Single(users).UserKey);
+        Assert.Contains(managers, m => m.UserKey == manager);
     }
 
     [Fact]
