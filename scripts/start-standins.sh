@@ -2,6 +2,7 @@
 # Starts the hosts the libraries talk to, on 127.0.0.1, in the background:
 #   Azurite (Azure Blob Storage emulator, npm)   http://127.0.0.1:10000/devstoreaccount1
 #   stubs/Hosts (the HTTP stand-ins)             http://127.0.0.1:5080  (/rentvine, /manageamerica, ...)
+#   stubs/SqlServer (SQL Server stand-in, TDS)   127.0.0.1:14330, loaded from database/*.sql
 # Each one's PID goes to $STANDINS_DIR/<name>.pid and its output to $STANDINS_DIR/<name>.log.
 #   scripts/start-standins.sh         start what is not running yet, wait until each answers
 #   scripts/start-standins.sh stop    stop what was started
@@ -11,6 +12,7 @@ ROOT="$(cd "$(dirname "$0")/.." && pwd)"
 STANDINS_DIR="${STANDINS_DIR:-/tmp/alvinex-standins}"
 AZURITE_BLOB_PORT="${AZURITE_BLOB_PORT:-10000}"
 HOSTS_URL="${HOSTS_URL:-http://127.0.0.1:5080}"
+SQLSERVER_PORT="${SQLSERVER_PORT:-14330}"
 mkdir -p "$STANDINS_DIR"
 
 running() { [ -f "$STANDINS_DIR/$1.pid" ] && kill -0 "$(cat "$STANDINS_DIR/$1.pid")" 2>/dev/null; }
@@ -40,6 +42,7 @@ wait_for() {
 
 if [ "${1:-}" = "stop" ]; then
   stop hosts
+  stop sqlserver
   stop azurite
   exit 0
 fi
@@ -60,6 +63,17 @@ if ! running hosts && ! in_use hosts "$HOSTS_URL/"; then
   (cd "$STANDINS_DIR/hosts-bin" && exec dotnet Hosts.dll --urls "$HOSTS_URL" >"$STANDINS_DIR/hosts.log" 2>&1) &
   echo $! >"$STANDINS_DIR/hosts.pid"
 fi
+
+# stubs/SqlServer (a fresh in-memory database from database/*.sql at each start)
+if ! running sqlserver && ! (exec 3<>"/dev/tcp/127.0.0.1/$SQLSERVER_PORT") 2>/dev/null; then
+  dotnet build "$ROOT/stubs/SqlServer/SqlServer.csproj" -c Release -o "$STANDINS_DIR/sqlserver-bin" -v q -nologo >"$STANDINS_DIR/sqlserver-build.log" 2>&1 \
+    || { cat "$STANDINS_DIR/sqlserver-build.log" >&2; exit 1; }
+  dotnet "$STANDINS_DIR/sqlserver-bin/Stubs.SqlServer.dll" --port "$SQLSERVER_PORT" --schema "$ROOT/database" >"$STANDINS_DIR/sqlserver.log" 2>&1 &
+  echo $! >"$STANDINS_DIR/sqlserver.pid"
+fi
+for _ in $(seq 1 60); do (exec 3<>"/dev/tcp/127.0.0.1/$SQLSERVER_PORT") 2>/dev/null && break; sleep 0.5; done
+(exec 3<>"/dev/tcp/127.0.0.1/$SQLSERVER_PORT") 2>/dev/null || { echo "sqlserver did not answer on $SQLSERVER_PORT" >&2; cat "$STANDINS_DIR/sqlserver.log" >&2; exit 1; }
+echo "sqlserver answers at 127.0.0.1:$SQLSERVER_PORT"
 
 wait_for azurite "http://127.0.0.1:$AZURITE_BLOB_PORT/devstoreaccount1?comp=list"
 wait_for hosts "$HOSTS_URL/"

@@ -17,6 +17,6 @@ fi
 
 dotnet build Alvinex.sln -nologo -v q
 bash scripts/start-mariadb.sh
-trap 'bash scripts/start-standins.sh stop' EXIT
+trap 'bash scripts/start-standins.sh stop; mariadb-admin --no-defaults --protocol=socket -S "${RM_DB_DIR:-/tmp/rentmanager-mariadb}/mariadb.sock" -u "$(id -un)" shutdown || true' EXIT
 bash scripts/start-standins.sh
 dotnet test Alvinex.sln --no-build -nologo
