@@ -21,13 +21,13 @@ namespace Alvinex.Core.Tests;
 /// <summary>
 /// Alvinex.Core's host jobs (blob storage, Rentvine, ManageAmerica DCC, retries) through its own classes as DI joins
 /// them, against the hosts scripts/start-standins.sh starts: Azurite, stubs/Hosts and the SQL Server stand-in. Their
-/// addresses come from ALVINEX_BLOB_CONNECTION, ALVINEX_HOSTS_URL and ALVINEX_SQL_CONNECTION.
+/// addresses come from ALVINEX_BLOB, ALVINEX_HOSTS_URL and ALVINEX_SQL.
 /// </summary>
 public class StandIns : IDisposable
 {
-    public static readonly string BlobConnection = Environment.GetEnvironmentVariable("ALVINEX_BLOB_CONNECTION") ?? "UseDevelopmentStorage=true";
+    public static readonly string BlobConnection = Environment.GetEnvironmentVariable("ALVINEX_BLOB") ?? "UseDevelopmentStorage=true";
     public static readonly string HostsUrl = (Environment.GetEnvironmentVariable("ALVINEX_HOSTS_URL") ?? "http://127.0.0.1:5080").TrimEnd('/');
-    public static readonly string SqlConnection = Environment.GetEnvironmentVariable("ALVINEX_SQL_CONNECTION")
+    public static readonly string SqlConnection = Environment.GetEnvironmentVariable("ALVINEX_SQL")
         ?? "Server=127.0.0.1,14330;Database=Alvinex;User ID=sa;Password=stand-in;Encrypt=False";
 
     // Ids of this run, so runs against long-lived stand-ins do not meet each other's records.
