@@ -32,7 +32,7 @@ Public Class MailStatusTests
             New JobStatusRequest With {.ID = second.JobId, .RecipientName = "Dana Confirmed"},
             New JobStatusRequest With {.ID = 77, .RecipientName = "Unknown Job"}}}
 
-        Dim helper As New ConfirmationOfMailingHelper(Blobs(), Blobs(), transaction, False, SqlConnection, RentManagerUrl, RentManagerToken,
+        Dim helper As New ConfirmationOfMailingHelper(Blobs(), Blobs(), transaction, False, SqlConnectionString, RentManagerRestUrl, RentManagerApiToken,
             C2MUrl, C2MAuth, request, "Failed", "Success", storage)
         Dim result = Await helper.Process(Function(location) 1)
 
@@ -61,7 +61,7 @@ Public Class MailStatusTests
             New JobStatusRequest With {.ID = certified.JobId, .RecipientName = "Dana Receipt"},
             New JobStatusRequest With {.ID = plain.JobId, .RecipientName = "Dana NoReceipt"}}}
 
-        Dim helper As New ElectronicReturnReceiptHelper(Blobs(), Blobs(), transaction, False, SqlConnection, RentManagerUrl, RentManagerToken,
+        Dim helper As New ElectronicReturnReceiptHelper(Blobs(), Blobs(), transaction, False, SqlConnectionString, RentManagerRestUrl, RentManagerApiToken,
             C2MUrl, C2MAuth, request, "Failed", "Success", storage)
         Dim result = helper.Process(Function(location) 1)
 
@@ -92,8 +92,8 @@ Public Class MailStatusTests
                 .AttachNotesResult = New PFResult, .MailingHistoryCategoryID = 7})
         Next
 
-        Dim helper As New MailStatusAttachmentHelper(Of ElectronicReturnReceiptResult)(Blobs(), transaction, SqlConnection, RentManagerUrl,
-            RentManagerToken, "Failed", "Success", "Electronic Return Receipt")
+        Dim helper As New MailStatusAttachmentHelper(Of ElectronicReturnReceiptResult)(Blobs(), transaction, SqlConnectionString, RentManagerRestUrl,
+            RentManagerApiToken, "Failed", "Success", "Electronic Return Receipt")
         Dim attached = Await helper.Process(results)
 
         Assert.Equal({(jobs(0), True), (jobs(1), False)}, attached.Select(Function(r) (r.Recipient.JobStatus.ID, r.IsSuccess)).OrderBy(Function(r) r.Item1))

@@ -16,12 +16,12 @@ Public Class MailingCostTests
             Function(i) New LetterRecipients With {.LetterRecipientID = PostRentManager("Tenants", New JObject From {{"FirstName", $"Cost{i}"}, {"LastName", "Tenant"}})("TenantID")}).ToList()
 
         Dim mail As New Mail
-        Dim letterInfo = mail.GetRentManagerLetterInfo(Blobs(), SqlConnection, RentManagerUrl, RentManagerToken,
+        Dim letterInfo = mail.GetRentManagerLetterInfo(Blobs(), SqlConnectionString, RentManagerRestUrl, RentManagerApiToken,
             template("LetterTemplateID"), LetterPartType.FullLetter, 1, True, recipients)
         Assert.Equal((0, 1), (letterInfo.ReturnCode, CInt(letterInfo.DocumentPageCount)))
         Assert.False(letterInfo.DocumentNeedsResize)
 
-        Dim estimate = mail.GetMailingCostEstimate(SqlConnection, C2MUrl, C2MUser, C2MPassword, letterInfo.DocumentPageCount, recipients,
+        Dim estimate = mail.GetMailingCostEstimate(SqlConnectionString, C2MUrl, C2MUserName, C2MUserPassword, letterInfo.DocumentPageCount, recipients,
             1, "Letter 8.5 x 11", "Address on Separate Page", "Next Day", "#10 Double Window", "Black and White", "White 24#",
             "Printing One side", "First Class", "Invoice", True, 1, "#9 Single Window", True)
 
@@ -38,7 +38,7 @@ Public Class MailingCostTests
         Await SaveBlob("letters", blob, MakePdf(3, 595, 842))
         Dim mail As New Mail
 
-        Dim info = Await mail.GetFixedLetterInfo(Blobs(), SqlConnection, New DownloadBlobRequest("letters", blob), 1, True)
+        Dim info = Await mail.GetFixedLetterInfo(Blobs(), SqlConnectionString, New DownloadBlobRequest("letters", blob), 1, True)
 
         Assert.Equal((0, 3, True), (info.ReturnCode, CInt(info.DocumentPageCount), info.DocumentNeedsResize))
     End Function
@@ -48,10 +48,10 @@ Public Class MailingCostTests
     <Fact>
     Public Async Function EstimateFailuresGiveTheirCodes() As Task
         Dim mail As New Mail
-        Dim noRecipients = mail.GetRentManagerLetterInfo(Blobs(), SqlConnection, "http://127.0.0.1:9", RentManagerToken, 1,
+        Dim noRecipients = mail.GetRentManagerLetterInfo(Blobs(), SqlConnectionString, "http://127.0.0.1:9", RentManagerApiToken, 1,
             LetterPartType.FullLetter, 1, True, New List(Of LetterRecipients))
         Dim missing = Await mail.GetFixedLetterInfo(Blobs(), New DownloadBlobRequest("letters", $"fixed/{Guid.NewGuid()}.pdf"), True)
-        Dim unknownClass = mail.GetAlvinexMargin(SqlConnection, "No such class")
+        Dim unknownClass = mail.GetAlvinexMargin(SqlConnectionString, "No such class")
 
         Assert.Equal({-4, -1, -3}, {noRecipients.ReturnCode, missing.ReturnCode, unknownClass.ReturnCode})
     End Function

@@ -16,16 +16,16 @@ Friend Module MailingHosts
         Return If(String.IsNullOrWhiteSpace(value), fallback, value)
     End Function
 
-    Public ReadOnly HostsUrl As String = Setting("ALVINEX_HOSTS_URL", "http://127.0.0.1:5080").TrimEnd("/"c)
-    Public ReadOnly SqlConnection As String = Setting("ALVINEX_SQL", "Server=127.0.0.1,14330;Database=Alvinex;User ID=sa;Password=standin;Encrypt=False;TrustServerCertificate=True")
+    Public ReadOnly HostsBaseUrl As String = Setting("ALVINEX_HOSTS_URL", "http://127.0.0.1:5080").TrimEnd("/"c)
+    Public ReadOnly SqlConnectionString As String = Setting("ALVINEX_SQL", "Server=127.0.0.1,14330;Database=Alvinex;User ID=sa;Password=standin;Encrypt=False;TrustServerCertificate=True")
     Public ReadOnly BlobConnection As String = Setting("ALVINEX_BLOB", "DefaultEndpointsProtocol=http;AccountName=devstoreaccount1;AccountKey=Eby8vdM02xNOcqFlqUwJPLlmEtlCDXJ1OUzFT50uSRZ6IFsuFq2UVErCz4I6tq/K1SZFPTOtr/KBHBeksoGMGw==;BlobEndpoint=http://127.0.0.1:10000/devstoreaccount1;")
 
-    Public ReadOnly Property RentManagerUrl As String = HostsUrl & "/rentmanager"
-    Public Const RentManagerToken As String = "rm-test-token|1"
-    Public ReadOnly Property C2MUrl As String = HostsUrl & "/click2mail"
-    Public Const C2MUser As String = "c2m-test"
-    Public Const C2MPassword As String = "c2m-test-password"
-    Public ReadOnly Property C2MAuth As String = Convert.ToBase64String(Encoding.UTF8.GetBytes(C2MUser & ":" & C2MPassword))
+    Public ReadOnly Property RentManagerRestUrl As String = HostsBaseUrl & "/rentmanager"
+    Public Const RentManagerApiToken As String = "rm-test-token|1"
+    Public ReadOnly Property C2MUrl As String = HostsBaseUrl & "/click2mail"
+    Public Const C2MUserName As String = "c2m-test"
+    Public Const C2MUserPassword As String = "c2m-test-password"
+    Public ReadOnly Property C2MAuth As String = Convert.ToBase64String(Encoding.UTF8.GetBytes(C2MUserName & ":" & C2MUserPassword))
 
     Private ReadOnly Http As New HttpClient
 
@@ -81,8 +81,8 @@ Friend Module MailingHosts
 
     ''' <summary>Reads a list from the Rent Manager stand-in.</summary>
     Public Function GetRentManager(path As String) As JArray
-        Using request As New HttpRequestMessage(HttpMethod.Get, $"{RentManagerUrl}/{path}")
-            request.Headers.Add("X-RM12Api-ApiToken", RentManagerToken.Split("|"c)(0))
+        Using request As New HttpRequestMessage(HttpMethod.Get, $"{RentManagerRestUrl}/{path}")
+            request.Headers.Add("X-RM12Api-ApiToken", RentManagerApiToken.Split("|"c)(0))
             Using response = Http.Send(request)
                 Dim text = response.Content.ReadAsStringAsync().Result
                 Assert.True(response.IsSuccessStatusCode, text)
@@ -93,8 +93,8 @@ Friend Module MailingHosts
 
     ''' <summary>Stores a record in the Rent Manager stand-in and hands back what it saved (with its new id).</summary>
     Public Function PostRentManager(resource As String, record As JObject) As JObject
-        Using request As New HttpRequestMessage(HttpMethod.Post, $"{RentManagerUrl}/{resource}")
-            request.Headers.Add("X-RM12Api-ApiToken", RentManagerToken.Split("|"c)(0))
+        Using request As New HttpRequestMessage(HttpMethod.Post, $"{RentManagerRestUrl}/{resource}")
+            request.Headers.Add("X-RM12Api-ApiToken", RentManagerApiToken.Split("|"c)(0))
             request.Content = New StringContent(record.ToString(), Encoding.UTF8, "application/json")
             Using response = Http.Send(request)
                 Dim text = response.Content.ReadAsStringAsync().Result
@@ -152,7 +152,7 @@ Friend Module MailingHosts
     Public Function RecordSendMail(jobId As Integer, locationId As Integer, createdOn As DateTime, Optional externalRecipientID As String = Nothing,
                                    Optional source As SendMail.SendMailSource = SendMail.SendMailSource.RentManagerTenant) As Guid
         Dim sendMailId = Guid.NewGuid()
-        Using connection As New Microsoft.Data.SqlClient.SqlConnection(SqlConnection), command = connection.CreateCommand()
+        Using connection As New Microsoft.Data.SqlClient.SqlConnection(SqlConnectionString), command = connection.CreateCommand()
             connection.Open()
             command.CommandText = "INSERT INTO SendMail (ID, ClientID, LocationID, CreatedOn) VALUES (@ID, 1, @LocationID, @CreatedOn)"
             command.Parameters.AddWithValue("@ID", sendMailId)
@@ -160,7 +160,7 @@ Friend Module MailingHosts
             command.Parameters.AddWithValue("@CreatedOn", createdOn)
             command.ExecuteNonQuery()
         End Using
-        Call New C2MJobHelper().SaveJob(SqlConnection, jobId, Guid.NewGuid(), externalRecipientID, Alvinex.Core.Common.Application.MailFuze, source, sendMailId, "user-1", 1)
+        Call New C2MJobHelper().SaveJob(SqlConnectionString, jobId, Guid.NewGuid(), externalRecipientID, Alvinex.Core.Common.Application.MailFuze, source, sendMailId, "user-1", 1)
         Return sendMailId
     End Function
 

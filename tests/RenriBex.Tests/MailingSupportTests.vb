@@ -12,8 +12,8 @@ Public Class MailingSupportTests
             {"Name", "Maple Court"}, {"ShortName", "MAPLE"}, {"IsActive", True},
             {"Addresses", New JArray(New JObject From {{"Street", "400 Maple Ave"}, {"City", "Peoria"}, {"State", "IL"}, {"PostalCode", "61602"}, {"IsPrimary", True}})}})("PropertyID")
 
-        Dim found = Await New RentManagerReturnAddressThisPropertyHelper(RentManagerUrl, RentManagerToken, propertyId).GetThisPropertyAndAddresses()
-        Dim missing = Await New RentManagerReturnAddressThisPropertyHelper(RentManagerUrl, RentManagerToken, 987654).GetThisPropertyAndAddresses()
+        Dim found = Await New RentManagerReturnAddressThisPropertyHelper(RentManagerRestUrl, RentManagerApiToken, propertyId).GetThisPropertyAndAddresses()
+        Dim missing = Await New RentManagerReturnAddressThisPropertyHelper(RentManagerRestUrl, RentManagerApiToken, 987654).GetThisPropertyAndAddresses()
 
         Assert.Equal("Maple Court", found.propertyName)
         Dim address = Assert.Single(found.propertyAddresses)
@@ -48,7 +48,7 @@ Public Class MailingSupportTests
     Public Sub AddressWizardTemplatesAreSavedListedAndRetired()
         Dim clientId = New Random().Next(10_000, 1_000_000)
         Dim userId = Guid.NewGuid().ToString()
-        Using connection As New Microsoft.Data.SqlClient.SqlConnection(SqlConnection), command = connection.CreateCommand()
+        Using connection As New Microsoft.Data.SqlClient.SqlConnection(SqlConnectionString), command = connection.CreateCommand()
             connection.Open()
             command.CommandText = "INSERT INTO [security].[AspNetUsers] (Id, UserName, Email) VALUES (@Id, @UserName, @Email)"
             command.Parameters.AddWithValue("@Id", userId)
@@ -64,17 +64,17 @@ Public Class MailingSupportTests
                 New AddressWizardTemplateMarker With {.Marker = New AddressWizardMarker With {.ID = 2}, .CapturedText = "Jane Owner", .X = 40, .Y1 = 100, .Y2 = 160, .Width = 250, .Height = 60},
                 New AddressWizardTemplateMarker With {.Marker = New AddressWizardMarker With {.ID = 3}, .X = 400, .Y1 = 20, .Y2 = 40, .Width = 100, .Height = 20}}}
 
-        Dim id = helper.SaveTemplate(SqlConnection, template)
-        Dim listed = Assert.Single(helper.GetClientTemplates(SqlConnection, clientId, includeThumbnails:=True))
-        Dim deletedByOther = helper.DeleteTemplate(SqlConnection, clientId + 1, id)
-        Dim deleted = helper.DeleteTemplate(SqlConnection, clientId, id)
+        Dim id = helper.SaveTemplate(SqlConnectionString, template)
+        Dim listed = Assert.Single(helper.GetClientTemplates(SqlConnectionString, clientId, includeThumbnails:=True))
+        Dim deletedByOther = helper.DeleteTemplate(SqlConnectionString, clientId + 1, id)
+        Dim deleted = helper.DeleteTemplate(SqlConnectionString, clientId, id)
 
         Assert.Equal((id, "wizard.user", AddressWizardPageOption.FixedPageNum, 2), (listed.ID, listed.CreatedBy, listed.PageOption, listed.PageOptionNumPages))
         Assert.Equal(New Byte() {1, 2, 3}, listed.Thumbnail)
         Assert.Equal({(AddressWizardMarkerType.Address, "Jane Owner", 160), (AddressWizardMarkerType.CostCode, "", 40)},
                      listed.Markers.Select(Function(m) (m.Marker.Key, m.CapturedText, m.Y2)).OrderBy(Function(m) m.Key))
         Assert.Equal((False, True), (deletedByOther, deleted))
-        Assert.Empty(helper.GetClientTemplates(SqlConnection, clientId))
+        Assert.Empty(helper.GetClientTemplates(SqlConnectionString, clientId))
     End Sub
 
 End Class

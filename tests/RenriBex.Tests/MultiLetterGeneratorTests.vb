@@ -24,7 +24,7 @@ Public Class MultiLetterGeneratorTests
         Dim transaction = Guid.NewGuid()
         Dim createdOn = New DateTime(2026, 3, 4)
 
-        Dim generator As New MultiLetterGenerator(Of RentManagerExtendedLetterRecipients)(Blobs(), Nothing, RentManagerUrl, RentManagerToken,
+        Dim generator As New MultiLetterGenerator(Of RentManagerExtendedLetterRecipients)(Blobs(), Nothing, RentManagerRestUrl, RentManagerApiToken,
             transaction, parts, constraints, "letters", createdOn, recipients)
         Dim results = Await generator.Run(True, New EnsureEvenPageCountOptions With {.EnsureEvenPageCount = True})
 
@@ -51,7 +51,7 @@ Public Class MultiLetterGeneratorTests
         Dim constraints As New DocumentDimensionsConstraints With {.ValidDocumentDimensions = True}
         Dim run = Async Function(file As Byte()) As Task(Of SortedDictionary(Of RentManagerExtendedLetterRecipients, Alvinex.Core.Models.Common.MailFuzeResult))
                       Dim part As New LetterPart With {.Type = LetterPartType.MergeFile, .IsMergeFile = True, .FixedFileId = Await UploadAttachment(file)}
-                      Return Await New MultiLetterGenerator(Of RentManagerExtendedLetterRecipients)(Blobs(), Nothing, RentManagerUrl, RentManagerToken,
+                      Return Await New MultiLetterGenerator(Of RentManagerExtendedLetterRecipients)(Blobs(), Nothing, RentManagerRestUrl, RentManagerApiToken,
                           Guid.NewGuid(), {part}, constraints, "letters", New DateTime(2026, 3, 5), recipients).Run(False, Nothing)
                   End Function
         ' Two Letter pages for the first recipient, then two shorter ones for the second.
@@ -67,11 +67,11 @@ Public Class MultiLetterGeneratorTests
         Dim split = Await run(mergeFile)
         Dim unbalanced = Await run(MakePdf(3))
 
-        For Each recipient In recipients
-            Dim result = split(recipient)
+        For Each addressee As RentManagerExtendedLetterRecipients In recipients
+            Dim result = split(addressee)
             Assert.True(result.IsSuccess, result.Message)
             Using pdf = UglyToad.PdfPig.PdfDocument.Open(Await ReadBlob("letters", result.Value.Blob))
-                Assert.Equal(If(recipient Is recipients(0), {792.0, 792.0}, {700.0, 700.0}), pdf.GetPages().Select(Function(p) Math.Round(p.Height)))
+                Assert.Equal(If(addressee Is recipients(0), {792.0, 792.0}, {700.0, 700.0}), pdf.GetPages().Select(Function(p) Math.Round(p.Height)))
             End Using
         Next
         Assert.All(unbalanced.Values, Sub(r) Assert.Equal((False, "Page count mismatch; The number of pages / recipient in the merge file don't balance."), (r.IsSuccess, r.Message)))
