@@ -8,5 +8,7 @@ app.MapGet("/", () => "stand-in hosts");
 app.MapClick2Mail();
 app.MapDbBridge();
 app.MapRentManager();
+app.MapRentvine();
+app.MapManageAmerica();
 
 app.Run();
