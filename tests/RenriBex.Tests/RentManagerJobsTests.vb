@@ -186,6 +186,24 @@ Public Class RentManagerJobsTests
         Assert.Equal("MAPLE", CStr(row("PropertyShortName")))
     End Sub
 
+    ' Job 24: the property groups, and the members of one group.
+    <Fact>
+    Public Sub PropertyGroupListsItsMembers()
+        Dim group = _s.Post("PropertyGroups", New With {.Name = Unique("North side "), .GroupID = 1, .UserID = 0})
+        Dim groupID = CInt(group("PropertyGroupID"))
+        Dim member = _s.Post("Properties", New With {.Name = Unique("Birchwood "), .ShortName = "BIRCHW",
+                                                     .PropertyGroups = {New With {.PropertyGroupID = groupID, .Name = CStr(group("Name"))}}})
+        _s.Post("Properties", New With {.Name = Unique("Southgate "), .ShortName = "SOUTHG"})
+        Dim properties As New Properties()
+
+        Dim groups = New PropertyGroup().GetPropertyGroups(_s.RestURL, _s.Token)
+        Dim members = properties.GetPropertiesForGroupUsingEmbeds(_s.RestURL, _s.Token, groupID)
+
+        Assert.Contains(groups.Rows.Cast(Of DataRow), Function(r) CInt(r("PropertyGroupID")) = groupID AndAlso CStr(r("Name")) = CStr(group("Name")))
+        Dim found = Assert.Single(JArray.Parse(members.ReturnDataAsJSON))
+        Assert.Equal(CInt(member("PropertyID")), CInt(found("PropertyID")))
+    End Sub
+
     ' Job 25: the tenant listing a mailing starts from, one row per tenant lease with owner, unit, address and rent
     ' balance; a tenant whose rent balance is under the threshold is left out.
     <Fact>
