@@ -52,7 +52,7 @@ if ! running azurite && ! in_use azurite "http://127.0.0.1:$AZURITE_BLOB_PORT/";
   [ -x "$ROOT/node_modules/.bin/azurite-blob" ] || (cd "$ROOT" && npm ci --no-audit --no-fund)
   mkdir -p "$STANDINS_DIR/azurite"
   "$ROOT/node_modules/.bin/azurite-blob" --blobHost 127.0.0.1 --blobPort "$AZURITE_BLOB_PORT" \
-    --location "$STANDINS_DIR/azurite" --skipApiVersionCheck --loose >"$STANDINS_DIR/azurite.log" 2>&1 &
+    --location "$STANDINS_DIR/azurite" --skipApiVersionCheck --loose --disableTelemetry >"$STANDINS_DIR/azurite.log" 2>&1 &
   echo $! >"$STANDINS_DIR/azurite.pid"
 fi
 
