@@ -137,7 +137,7 @@ SELECT COUNT(JT.C2MJobID) FROM C2MJob JT
         Dim DataProvider As New DataProvider
 
         Dim SendMail As New SendMail
-        Dim SendMailSourcesID = SendMail.GetSourcesID(ConnectionString, ApplicationKey, SendMailSourceKey)
+        Dim SendMailSourcesID = If(ConnectionString Is Nothing, SendMail.GetSourcesID(BridgeParams, ApplicationKey, SendMailSourceKey), SendMail.GetSourcesID(ConnectionString, ApplicationKey, SendMailSourceKey))
         Dim ApplicationID = SendMailSourcesID.Item1
         Dim SendMailSourceID = SendMailSourcesID.Item2
 

@@ -103,9 +103,7 @@ Public Class SendMail
         Dim SendMailSourceID As Integer = CInt(False)
 
         ' Both IDs are fetched in one round trip. The keys are the enum member names.
-        Query = "Select
-(Select ID From Application Where [Key] = '{0}') As ApplicationID,
-(Select ID From SendMailSource Where [Key] = '{1}') As SendMailSourceID"
+        Query = SourcesIDQuery
 
         Using Connection = HelperSQL.GetConnection(connectionString)
             Using Reader = HelperSQL.GetDataReader(Connection, String.Format(Query, applicationKey.ToString(), sendMailSourceKey.ToString()))
@@ -119,6 +117,18 @@ Public Class SendMail
         End Using
 
         Return (ApplicationID, SendMailSourceID)
+    End Function
+
+    Private Const SourcesIDQuery As String = "Select
+(Select ID From Application Where [Key] = '{0}') As ApplicationID,
+(Select ID From SendMailSource Where [Key] = '{1}') As SendMailSourceID"
+
+    ''' <summary>
+    ''' The same IDs read over DbBridge, for callers that reach the database only through it.
+    ''' </summary>
+    Public Function GetSourcesID(ByVal bridgeParams As DbBridgeConnectionParams, ByVal applicationKey As Application, ByVal sendMailSourceKey As SendMailSource) As (Integer, Integer)
+        Dim Row = New DataProvider().GetDataTable(Nothing, bridgeParams, String.Format(SourcesIDQuery, applicationKey.ToString(), sendMailSourceKey.ToString())).Rows(0)
+        Return (CInt(Row(0)), CInt(Row(1)))
     End Function
 
     ''' <summary>

@@ -38,41 +38,75 @@ Insert Into [security].[AspNetUsers] (Id, UserName, Email) Values ('{userId}', '
         Dim client = NewClient()
         Dim request = TenantRequest("B-2", "A-1", "B-2")
         Dim requestJson = JsonConvert.SerializeObject(request, Camel)
-        Dim sendMail As New SendMail
+        Dim audit As New SendMail
         Dim groupId = Guid.NewGuid()
         Dim sendId = Guid.NewGuid()
         Const Source = SendMail.SendMailSource.RentManagerTenant
 
-        sendMail.BeginSendMailGroup(groupId, SqlConnection, requestJson)
-        sendMail.BeginSendMailProcess(groupId, sendId, SqlConnection, client.UserID, client.ClientID, -1, 3, Application.MailFuze, Source, requestJson)
+        audit.BeginSendMailGroup(groupId, SqlConnection, requestJson)
+        audit.BeginSendMailProcess(groupId, sendId, SqlConnection, client.UserID, client.ClientID, -1, 3, Application.MailFuze, Source, requestJson)
 
-        Assert.Contains(sendId, sendMail.GetPendingSendMail(SqlConnection, Application.MailFuze, Source, SendMail.SendMailStep.Start))
-        Assert.DoesNotContain(sendId, sendMail.GetPendingSendMail(SqlConnection, Application.MailFuze, Source, SendMail.SendMailStep.Start))
+        Assert.Contains(sendId, audit.GetPendingSendMail(SqlConnection, Application.MailFuze, Source, SendMail.SendMailStep.Start))
+        Assert.DoesNotContain(sendId, audit.GetPendingSendMail(SqlConnection, Application.MailFuze, Source, SendMail.SendMailStep.Start))
 
-        Await sendMail.AddSendMailProcessDetails(SqlConnection, sendId, Source, SendMail.SendMailStep.Validation, "Validate", requestJson, "{}", True)
-        sendMail.SpoolSendMailItem(SqlConnection, sendId)
-        Dim item = sendMail.GetSpooledSendMailItem(SqlConnection, sendId)
+        Await audit.AddSendMailProcessDetails(SqlConnection, sendId, Source, SendMail.SendMailStep.Validation, "Validate", requestJson, "{}", True)
+        audit.SpoolSendMailItem(SqlConnection, sendId)
+        Dim item = audit.GetSpooledSendMailItem(SqlConnection, sendId)
         Assert.Equal((Source, client.ClientID, 1, False), (item.Source, item.ClientID, item.CurrentStepNumber, item.IsComplete))
-        Assert.Equal("Validation", sendMail.GetSendMailCurrentStep(SqlConnection, sendId))
-        Dim resumed = sendMail.ResumeSendMailProcessAtStep(Of SendMailRentManagerTenantRequest)(SqlConnection, sendId, Source, SendMail.SendMailStep.Validation, Camel)
+        Assert.Equal("Validation", audit.GetSendMailCurrentStep(SqlConnection, sendId))
+        Dim resumed = audit.ResumeSendMailProcessAtStep(Of SendMailRentManagerTenantRequest)(SqlConnection, sendId, Source, SendMail.SendMailStep.Validation, Camel)
         Assert.Equal(request.Recipients.Select(Function(r) r.RecipientID), resumed.Recipients.Select(Function(r) r.RecipientID))
 
         Dim results As New PFResult(Of IList(Of SendMailResult(Of RentManagerTenantRecipient))) With {
             .IsSuccess = True,
             .Value = request.Recipients.Select(Function(r) New SendMailResult(Of RentManagerTenantRecipient) With {
                 .IsSuccess = True, .Recipient = r, .MailResponse = New Mail.MailResponse With {.Status = Mail.MailResponse.MailResponseStatus.Success, .JobID = 4242}}).ToList()}
-        Await sendMail.EndSendMailProcess(SqlConnection, item, results, True, True, 3, 0, Application.MailFuze, Source, "Failed")
+        Await audit.EndSendMailProcess(SqlConnection, item, results, True, True, 3, 0, Application.MailFuze, Source, "Failed")
 
-        Dim stored = sendMail.GetSendMailResults(Of RentManagerTenantRecipient)(SqlConnection, sendId, Camel)
+        Dim stored = audit.GetSendMailResults(Of RentManagerTenantRecipient)(SqlConnection, sendId, Camel)
         Assert.Equal(3, stored.Value.Count)
         Assert.All(stored.Value, Sub(r) Assert.Equal(4242, r.MailResponse.JobID))
-        Assert.DoesNotContain(sendId, sendMail.GetPendingSendMail(SqlConnection, Application.MailFuze, Source, SendMail.SendMailStep.Validation))
+        Assert.DoesNotContain(sendId, audit.GetPendingSendMail(SqlConnection, Application.MailFuze, Source, SendMail.SendMailStep.Validation))
 
-        Dim listing = sendMail.GetSendMailListing(SqlConnection, Application.MailFuze, Date.UtcNow.Date.AddDays(-1), Date.UtcNow.Date, client.UserID, client.ClientID)
+        Dim listing = audit.GetSendMailListing(SqlConnection, Application.MailFuze, Date.UtcNow.Date.AddDays(-1), Date.UtcNow.Date, client.UserID, client.ClientID)
         Dim row = listing.Rows.Cast(Of DataRow).Single()
         Assert.Equal(sendId, CType(row("SendMailID"), Guid))
         Assert.Equal((client.Company, "Complete", 3, "A-1, B-2", "Late Rent Notice"),
                      (CStr(row("CompanyName")), CStr(row("Status")), CInt(row("MailingSuccessCount")), CStr(row("CostCodes")), CStr(row("LetterTemplate"))))
     End Function
+
+    ' Click2Mail job records are saved one at a time and as a queue (a job already saved is not
+    ' saved twice) over SQL, and one over DbBridge; reading them back over either gives the same
+    ' recipients and the send each job belongs to.
+    <Fact>
+    Public Sub JobRecordsAreSavedAndReadOverSqlAndDbBridge()
+        Dim client = NewClient()
+        Dim sendId = Guid.NewGuid()
+        Const Source = SendMail.SendMailSource.RentManagerTenant
+        Dim audit As New SendMail
+        audit.BeginSendMailGroup(Guid.NewGuid(), SqlConnection, "{}")
+        audit.BeginSendMailProcess(Guid.NewGuid(), sendId, SqlConnection, client.UserID, client.ClientID, 12, 3, Application.MailFuze, Source, "{}")
+        Dim bridge As New DbBridgeConnectionParams With {.BridgeURL = HostsUrl & "/dbbridge/", .ClientID = 1, .APIToken = "dbbridge-test-token"}
+        Dim jobs = {Ids.Next(10000000, 99999999), Ids.Next(10000000, 99999999), Ids.Next(10000000, 99999999)}
+        Dim recipients = {Guid.NewGuid(), Guid.NewGuid(), Guid.NewGuid()}
+        Dim helper As New C2MJobHelper
+
+        helper.SaveJob(SqlConnection, jobs(0), recipients(0), "501", Application.MailFuze, Source, sendId, client.UserID, client.ClientID)
+        Dim queue As New C2MJobHelper.SaveJobsQueue(SqlConnection, Application.MailFuze, Source, sendId, client.UserID, client.ClientID)
+        queue.QueueJob(jobs(1), recipients(1), "502")
+        queue.QueueJob(jobs(0), recipients(0), "501")
+        Assert.True(queue.Run())
+        helper.SaveJob(bridge, jobs(2), recipients(2), Nothing, Application.MailFuze, Source, sendId, client.UserID, client.ClientID)
+
+        For Each table In {helper.GetRecipientsForJobs(SqlConnection, jobs), helper.GetRecipientsForJobs(bridge, jobs)}
+            Dim rows = table.Rows.Cast(Of DataRow).OrderBy(Function(r) Array.IndexOf(jobs, CInt(r("C2MJobID")))).ToList()
+            Assert.Equal(recipients, rows.Select(Function(r) CType(r("RecipientID"), Guid)))
+            Assert.Equal({"501", "502", Nothing}, rows.Select(Function(r) If(IsDBNull(r("ExternalRecipientID")), Nothing, CStr(r("ExternalRecipientID")))))
+            Assert.All(rows, Sub(r) Assert.Equal("RentManagerTenant", CStr(r("SourceKey"))))
+        Next
+        Dim info = helper.GetJobsSendMailInfo(bridge, {jobs(1)}).Rows.Cast(Of DataRow).Single()
+        Assert.Equal((sendId, 12), (CType(info("ID"), Guid), CInt(info("LocationID"))))
+        Assert.Equal(3, helper.GetJobsSendMailInfo(SqlConnection, jobs).Rows.Count)
+    End Sub
 
 End Class
