@@ -418,10 +418,12 @@ INSERT INTO SendMailTransactionBill ([ID],[SendMailTransactionID],[SendMailTrans
                 Me.AccountType = Bill.AccountType
                 Me.Amount = Bill.Amount
                 Me.Comment = Bill.Comment
+                Me.DefaultBankOption = Bill.DefaultBankOption
                 Me.DueDate = Bill.DueDate
                 Me.ID = Bill.ID
                 Me.PayMethod = Bill.PayMethod
                 Me.PostDate = Bill.PostDate
+                Me.Reference = Bill.Reference
                 Me.TermID = Bill.TermID
                 Me.TransactionDate = Bill.TransactionDate
 

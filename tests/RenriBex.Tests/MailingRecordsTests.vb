@@ -109,4 +109,54 @@ Insert Into [security].[AspNetUsers] (Id, UserName, Email) Values ('{userId}', '
         Assert.Equal(3, helper.GetJobsSendMailInfo(SqlConnection, jobs).Rows.Count)
     End Sub
 
+    ' A send's transactions: a tenant charge recorded alone and as a queue, the client's invoice with
+    ' its lines matched to their jobs (by MetaTag, or by the "(REF#job)" of the comment when it has
+    ' none), and the bill that references that invoice with its own lines.
+    <Fact>
+    Public Sub ChargesInvoicesAndBillsOfASendAreRecorded()
+        Dim sendId = Guid.NewGuid()
+        Dim jobs = {Ids.Next(10000000, 99999999), Ids.Next(10000000, 99999999)}
+        Dim today = Date.Today
+        Dim transactions As New SendMailTransaction
+        Dim chargeTx = transactions.CreateTransaction(SqlConnection, SendMailTransaction.SendMailTransactionType.RentManagerChargeTenant, sendId)
+        Dim clientTx = transactions.CreateTransaction(SqlConnection, SendMailTransaction.SendMailTransactionType.RentManagerInvoiceAlvinexClient, sendId)
+
+        transactions.CreateCharge(SqlConnection, chargeTx, jobs(0), 9001, 77, "Customer", 3, 14, 12.5D, "Mailing fee")
+        Dim charges As New SendMailTransaction.SaveChargeQueue(SqlConnection, chargeTx)
+        charges.QueueCharge(New Charge With {.ChargeID = 9002, .AccountID = 78, .AccountType = "Customer", .PropertyID = 3, .UnitID = -1,
+                                             .Amount = 4.75D, .Comment = "O'Brien mailing", .TransactionDate = today}, Guid.NewGuid(), jobs(1))
+        Assert.True(charges.Run())
+
+        Dim invoiceRowId = Guid.NewGuid()
+        Dim invoices As New SendMailTransaction.SaveInvoiceQueue(SqlConnection, clientTx)
+        invoices.QueueInvoice(New Invoice With {
+            .InvoiceID = 31, .PropertyID = 1, .AccountID = 7101, .Comment = "2 Mailings", .InvoiceDate = today, .DueDate = today, .TermID = -1,
+            .SubTotal = 3.04D, .TotalAmount = 3.04D, .InvoiceDetails = New List(Of InvoiceDetail) From {
+                New InvoiceDetail With {.InvoiceDetailID = 1, .Comment = "Mailing: Ann Lee", .MetaTag = jobs(0).ToString(), .Quantity = 1, .UnitCost = 1.52D, .ChargeTypeID = 5},
+                New InvoiceDetail With {.InvoiceDetailID = 2, .Comment = $"Mailing: Bo Kim; (REF#{jobs(1)})", .Quantity = 1, .UnitCost = 1.52D, .ChargeTypeID = 5}}},
+            invoiceRowId)
+        Assert.True(invoices.Run())
+
+        Dim bills As New SendMailTransaction.SaveBillQueue(SqlConnection, clientTx)
+        bills.QueueBill(New Bill With {
+            .ID = 41, .AccountID = 12, .AccountType = "Vendor", .Amount = 3.04D, .Comment = "2 Mailings", .Reference = "31",
+            .DefaultBankOption = "Default", .PayMethod = "Check", .TermID = -1, .DueDate = today, .PostDate = today, .TransactionDate = today,
+            .BillDetails = jobs.Select(Function(j) New BillDetail With {.BillDetailID = j Mod 1000, .Amount = 1.52D, .GLAccountID = 60, .Is1099 = True,
+                                                                         .PropertyID = 3, .UnitID = -1, .MetaTag = j.ToString()}).ToList()},
+            Guid.NewGuid(), invoiceRowId)
+        Assert.True(bills.Run())
+
+        Dim sql As New SQLServerHelper
+        Dim rows = Function(query As String) sql.GetDataTable(SqlConnection, query).Rows.Cast(Of DataRow).ToList()
+        Assert.Equal({"RentManagerChargeTenant", "RentManagerInvoiceAlvinexClient"},
+                     rows($"Select TT.[Key] From SendMailTransaction T Inner Join SendMailTransactionType TT On T.SendMailTransactionTypeID = TT.ID Where T.SendMailID = '{sendId}' Order By TT.ID").Select(Function(r) CStr(r(0))))
+        Assert.Equal({(jobs(0), 12.5D, "14"), (jobs(1), 4.75D, "")},
+                     rows($"Select C2MJobID, Amount, UnitID From SendMailTransactionCharge Where SendMailTransactionID = '{chargeTx}'").
+                         Select(Function(r) (CInt(r(0)), CDec(r(1)), r(2).ToString())).OrderBy(Function(c) Array.IndexOf(jobs, c.Item1)))
+        Assert.Equal(jobs, rows($"Select C2MJobID From SendMailTransactionInvoiceDetail Where SendMailTransactionInvoiceID = '{invoiceRowId}' Order By InvoiceDetailID").Select(Function(r) CInt(r(0))))
+        Dim bill = rows($"Select ID, Reference, DefaultBankOption, BillID From SendMailTransactionBill Where SendMailTransactionInvoiceID = '{invoiceRowId}'").Single()
+        Assert.Equal(("31", "Default", 41), (CStr(bill("Reference")), CStr(bill("DefaultBankOption")), CInt(bill("BillID"))))
+        Assert.Equal(jobs.OrderBy(Function(j) j), rows($"Select C2MJobID, Is1099 From SendMailTransactionBillDetail Where SendMailTransactionBillID = '{bill("ID")}' And Is1099 = 1").Select(Function(r) CInt(r(0))).OrderBy(Function(j) j))
+    End Sub
+
 End Class
