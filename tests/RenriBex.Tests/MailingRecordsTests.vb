@@ -159,4 +159,52 @@ Insert Into [security].[AspNetUsers] (Id, UserName, Email) Values ('{userId}', '
         Assert.Equal(jobs.OrderBy(Function(j) j), rows($"Select C2MJobID, Is1099 From SendMailTransactionBillDetail Where SendMailTransactionBillID = '{bill("ID")}' And Is1099 = 1").Select(Function(r) CInt(r(0))).OrderBy(Function(j) j))
     End Sub
 
+    ' The look-up lists: each list reads its table, and the lists for a document class only the
+    ' options the class links (here a class the test adds, linked to one option of each list).
+    <Fact>
+    Public Sub LookUpListsOfferWhatTheDocumentClassLinks()
+        Dim classId = Ids.Next(1000, 999999)
+        Dim className = $"Booklet {classId}"
+        Dim sql As New SQLServerHelper
+        sql.ExecuteSQLStatement(SqlConnection, $"Insert Into C2MDocumentClass (C2MDocumentClassID, C2MDocumentClassName, C2MDocumentClassDescription, DocumentLength, DocumentWidth, AlvinexMargin, HasConfirmationOfMailing, ConfirmationOfMailingAlvinexMargin, IsActive)
+    Values ({classId}, '{className}', 'Booklet', 11.00, 8.50, 0.30, 1, 0.15, 1);
+Insert Into C2MDocumentClassLayout (C2MDocumentClassID, C2MLayoutID) Values ({classId}, 2);
+Insert Into C2MDocumentClassProductionTime (C2MDocumentClassID, C2MProductionTimeID) Values ({classId}, 1);
+Insert Into C2MDocumentClassEnvelope (C2MDocumentClassID, C2MEnvelopeID, IsPrimary, MaxNumberOfSheets) Values ({classId}, 2, 1, 10);
+Insert Into C2MDocumentClassColor (C2MDocumentClassID, C2MColorID) Values ({classId}, 2);
+Insert Into C2MDocumentClassPaperType (C2MDocumentClassID, C2MPaperTypeID, IsPrimary) Values ({classId}, 2, 1);
+Insert Into C2MDocumentClassPrintOption (C2MDocumentClassID, C2MPrintOptionID) Values ({classId}, 1);
+Insert Into C2MDocumentClassMailClass (C2MDocumentClassID, C2MMailClassID) Values ({classId}, 3);
+Insert Into C2MDocumentClassEnclosure (C2MDocumentClassID, C2MEnclosureID) Values ({classId}, 1);")
+        Dim names = Function(table As DataTable, column As String) table.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(column))).ToList()
+
+        Dim classes As New C2MDocumentClass
+        Assert.Contains(className, names(classes.GetDocumentClasses(SqlConnection), "C2MDocumentClassName"))
+        Dim byName = classes.GetDocumentClassFromName(SqlConnection, className).Rows.Cast(Of DataRow).Single()
+        Assert.Equal((classId, 0.3D), (CInt(byName("C2MDocumentClassID")), CDec(byName("AlvinexMargin"))))
+        Assert.Equal(0.15D, CDec(classes.GetDocumentClass(SqlConnection, classId).Rows(0)("ConfirmationOfMailingAlvinexMargin")))
+        Dim size = classes.GetDocumentClassDimensions(SqlConnection, classId)
+        Assert.Equal((8.5F, 11.0F), (size.DocumentWidth, size.DocumentHeight))
+
+        Dim lists As (All As DataTable, ForClass As DataTable, Column As String, Linked As String)() = {
+            (New C2MLayout().GetLayouts(SqlConnection), New C2MLayout().GetLayoutsForDocumentClass(SqlConnection, classId), "C2MLayoutName", "Address on Separate Page"),
+            (New C2MProductionTime().GetProductionTimes(SqlConnection), New C2MProductionTime().GetProductionTimesForDocumentClass(SqlConnection, classId), "C2MProductionTimeName", "Next Day"),
+            (New C2MEnvelope().GetEnvelopes(SqlConnection), New C2MEnvelope().GetEnvelopesForDocumentClass(SqlConnection, classId), "C2MEnvelopeName", "Flat Envelope"),
+            (New C2MColor().GetColors(SqlConnection), New C2MColor().GetColorsForDocumentClass(SqlConnection, classId, True), "C2MColorName", "Full Color"),
+            (New C2MPaperType().GetPaperTypes(SqlConnection), New C2MPaperType().GetPaperTypesForDocumentClass(SqlConnection, classId), "C2MPaperTypeName", "White Matte"),
+            (New C2MPrintOption().GetPrintOptions(SqlConnection), New C2MPrintOption().GetPrintOptionsForDocumentClass(SqlConnection, classId), "C2MPrintOptionName", "Printing both sides"),
+            (New C2MMailClass().GetMailClasses(SqlConnection), New C2MMailClass().GetMailClassesForDocumentClass(SqlConnection, classId), "C2MMailClassName", "First Class Certified"),
+            (New C2MEnclosure().GetEnclosures(SqlConnection), New C2MEnclosure().GetEnclosuresForDocumentClass(SqlConnection, classId), "C2MEnclosureName", "#9 Single Window")}
+        For Each list In lists
+            Assert.Contains(list.Linked, names(list.All, list.Column))
+            Assert.Equal({list.Linked}, names(list.ForClass, list.Column))
+        Next
+        Assert.True(CBool(New C2MEnvelope().GetEnvelopesForDocumentClass(SqlConnection, classId).Rows(0)("IsPrimary")))
+        Assert.Equal(20, CInt(New C2MEnvelope().GetEnvelopeMaxSheets(SqlConnection, classId, 2, 1).Rows(0)("MaxNumberOfSheetsDuplex")))
+        Assert.Equal(0.05D, CDec(New C2MEnclosure().GetEnclosureForDocumentClass(SqlConnection, classId, 1).Rows(0)("AlvinexMargin")))
+        Dim payments = New C2MPaymentType()
+        Assert.Contains("Credit Card", names(payments.GetPaymentTypes(SqlConnection), "C2MPaymentTypeName"))
+        Assert.Equal({"Invoice"}, names(payments.GetPaymentType(SqlConnection, 1), "C2MPaymentTypeName"))
+    End Sub
+
 End Class
