@@ -326,11 +326,11 @@ Public Class Mail
         Dim createBillResults = AlvinexBill.Create(RentManagerRestURL, APIToken, True, ReturnInvoiceAndBillDetails, logger)
 
         If (createBillResults.ReturnCode = PFDataReturnCodes.Success) Then
-            ' As with invoices, the first entry of the returned list is taken as this bill,
-            ' and its ID and details replace the local ones.
-            Dim returnBill = JsonConvert.DeserializeObject(Of List(Of Bill))(createBillResults.ReturnDataAsJSON)
-            AlvinexBill.ID = returnBill(0).ID
-            AlvinexBill.BillDetails = returnBill(0).BillDetails
+            ' Create posts the one bill, so the reply is that bill; its ID and details replace
+            ' the local ones.
+            Dim returnBill = JsonConvert.DeserializeObject(Of Bill)(createBillResults.ReturnDataAsJSON)
+            AlvinexBill.ID = returnBill.ID
+            AlvinexBill.BillDetails = returnBill.BillDetails
         End If
         Return createBillResults
     End Function

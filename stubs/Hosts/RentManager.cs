@@ -473,6 +473,8 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
     {
         var shaped = Strip(e, ParseTree(o.Embeds));
         if (Canon(res) == "Users") shaped.Remove(KeyOf(shaped, "Password") ?? "Password");
+        // Rent Manager answers a bill's id as ID (what RenriBex's Bill reads); it is the bill's key here.
+        if (Canon(res) == "Bills" && shaped["BillID"] is JsonNode billId) shaped["ID"] = billId.DeepClone();
         return string.IsNullOrWhiteSpace(o.Fields) ? shaped : Project(shaped, ParseTree(o.Fields));
     }
 

@@ -74,6 +74,56 @@ Public Class MailingSendJobsTests
         Assert.All(jobs, Sub(j) Assert.Equal("9", j.Element("jobStatus").Value))
     End Sub
 
+    ' Billing a send: the margin helper prices each mailed recipient (Click2Mail cost plus the
+    ' class's margin and the confirmation-of-mailing margin, 1.1% on top) and charges it to the
+    ' recipient's property; a failed mailing is not billed. The lines become the client's invoice in
+    ' the service's Rent Manager and the service's bill in the client's Rent Manager, which
+    ' references that invoice.
+    <Fact>
+    Public Sub MailedRecipientsAreInvoicedAndBilledInRentManager()
+        Dim mailed = Function(cost As Decimal, job As Integer, propertyId As Integer, status As Mail.MailResponse.MailResponseStatus) _
+            New SendMailResult(Of RentManagerRecipient) With {
+                .IsSuccess = status = Mail.MailResponse.MailResponseStatus.Success,
+                .Recipient = New RentManagerRecipient With {.FirstName = "Tenant", .LastName = job.ToString(), .PropertyID = propertyId, .UnitID = propertyId * 10},
+                .MailResponse = New Mail.MailResponse With {.Status = status, .ProviderCost = cost, .JobID = job}}
+        Dim results As IList(Of SendMailResult(Of RentManagerRecipient)) = New List(Of SendMailResult(Of RentManagerRecipient)) From {
+            mailed(1D, 9001, 3, Mail.MailResponse.MailResponseStatus.Success),
+            mailed(1.28D, 9002, 4, Mail.MailResponse.MailResponseStatus.Success),
+            mailed(0D, 0, 5, Mail.MailResponse.MailResponseStatus.SubmitJobFailed)}
+        Dim request = LetterRequest()
+        request.IncludeConfirmationOfMailing = True
+
+        Dim computed = New RentManagerAlvinexMarginCostBillAndInvoiceHelper(SqlConnection).Compute(
+            results, request, 7101, "Late Rent Notice", New Vendor.VendorPaymentProperties With {.VendorID = 12, .Is1099 = True}, 60,
+            RentManagerAlvinexMarginCostBillAndInvoiceHelper.MailingFeePropertyMethod.Recipient, 1, 1, 2, 2, 5, 1, "Failed", Nothing)
+
+        Assert.True(computed)
+        Dim billed = results.Take(2).Select(Function(r) r.MailResponse).ToList()
+        Assert.Equal({(1.36D, 3, 30, "9001"), (1.65D, 4, 40, "9002")},
+                     billed.Select(Function(m) (m.AlvinexBillDetail.Amount, m.AlvinexBillDetail.PropertyID, m.AlvinexBillDetail.UnitID, m.AlvinexBillDetail.MetaTag)))
+        Assert.All(billed, Sub(m) Assert.Equal(0.35D, m.AlvinexCost))
+        Assert.Null(results(2).MailResponse.AlvinexBillDetail)
+
+        Dim billing As New Mail()
+        Dim invoice As New Invoice With {.InvoiceDetails = billed.Select(Function(m) m.AlvinexInvoiceDetail).ToList()}
+        Dim invoiced = billing.CreateClientInvoiceInAlvinexRentManager(7101, invoice, request.DocumentClassText, request.LayoutText, request.ProductionTimeText,
+            request.EnvelopeText, request.ColorText, request.PaperTypeText, request.PrintOptionText, request.MailClassText, Nothing, True, "CC-1",
+            RentManagerUrl, RentManagerToken, 1, True)
+        Assert.True(invoiced.ReturnCode = 0, invoiced.ErrorMessage)
+        Assert.True(invoice.InvoiceID > 0)
+        Assert.StartsWith("2 Mailings: Letter 8.5 x 11", invoice.Comment)
+        Assert.Equal({"9001", "9002"}, invoice.InvoiceDetails.Select(Function(d) d.MetaTag))
+        Assert.All(invoice.InvoiceDetails, Sub(d) Assert.Equal(7101, d.AccountID))
+
+        Dim bill As New Bill With {.Amount = billed.Sum(Function(m) m.AlvinexBillDetail.Amount), .BillDetails = billed.Select(Function(m) m.AlvinexBillDetail).ToList()}
+        Dim billResult = billing.CreateAlvinexBillInClientRentManager(RentManagerUrl, RentManagerToken, bill, 12, "Vendor", "Check", "Default", 1,
+                                                                   invoice.Comment, invoice.InvoiceID.ToString(), True)
+        Assert.True(billResult.ReturnCode = 0, billResult.ErrorMessage)
+        Assert.True(bill.ID > 0)
+        Assert.Equal(invoice.InvoiceID.ToString(), bill.Reference)
+        Assert.Equal({1.36D, 1.65D}, bill.BillDetails.Select(Function(d) d.Amount))
+    End Sub
+
     Private Shared Function Letter(pages As Integer) As PFResult(Of AzureFileDefinition)
         Return New PFResult(Of AzureFileDefinition) With {
             .IsSuccess = True, .Value = New AzureFileDefinition("letters", $"{Guid.NewGuid()}.pdf") With {.PageCount = pages}}
