@@ -30,14 +30,16 @@ Public Class MailingSendJobsTests
     End Sub
 
     ' A submit the mail house refuses (here an unknown job) is reported as SubmitJobFailed and the
-    ' recipient's attempt row in SendMailC2MLog is closed as failed with the reply.
+    ' recipient's attempt row in SendMailC2MLog is closed as failed with the reply; a refusal for an
+    ' address that cannot be mailed (no street) is told apart as SubmitJobFailedBadAddress.
     <Fact>
     Public Sub RefusedSubmitIsLoggedAsFailed()
         Dim sendMailId = Guid.NewGuid()
         Dim recipientId = Guid.NewGuid()
         SendMail.BeginSendMailC2MLog(sendMailId, recipientId, 1, SqlConnection)
+        Dim api As New C2MSingleApi(Nothing, C2MRestUrl, C2MUser, C2MPassword)
 
-        Dim response = New C2MSingleApi(Nothing, C2MRestUrl, C2MUser, C2MPassword).runPartialSubmit(
+        Dim response = api.runPartialSubmit(
             sendMailId, recipientId, 1, SqlConnection, LetterRequest(),
             New Mail.MailResponse With {.JobID = 999999999, .AddressListID = 5, .Status = Mail.MailResponse.MailResponseStatus.CreateJobSuccess})
 
@@ -48,6 +50,9 @@ Public Class MailingSendJobsTests
         Assert.False(CBool(row("IsSuccess")))
         Assert.Contains("not found", CStr(row("Response")))
         Assert.True(IsDBNull(row("JobID")))
+
+        Dim noStreet = api.runComplete(Recipient("Nora", "Street", ""), "MF-7101-2", ReturnAddress, "Late Rent Notice", 0, LetterRequest(), LetterPdf(1), True)
+        Assert.Equal(Mail.MailResponse.MailResponseStatus.SubmitJobFailedBadAddress, noStreet.Status)
     End Sub
 
     ' A batch: one PDF with the successful recipients' letters back to back, one job per recipient
