@@ -32,7 +32,8 @@ Insert Into [security].[AspNetUsers] (Id, UserName, Email) Values ('{userId}', '
 
     ' A send is begun in its group, claimed once from the work queue at its first step, moved on by
     ' a detail row, kept spooled, read back at its step and resumed with its request, ended with its
-    ' results, and listed for its client and user with the recipients' cost codes.
+    ' results, and listed for its client and user with the recipients' cost codes; its Click2Mail
+    ' jobs are listed with the cost code of their recipient.
     <Fact>
     Public Async Function SendIsTrackedFromBeginToListing() As Task
         Dim client = NewClient()
@@ -73,6 +74,11 @@ Insert Into [security].[AspNetUsers] (Id, UserName, Email) Values ('{userId}', '
         Assert.Equal(sendId, CType(row("SendMailID"), Guid))
         Assert.Equal((client.Company, "Complete", 3, "A-1, B-2", "Late Rent Notice"),
                      (CStr(row("CompanyName")), CStr(row("Status")), CInt(row("MailingSuccessCount")), CStr(row("CostCodes")), CStr(row("LetterTemplate"))))
+
+        Dim jobId = Ids.Next(10000000, 99999999)
+        Call New C2MJobHelper().SaveJob(SqlConnection, jobId, request.Recipients(1).RecipientID, "501", Application.MailFuze, Source, sendId, client.UserID, client.ClientID)
+        Dim job = audit.GetSendMailJobListing(SqlConnection, Application.MailFuze, Date.UtcNow.Date, Date.UtcNow.Date, client.ClientID, -1).Rows.Cast(Of DataRow).Single(Function(r) CInt(r("C2MJobID")) = jobId)
+        Assert.Equal(("A-1", $"pm{client.ClientID}@example.test"), (CStr(job("CostCode")), CStr(job("SubmittedBy"))))
     End Function
 
     ' Click2Mail job records are saved one at a time and as a queue (a job already saved is not
