@@ -74,9 +74,9 @@ Public Class MailingSendJobsTests
         Assert.Equal({"1-3", "4-5"}, ranges)
         Dim status = runner.GetBatchStatus(result.BatchID)
         Assert.True(status.IsSuccess)
-        Dim jobs = XDocument.Parse(status.ResponseStatusXML).Descendants("jobs").ToList()
-        Assert.Equal(2, jobs.Count)
-        Assert.All(jobs, Sub(j) Assert.Equal("9", j.Element("jobStatus").Value))
+        Dim batch = New XMLHelper().Deserialize(Of C2MBatchStatus)(status.ResponseStatusXML)
+        Assert.Equal({"MF-7101-20260302090000", "MF-7101-20260302090001"}, batch.Jobs.Select(Function(j) j.ProjectName))
+        Assert.All(batch.Jobs, Sub(j) Assert.True(j.JobStatus = "9" AndAlso j.ProviderCost > 0D))
     End Sub
 
     ' Billing a send: the margin helper prices each mailed recipient (Click2Mail cost plus the
