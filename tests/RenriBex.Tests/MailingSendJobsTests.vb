@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Xml.Linq
 Imports Alvinex.Core.BlobStorage
+Imports Azure.Storage.Blobs
 Imports Alvinex.Core.Models.SendMail
 
 ' Sending letters through Click2Mail (the Click2Mail stand-in of stubs/Hosts) and logging the
@@ -28,6 +29,35 @@ Public Class MailingSendJobsTests
         Dim info = XDocument.Parse(New C2MJob.job().GetJobInfo(C2MRestUrl, C2MAuthInfo, response.JobID).ReturnDataAsXML)
         Assert.Equal("9", info.Descendants("jobStatus").First().Value)
     End Sub
+
+    ' A letter kept in blob storage is sent in two steps, the job made and then submitted; the
+    ' submit takes the mail house's cost and closes the recipient's attempt row as successful with
+    ' the job.
+    <Fact>
+    Public Async Function LetterInBlobStorageIsSubmittedAndLogged() As Task
+        Dim blobs As New BlobServiceClient(BlobConnection)
+        Await blobs.GetBlobContainerClient("mailing-letters").CreateIfNotExistsAsync()
+        Dim letter As New AzureFileDefinition("mailing-letters", $"{Guid.NewGuid()}.pdf", "letter.pdf", "application/pdf")
+        Dim blobService As New BlobService(blobs)
+        Using pdf = File.OpenRead(LetterPdf(1))
+            Await blobService.SaveAsync(New SaveBlobStreamRequest(pdf, letter), Threading.CancellationToken.None)
+        End Using
+        Dim sendMailId = Guid.NewGuid()
+        Dim recipient = MailingStandIns.Recipient("Ada", "Byron", "7 Analytical Engine Rd")
+        Dim api As New C2MSingleApi(blobService, C2MRestUrl, C2MUser, C2MPassword)
+
+        Dim created = Await api.runPartialPreSubmit(recipient, "MF-7101-3", ReturnAddress, "Late Rent Notice", 0, LetterRequest(), letter)
+        Assert.True(created.Status = Mail.MailResponse.MailResponseStatus.CreateJobSuccess, created.ErrorMessage)
+        SendMail.BeginSendMailC2MLog(sendMailId, recipient.RecipientID, 0, SqlConnection)
+        Dim submitted = api.runPartialSubmit(sendMailId, recipient.RecipientID, 0, SqlConnection, LetterRequest(), created)
+
+        Assert.Equal(Mail.MailResponse.MailResponseStatus.Success, submitted.Status)
+        Assert.Equal(created.JobID, submitted.JobID)
+        Assert.True(submitted.ProviderCost > 0D)
+        Dim row = New SQLServerHelper().GetDataTable(SqlConnection,
+            $"Select IsSuccess, JobID From SendMailC2MLog Where SendMailID = '{sendMailId}' And RecipientID = '{recipient.RecipientID}'").Rows.Cast(Of DataRow).Single()
+        Assert.Equal((True, created.JobID), (CBool(row("IsSuccess")), CInt(row("JobID"))))
+    End Function
 
     ' A submit the mail house refuses (here an unknown job) is reported as SubmitJobFailed and the
     ' recipient's attempt row in SendMailC2MLog is closed as failed with the reply; a refusal for an

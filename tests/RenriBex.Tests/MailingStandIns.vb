@@ -2,7 +2,7 @@ Imports PdfSharp.Pdf
 
 ''' <summary>
 ''' Where the mailing tests find the stand-in hosts (TEST-SETTINGS: ALVINEX_HOSTS_URL, ALVINEX_SQL,
-''' with their 127.0.0.1 defaults) and the Click2Mail account the Click2Mail stand-in knows.
+''' ALVINEX_BLOB, with their 127.0.0.1 defaults) and the Click2Mail account the Click2Mail stand-in knows.
 ''' </summary>
 Friend Module MailingStandIns
 
@@ -20,6 +20,8 @@ Friend Module MailingStandIns
 
     Friend ReadOnly Property SqlConnection As String =
         Setting("ALVINEX_SQL", "Server=127.0.0.1,14330;Database=Alvinex;User ID=sa;Password=standin;Encrypt=False;TrustServerCertificate=True")
+
+    Friend ReadOnly Property BlobConnection As String = Setting("ALVINEX_BLOB", "UseDevelopmentStorage=true")
 
     ''' <summary>Click2Mail's RestURL: the client adds "/molpro" and the batch API "/v1/batches".</summary>
     Friend ReadOnly Property C2MRestUrl As String = HostsUrl & "/click2mail"
