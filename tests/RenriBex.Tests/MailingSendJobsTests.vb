@@ -159,6 +159,48 @@ Public Class MailingSendJobsTests
         Assert.Equal({1.36D, 1.65D}, bill.BillDetails.Select(Function(d) d.Amount))
     End Sub
 
+    ' The invoice-only margin helpers (custom letters, ManageAmerica, Rentvine) price each mailed
+    ' recipient alike, here with the enclosure's margin added to the class's, and put the
+    ' recipient's cost code on its invoice line so the client's invoice can be grouped by it.
+    <Fact>
+    Public Sub InvoiceOnlyMarginHelpersKeepEachRecipientsCostCode()
+        Dim request = LetterRequest()
+        request.IncludeEnclosure = True
+        request.Enclosure = 1
+        request.EnclosureText = "#9 Single Window"
+        Dim custom = Mailed(Function(code) New CustomLetterRecipient With {.FirstName = "Ann", .LastName = "Lee", .CostCode = code})
+        Dim manageAmerica = Mailed(Function(code) New ManageAmericaRecipient With {.ResidentName = "Ann Lee", .CostCode = code})
+        Dim rentvine = Mailed(Function(code) New RentvineMassLetterRecipient With {.CostCode = code})
+
+        Assert.True(New CustomAlvinexMarginCostInvoiceHelper(SqlConnection).Compute(custom, request, 7101, "Notice", 5, 1, "Failed", Nothing))
+        Assert.True(New ManageAmericaAlvinexMarginCostInvoiceHelper(SqlConnection).Compute(manageAmerica, request, 7101, "Notice", 5, 1, "Failed", Nothing))
+        Assert.True(New RentvineMassLetterAlvinexMarginCostInvoiceHelper(SqlConnection).Compute(rentvine, request, 7101, "Notice", 5, 1, "Failed", Nothing))
+
+        Dim expected = {"1.31 A-1 9101", "1.60 B-2 9102", "none"}
+        Assert.Equal(expected, Lines(custom))
+        Assert.Equal(expected, Lines(manageAmerica))
+        Assert.Equal(expected, Lines(rentvine))
+    End Sub
+
+    Private Class CustomLetterRecipient
+        Inherits RecipientWithAddress
+        Implements ICustomRecipient
+    End Class
+
+    ''' <summary>Two mailed recipients (cost codes A-1 and B-2) and one whose mailing failed.</summary>
+    Private Shared Function Mailed(Of T As IMailRecipient)(make As Func(Of String, T)) As IList(Of SendMailResult(Of T))
+        Return {("A-1", 1D, 9101, Mail.MailResponse.MailResponseStatus.Success),
+                ("B-2", 1.28D, 9102, Mail.MailResponse.MailResponseStatus.Success),
+                ("A-1", 0D, 0, Mail.MailResponse.MailResponseStatus.CreateJobFailed)}.
+            Select(Function(m) New SendMailResult(Of T) With {
+                .Recipient = make(m.Item1), .MailResponse = New Mail.MailResponse With {.ProviderCost = m.Item2, .JobID = m.Item3, .Status = m.Item4}}).ToList()
+    End Function
+
+    Private Shared Function Lines(Of T As IMailRecipient)(results As IList(Of SendMailResult(Of T))) As IEnumerable(Of String)
+        Return results.Select(Function(r) r.MailResponse.AlvinexInvoiceDetail).
+            Select(Function(d) If(d Is Nothing, "none", $"{d.UnitCost:0.00} {d.CostCode} {d.MetaTag}"))
+    End Function
+
     Private Shared Function Letter(pages As Integer) As PFResult(Of AzureFileDefinition)
         Return New PFResult(Of AzureFileDefinition) With {
             .IsSuccess = True, .Value = New AzureFileDefinition("letters", $"{Guid.NewGuid()}.pdf") With {.PageCount = pages}}
