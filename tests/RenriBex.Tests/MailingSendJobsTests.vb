@@ -116,15 +116,8 @@ Public Class MailingSendJobsTests
     ' references that invoice.
     <Fact>
     Public Sub MailedRecipientsAreInvoicedAndBilledInRentManager()
-        Dim mailed = Function(cost As Decimal, job As Integer, propertyId As Integer, status As Mail.MailResponse.MailResponseStatus) _
-            New SendMailResult(Of RentManagerRecipient) With {
-                .IsSuccess = status = Mail.MailResponse.MailResponseStatus.Success,
-                .Recipient = New RentManagerRecipient With {.FirstName = "Tenant", .LastName = job.ToString(), .PropertyID = propertyId, .UnitID = propertyId * 10},
-                .MailResponse = New Mail.MailResponse With {.Status = status, .ProviderCost = cost, .JobID = job}}
-        Dim results As IList(Of SendMailResult(Of RentManagerRecipient)) = New List(Of SendMailResult(Of RentManagerRecipient)) From {
-            mailed(1D, 9001, 3, Mail.MailResponse.MailResponseStatus.Success),
-            mailed(1.28D, 9002, 4, Mail.MailResponse.MailResponseStatus.Success),
-            mailed(0D, 0, 5, Mail.MailResponse.MailResponseStatus.SubmitJobFailed)}
+        Dim results = Mailed(Function(code) New RentManagerRecipient With {
+            .FirstName = "Ann", .LastName = "Lee", .CostCode = code, .PropertyID = If(code = "A-1", 3, 4), .UnitID = If(code = "A-1", 30, 40)})
         Dim request = LetterRequest()
         request.IncludeConfirmationOfMailing = True
 
@@ -134,7 +127,7 @@ Public Class MailingSendJobsTests
 
         Assert.True(computed)
         Dim billed = results.Take(2).Select(Function(r) r.MailResponse).ToList()
-        Assert.Equal({(1.36D, 3, 30, "9001"), (1.65D, 4, 40, "9002")},
+        Assert.Equal({(1.36D, 3, 30, "9101"), (1.65D, 4, 40, "9102")},
                      billed.Select(Function(m) (m.AlvinexBillDetail.Amount, m.AlvinexBillDetail.PropertyID, m.AlvinexBillDetail.UnitID, m.AlvinexBillDetail.MetaTag)))
         Assert.All(billed, Sub(m) Assert.Equal(0.35D, m.AlvinexCost))
         Assert.Null(results(2).MailResponse.AlvinexBillDetail)
@@ -147,7 +140,7 @@ Public Class MailingSendJobsTests
         Assert.True(invoiced.ReturnCode = 0, invoiced.ErrorMessage)
         Assert.True(invoice.InvoiceID > 0)
         Assert.StartsWith("2 Mailings: Letter 8.5 x 11", invoice.Comment)
-        Assert.Equal({"9001", "9002"}, invoice.InvoiceDetails.Select(Function(d) d.MetaTag))
+        Assert.Equal({"9101", "9102"}, invoice.InvoiceDetails.Select(Function(d) d.MetaTag))
         Assert.All(invoice.InvoiceDetails, Sub(d) Assert.Equal(7101, d.AccountID))
 
         Dim bill As New Bill With {.Amount = billed.Sum(Function(m) m.AlvinexBillDetail.Amount), .BillDetails = billed.Select(Function(m) m.AlvinexBillDetail).ToList()}
