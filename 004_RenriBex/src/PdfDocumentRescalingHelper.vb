@@ -257,6 +257,9 @@ Public Class PdfDocumentRescalingHelper
                                             ' use the target size.
                                             newPage.SetMediaBox(targetSize)
                                             newPage.SetCropBox(targetSize)
+                                            ' The new page takes the source page's rotation, so a
+                                            ' turned page is shown on the target paper upright.
+                                            newPage.SetRotation(page.GetRotation())
 
                                             ' xScale, yScale are the multiples you wish to scale width, height by 
                                             Dim pdfCanvas As PdfCanvas = New PdfCanvas(newPage)
@@ -278,7 +281,7 @@ Public Class PdfDocumentRescalingHelper
                                     scaledFileStream.Position = 0
                                     ' The result overwrites the source blob in place and keeps
                                     ' the original content type. The save cannot be cancelled.
-                                    Await _blobService.SaveAsync(New BlobStorage.SaveBlobStreamRequest(scaledFileStream, sourceFile.Container, sourceFile.Blob, fileType), Threading.CancellationToken.None)
+                                    Await _blobService.SaveAsync(New BlobStorage.SaveBlobStreamRequest(scaledFileStream, sourceFile.Container, sourceFile.Blob, fileType, True), Threading.CancellationToken.None)
                                 End Using
                             End Using
                         End Using
