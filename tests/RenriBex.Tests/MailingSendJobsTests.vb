@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Xml.Linq
 Imports Alvinex.Core.BlobStorage
-Imports Azure.Storage.Blobs
 Imports Alvinex.Core.Models.SendMail
 
 ' Sending letters through Click2Mail (the Click2Mail stand-in of stubs/Hosts) and logging the
@@ -17,7 +16,7 @@ Public Class MailingSendJobsTests
     <Fact>
     Public Sub OneLetterIsMailedThroughClick2Mail()
         Dim pdf = LetterPdf(2)
-        Dim api As New C2MSingleApi(Nothing, C2MRestUrl, C2MUser, C2MPassword)
+        Dim api As New C2MSingleApi(Nothing, C2MUrl, C2MUserName, C2MUserPassword)
 
         Dim response = api.runComplete(Recipient("Ada", "Lovelace", "12 Main St"), "MF-7101-1", ReturnAddress,
                                        "Late Rent Notice", 0, LetterRequest(), pdf, True)
@@ -26,7 +25,7 @@ Public Class MailingSendJobsTests
         Assert.True(response.JobID > 0 AndAlso response.AddressListID > 0)
         Assert.True(response.ProviderCost > 0D)
         Assert.False(File.Exists(pdf))
-        Dim info = XDocument.Parse(New C2MJob.job().GetJobInfo(C2MRestUrl, C2MAuthInfo, response.JobID).ReturnDataAsXML)
+        Dim info = XDocument.Parse(New C2MJob.job().GetJobInfo(C2MUrl, C2MAuth, response.JobID).ReturnDataAsXML)
         Assert.Equal("9", info.Descendants("jobStatus").First().Value)
     End Sub
 
@@ -35,26 +34,21 @@ Public Class MailingSendJobsTests
     ' the job.
     <Fact>
     Public Async Function LetterInBlobStorageIsSubmittedAndLogged() As Task
-        Dim blobs As New BlobServiceClient(BlobConnection)
-        Await blobs.GetBlobContainerClient("mailing-letters").CreateIfNotExistsAsync()
-        Dim letter As New AzureFileDefinition("mailing-letters", $"{Guid.NewGuid()}.pdf", "letter.pdf", "application/pdf")
-        Dim blobService As New BlobService(blobs)
-        Using pdf = File.OpenRead(LetterPdf(1))
-            Await blobService.SaveAsync(New SaveBlobStreamRequest(pdf, letter), Threading.CancellationToken.None)
-        End Using
+        Dim letter As New AzureFileDefinition("letters", $"{Guid.NewGuid()}.pdf", "letter.pdf", "application/pdf")
+        Await SaveBlob(letter.Container, letter.Blob, MakePdf(1))
         Dim sendMailId = Guid.NewGuid()
         Dim recipient = MailingStandIns.Recipient("Ada", "Byron", "7 Analytical Engine Rd")
-        Dim api As New C2MSingleApi(blobService, C2MRestUrl, C2MUser, C2MPassword)
+        Dim api As New C2MSingleApi(Blobs(), C2MUrl, C2MUserName, C2MUserPassword)
 
         Dim created = Await api.runPartialPreSubmit(recipient, "MF-7101-3", ReturnAddress, "Late Rent Notice", 0, LetterRequest(), letter)
         Assert.True(created.Status = Mail.MailResponse.MailResponseStatus.CreateJobSuccess, created.ErrorMessage)
-        SendMail.BeginSendMailC2MLog(sendMailId, recipient.RecipientID, 0, SqlConnection)
-        Dim submitted = api.runPartialSubmit(sendMailId, recipient.RecipientID, 0, SqlConnection, LetterRequest(), created)
+        SendMail.BeginSendMailC2MLog(sendMailId, recipient.RecipientID, 0, SqlConnectionString)
+        Dim submitted = api.runPartialSubmit(sendMailId, recipient.RecipientID, 0, SqlConnectionString, LetterRequest(), created)
 
         Assert.Equal(Mail.MailResponse.MailResponseStatus.Success, submitted.Status)
         Assert.Equal(created.JobID, submitted.JobID)
         Assert.True(submitted.ProviderCost > 0D)
-        Dim row = New SQLServerHelper().GetDataTable(SqlConnection,
+        Dim row = New SQLServerHelper().GetDataTable(SqlConnectionString,
             $"Select IsSuccess, JobID From SendMailC2MLog Where SendMailID = '{sendMailId}' And RecipientID = '{recipient.RecipientID}'").Rows.Cast(Of DataRow).Single()
         Assert.Equal((True, created.JobID), (CBool(row("IsSuccess")), CInt(row("JobID"))))
     End Function
@@ -66,16 +60,16 @@ Public Class MailingSendJobsTests
     Public Sub RefusedSubmitIsLoggedAsFailed()
         Dim sendMailId = Guid.NewGuid()
         Dim recipientId = Guid.NewGuid()
-        SendMail.BeginSendMailC2MLog(sendMailId, recipientId, 1, SqlConnection)
-        Dim api As New C2MSingleApi(Nothing, C2MRestUrl, C2MUser, C2MPassword)
+        SendMail.BeginSendMailC2MLog(sendMailId, recipientId, 1, SqlConnectionString)
+        Dim api As New C2MSingleApi(Nothing, C2MUrl, C2MUserName, C2MUserPassword)
 
         Dim response = api.runPartialSubmit(
-            sendMailId, recipientId, 1, SqlConnection, LetterRequest(),
+            sendMailId, recipientId, 1, SqlConnectionString, LetterRequest(),
             New Mail.MailResponse With {.JobID = 999999999, .AddressListID = 5, .Status = Mail.MailResponse.MailResponseStatus.CreateJobSuccess})
 
         Assert.Equal(Mail.MailResponse.MailResponseStatus.SubmitJobFailed, response.Status)
         Assert.Contains("999999999", response.ErrorMessage)
-        Dim row = New SQLServerHelper().GetDataTable(SqlConnection,
+        Dim row = New SQLServerHelper().GetDataTable(SqlConnectionString,
             $"Select IsSuccess, Response, JobID From SendMailC2MLog Where SendMailID = '{sendMailId}' And RecipientID = '{recipientId}' And RetryAttempt = 1").Rows.Cast(Of DataRow).Single()
         Assert.False(CBool(row("IsSuccess")))
         Assert.Contains("not found", CStr(row("Response")))
@@ -94,7 +88,7 @@ Public Class MailingSendJobsTests
             {Recipient("Grace", "Hopper", "1 Navy Way"), Letter(3)},
             {Recipient("Alan", "Turing", "2 Bletchley Ln"), New PFResult(Of AzureFileDefinition) With {.IsSuccess = False}},
             {Recipient("Edsger", "Dijkstra", "3 Shortest Path"), Letter(2)}}
-        Dim runner As New C2MBatchRunner(C2MRestUrl, C2MUser, C2MPassword, "7101")
+        Dim runner As New C2MBatchRunner(C2MUrl, C2MUserName, C2MUserPassword, "7101")
 
         Dim result = runner.Run(LetterPdf(5), recipients, LetterRequest(), "MF-7101-", New Date(2026, 3, 2, 9, 0, 0), "Lease Renewal")
 
@@ -121,7 +115,7 @@ Public Class MailingSendJobsTests
         Dim request = LetterRequest()
         request.IncludeConfirmationOfMailing = True
 
-        Dim computed = New RentManagerAlvinexMarginCostBillAndInvoiceHelper(SqlConnection).Compute(
+        Dim computed = New RentManagerAlvinexMarginCostBillAndInvoiceHelper(SqlConnectionString).Compute(
             results, request, 7101, "Late Rent Notice", New Vendor.VendorPaymentProperties With {.VendorID = 12, .Is1099 = True}, 60,
             RentManagerAlvinexMarginCostBillAndInvoiceHelper.MailingFeePropertyMethod.Recipient, 1, 1, 2, 2, 5, 1, "Failed", Nothing)
 
@@ -136,7 +130,7 @@ Public Class MailingSendJobsTests
         Dim invoice As New Invoice With {.InvoiceDetails = billed.Select(Function(m) m.AlvinexInvoiceDetail).ToList()}
         Dim invoiced = billing.CreateClientInvoiceInAlvinexRentManager(7101, invoice, request.DocumentClassText, request.LayoutText, request.ProductionTimeText,
             request.EnvelopeText, request.ColorText, request.PaperTypeText, request.PrintOptionText, request.MailClassText, Nothing, True, "CC-1",
-            RentManagerUrl, RentManagerToken, 1, True)
+            RentManagerRestUrl, RentManagerApiToken, 1, True)
         Assert.True(invoiced.ReturnCode = 0, invoiced.ErrorMessage)
         Assert.True(invoice.InvoiceID > 0)
         Assert.StartsWith("2 Mailings: Letter 8.5 x 11", invoice.Comment)
@@ -144,7 +138,7 @@ Public Class MailingSendJobsTests
         Assert.All(invoice.InvoiceDetails, Sub(d) Assert.Equal(7101, d.AccountID))
 
         Dim bill As New Bill With {.Amount = billed.Sum(Function(m) m.AlvinexBillDetail.Amount), .BillDetails = billed.Select(Function(m) m.AlvinexBillDetail).ToList()}
-        Dim billResult = billing.CreateAlvinexBillInClientRentManager(RentManagerUrl, RentManagerToken, bill, 12, "Vendor", "Check", "Default", 1,
+        Dim billResult = billing.CreateAlvinexBillInClientRentManager(RentManagerRestUrl, RentManagerApiToken, bill, 12, "Vendor", "Check", "Default", 1,
                                                                    invoice.Comment, invoice.InvoiceID.ToString(), True)
         Assert.True(billResult.ReturnCode = 0, billResult.ErrorMessage)
         Assert.True(bill.ID > 0)
@@ -165,9 +159,9 @@ Public Class MailingSendJobsTests
         Dim manageAmerica = Mailed(Function(code) New ManageAmericaRecipient With {.ResidentName = "Ann Lee", .CostCode = code})
         Dim rentvine = Mailed(Function(code) New RentvineMassLetterRecipient With {.CostCode = code})
 
-        Assert.True(New CustomAlvinexMarginCostInvoiceHelper(SqlConnection).Compute(custom, request, 7101, "Notice", 5, 1, "Failed", Nothing))
-        Assert.True(New ManageAmericaAlvinexMarginCostInvoiceHelper(SqlConnection).Compute(manageAmerica, request, 7101, "Notice", 5, 1, "Failed", Nothing))
-        Assert.True(New RentvineMassLetterAlvinexMarginCostInvoiceHelper(SqlConnection).Compute(rentvine, request, 7101, "Notice", 5, 1, "Failed", Nothing))
+        Assert.True(New CustomAlvinexMarginCostInvoiceHelper(SqlConnectionString).Compute(custom, request, 7101, "Notice", 5, 1, "Failed", Nothing))
+        Assert.True(New ManageAmericaAlvinexMarginCostInvoiceHelper(SqlConnectionString).Compute(manageAmerica, request, 7101, "Notice", 5, 1, "Failed", Nothing))
+        Assert.True(New RentvineMassLetterAlvinexMarginCostInvoiceHelper(SqlConnectionString).Compute(rentvine, request, 7101, "Notice", 5, 1, "Failed", Nothing))
 
         Dim expected = {"1.31 A-1 9101", "1.60 B-2 9102", "none"}
         Assert.Equal(expected, Lines(custom))
