@@ -37,7 +37,7 @@ Public Class MailingSendJobsTests
         Dim letter As New AzureFileDefinition("letters", $"{Guid.NewGuid()}.pdf", "letter.pdf", "application/pdf")
         Await SaveBlob(letter.Container, letter.Blob, MakePdf(1))
         Dim sendMailId = Guid.NewGuid()
-        Dim recipient = MailingStandIns.Recipient("Ada", "Byron", "7 Analytical Engine Rd")
+        Dim recipient = MailingLetters.Recipient("Ada", "Byron", "7 Analytical Engine Rd")
         Dim api As New C2MSingleApi(Blobs(), C2MUrl, C2MUserName, C2MUserPassword)
 
         Dim created = Await api.runPartialPreSubmit(recipient, "MF-7101-3", ReturnAddress, "Late Rent Notice", 0, LetterRequest(), letter)

@@ -2,7 +2,7 @@
 ''' The letters, recipients and mail-house options the sending and billing tests mail with (the hosts
 ''' and their settings are in MailingHosts).
 ''' </summary>
-Friend Module MailingStandIns
+Friend Module MailingLetters
 
     ''' <summary>A Letter-size PDF of the given number of pages, written to a temporary file.</summary>
     Friend Function LetterPdf(pages As Integer) As String
