@@ -88,7 +88,7 @@ Insert Into [security].[AspNetUsers] (Id, UserName, Email) Values ('{userId}', '
     Public Sub JobRecordsAreSavedAndReadOverSqlAndDbBridge()
         Dim client = NewClient()
         Dim sendId = Guid.NewGuid()
-        Const Source = SendMail.SendMailSource.RentManagerTenant
+        Const Source = SendMail.SendMailSource.RentManagerOwner
         Dim audit As New SendMail
         audit.BeginSendMailGroup(Guid.NewGuid(), SqlConnectionString, "{}")
         audit.BeginSendMailProcess(Guid.NewGuid(), sendId, SqlConnectionString, client.UserID, client.ClientID, 12, 3, Application.MailFuze, Source, "{}")
@@ -108,7 +108,7 @@ Insert Into [security].[AspNetUsers] (Id, UserName, Email) Values ('{userId}', '
             Dim rows = table.Rows.Cast(Of DataRow).OrderBy(Function(r) Array.IndexOf(jobs, CInt(r("C2MJobID")))).ToList()
             Assert.Equal(recipients, rows.Select(Function(r) CType(r("RecipientID"), Guid)))
             Assert.Equal({"501", "502", Nothing}, rows.Select(Function(r) If(IsDBNull(r("ExternalRecipientID")), Nothing, CStr(r("ExternalRecipientID")))))
-            Assert.All(rows, Sub(r) Assert.Equal("RentManagerTenant", CStr(r("SourceKey"))))
+            Assert.All(rows, Sub(r) Assert.Equal("RentManagerOwner", CStr(r("SourceKey"))))
         Next
         Dim info = helper.GetJobsSendMailInfo(bridge, {jobs(1)}).Rows.Cast(Of DataRow).Single()
         Assert.Equal((sendId, 12), (CType(info("ID"), Guid), CInt(info("LocationID"))))
