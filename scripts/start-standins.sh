@@ -60,7 +60,8 @@ fi
 if ! running hosts && ! in_use hosts "$HOSTS_URL/"; then
   dotnet build "$ROOT/stubs/Hosts/Hosts.csproj" -c Release -o "$STANDINS_DIR/hosts-bin" -v q -nologo >"$STANDINS_DIR/hosts-build.log" 2>&1 \
     || { cat "$STANDINS_DIR/hosts-build.log" >&2; exit 1; }
-  (cd "$STANDINS_DIR/hosts-bin" && exec dotnet Hosts.dll --urls "$HOSTS_URL" >"$STANDINS_DIR/hosts.log" 2>&1) &
+  (cd "$STANDINS_DIR/hosts-bin" && DbBridge__ConnectionString="Server=127.0.0.1,$SQLSERVER_PORT;Database=Alvinex;User ID=sa;Password=x;Encrypt=False" \
+    exec dotnet Hosts.dll --urls "$HOSTS_URL" >"$STANDINS_DIR/hosts.log" 2>&1) &
   echo $! >"$STANDINS_DIR/hosts.pid"
 fi
 
