@@ -548,7 +548,7 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
         bool Test(JsonNode? node)
         {
             var s = Str(node);
-            var list = Value.Trim().TrimStart('(').TrimEnd(')').Split(',').Select(x => x.Trim()).ToArray();
+            var list = Value.Trim().TrimStart('(').TrimEnd(')').Split(',').Select(x => x.Trim().Trim('\'')).ToArray(); // values may come quoted: ('a','b')
             var orNull = Op.EndsWith('n') && Op.Length == 3 && (s == null || IsNullDate(s));
             return Op switch
             {

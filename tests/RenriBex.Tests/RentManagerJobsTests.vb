@@ -55,6 +55,23 @@ Public Class RentManagerJobsTests
         Assert.Equal(0, refused.Columns.Count)
     End Sub
 
+    ' Job 5: Rent Manager's system preferences become the localized constants; a preference that is
+    ' missing keeps its -1.
+    <Fact>
+    Public Sub LocalizedConstantsComeFromTheSystemPreferences()
+        _s.Post("SystemPreferences", New With {.SystemPreferenceID = 990001, .Name = "ManagementCompanyProperty", .Value = "12"})
+        _s.Post("SystemPreferences", New With {.SystemPreferenceID = 990002, .Name = "DefaultBillTerms", .Value = "3"})
+        _s.Post("SystemPreferences", New With {.SystemPreferenceID = 990003, .Name = "RequireCategoryForHistoryNotes", .Value = "True"})
+        Dim service As New Alvinex.Core.Models.Settings.RentManagerLocalizedConstantsService(New PFDataSystem())
+
+        Dim constants = service.LoadConstants(Microsoft.Extensions.Logging.Abstractions.NullLogger.Instance, _s.RestURL, _s.Token, Nothing)
+
+        Assert.Equal(12, constants.PropertyManagementCompanyPropertyID)
+        Assert.Equal(-1, constants.PropertyManagementCompanyVendorID)
+        Assert.Equal(3, constants.DefaultBillTermID)
+        Assert.True(constants.RequireCategoryForHistoryNotes)
+    End Sub
+
     ' Job 24: tenants searched by property with their addresses, then edited.
     <Fact>
     Public Sub TenantsAreFoundByPropertyAndEdited()
