@@ -25,8 +25,9 @@ namespace EvreRel
         /// </summary>
         public ChargeType ChargeType { get; set; }
         /// <summary>
-        /// Gets or sets the tenants associated with the current instance.
+        /// Gets or sets the tenants associated with the current instance, from the Tenant embed.
         /// </summary>
+        [Newtonsoft.Json.JsonProperty("Tenant")]
         public RenriBex.Tenants Tenants { get; set; }
         /// <summary>
         /// Requests the recurring charges from Rent Manager based on the provided filter criteria.

@@ -472,6 +472,8 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
             if (key == 0 && name.Equals("Vendor", IC)) key = Int(Get(e, "PayeeAccountID"));
             // An eviction's (or charge's) tenant is its customer account.
             if (key == 0 && name.Equals("Tenant", IC)) key = Int(Get(e, "CustomerID"));
+            // A recurring charge names its owner by EntityType and EntityKeyID.
+            if (key == 0 && Str(Get(e, "EntityType")) is string et && et.Equals(name, IC)) key = Int(Get(e, "EntityKeyID"));
             return (key > 0 && Table(target).TryGetValue(key, out var found) ? Clone(found) : null, target);
         }
         return (new JsonArray(Table(target).Values.Where(c => Linked(res, id, c)).Select(c => (JsonNode?)Clone(c)).ToArray()), target);

@@ -13,12 +13,13 @@ public class RentManagerTests
     })["ChargeTypeID"]!;
 
     // A charge is active on the date when FromDate is on or before it and ToDate on or after it or not set
-    // ("FromDate,len,...;ToDate,gen,..."); with no date every charge of the filter comes back.
+    // ("FromDate,len,...;ToDate,gen,..."); with no date every charge of the filter comes back, each with its tenant.
     [Fact]
     public void GetRecurringCharges_KeepsTheChargesActiveOnTheDate_WithTheirChargeType()
     {
         var name = "Pet rent " + StandIns.NewId();
         var chargeTypeID = StoreChargeType(name);
+        var tenantID = (int)StandIns.Post("Tenants", new JsonObject { ["FirstName"] = "Ada", ["LastName"] = "Reyes" })["TenantID"]!;
         foreach (var (comment, from, to) in new[]
                  {
                      ("whole year", "2024-01-01", "2024-12-31"), ("starts on the date", "2024-06-15", "2024-09-30"),
@@ -28,11 +29,11 @@ public class RentManagerTests
         {
             StandIns.Post("RecurringCharges", new JsonObject
             {
-                ["EntityType"] = "Tenant", ["EntityKeyID"] = StandIns.NewId(), ["Frequency"] = 1, ["ChargeTypeID"] = chargeTypeID,
+                ["EntityType"] = "Tenant", ["EntityKeyID"] = tenantID, ["Frequency"] = 1, ["ChargeTypeID"] = chargeTypeID,
                 ["Amount"] = 35.5m, ["Comment"] = comment, ["FromDate"] = from, ["ToDate"] = to,
             });
         }
-        var filter = new RecurringCharge.GetRecurringChargesParms { ChargeTypeIDs = [chargeTypeID], IncludeChargeType = true };
+        var filter = new RecurringCharge.GetRecurringChargesParms { ChargeTypeIDs = [chargeTypeID], IncludeChargeType = true, IncludeTenant = true };
 
         var all = new RecurringCharge().GetRecurringCharges(StandIns.RestURL, StandIns.Token, filter);
         filter.ActiveAsOfDate = new DateOnly(2024, 6, 15);
@@ -50,6 +51,7 @@ public class RentManagerTests
             Assert.Equal("Monthly pet rent", c.ChargeType.Description);
             Assert.Equal(35.5m, c.ChargeType.DefaultAmount);
             Assert.Equal(4105, c.ChargeType.GLAccountID);
+            Assert.Equal(tenantID, c.Tenants.TenantID);
         });
     }
 
