@@ -41,7 +41,16 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
     static readonly JsonSerializerOptions Plain = new() { PropertyNameCaseInsensitive = true };
 
     readonly object gate = new();
-    readonly Dictionary<string, SortedDictionary<int, JsonObject>> tables = new(StringComparer.OrdinalIgnoreCase);
+    readonly Dictionary<string, SortedDictionary<int, JsonObject>> tables = new(StringComparer.OrdinalIgnoreCase)
+    {
+        // The system reports the code runs by number are there without being stored first.
+        ["Reports"] = new(SystemReports.ToDictionary(r => r.Key, r => new JsonObject { ["ReportID"] = r.Key, ["Name"] = r.Value, ["IsSystemReport"] = true })),
+    };
+
+    static readonly Dictionary<int, string> SystemReports = new()
+    {
+        [10] = "Unit Availability", [70] = "Rent Roll Analysis", [85] = "Delinquency", [116] = "Available Cash Balance", [644] = "Invoice",
+    };
     readonly Dictionary<int, (string Name, byte[] Bytes, string Type)> files = new();
     readonly Dictionary<string, int> issuedTokens = new();
     readonly HashSet<string> tokens = new(configuredTokens);
@@ -71,7 +80,7 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
         n.EndsWith("y", IC) && !n.EndsWith("ay", IC) && !n.EndsWith("ey", IC) ? n[..^1] + "ies" :
         n.EndsWith("s", IC) || n.EndsWith("x", IC) ? n + "es" : n + "s";
 
-    static string IdField(string res) => Singular(Canon(res)) + "ID";
+    static string IdField(string res) => Canon(res).Equals("Credits", IC) ? "ID" : Singular(Canon(res)) + "ID"; // a credit's key is ID, as Credit sends it
 
     SortedDictionary<int, JsonObject> Table(string res)
     {
@@ -324,7 +333,7 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
                 if (post) return body is null ? Error(400, "Nothing to save.") : JsonOut(Upsert(res, body, o, null));
                 break;
             case 2 when id is int key:
-                if (get) return Table(res).TryGetValue(key, out var one) ? JsonOut(Shape(res, Expand(res, Clone(one), o), o)) : NotFound(res, key);
+                if (get) return Table(res).TryGetValue(key, out var one) ? JsonOut(Shape(res, Expand(res, Computed(res, Clone(one)), o), o)) : NotFound(res, key);
                 if (del) return Table(res).Remove(key) ? Results.NoContent() : NotFound(res, key);
                 if (post && body is JsonObject bo) { Set(bo, IdField(res), key); return JsonOut(Upsert(res, bo, o, null)); }
                 break;
@@ -396,7 +405,7 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
         var idField = IdField(res);
         var rows = source
             .Where(e => ids == null || ids.Contains(Int(Get(e, idField))))
-            .Select(e => ExpandTree(res, e, expandTree))
+            .Select(e => ExpandTree(res, Computed(res, e), expandTree))
             .Where(e => filters.All(f => f.Match(e)))
             .ToList();
         rows = Order(rows, o.Ordering);
@@ -686,6 +695,8 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
             var rows = Table(target).Values.Where(c => id is int k ? Linked(res, k, c) : ParentTypeIs(c, single) || Get(c, single + "ID") != null);
             return List(req, target, rows.Select(Clone), o);
         }
+        if (post && body != null && parent != null && Get(parent, name) is JsonArray own)
+            return JsonOut(UpsertHeld(own, name, single + "ID", id!.Value, body, o));
         if (post && body != null)
         {
             void Link(JsonObject item)
@@ -699,8 +710,44 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
             }
             return JsonOut(Upsert(target, body, o, Link));
         }
+        if (del && parent != null && o.Ids != null)
+        {
+            // DELETE /{Resource}/{id}/{List}?ids=...: the listed items of the parent (history notes, ...) are deleted.
+            var ids = o.Ids.Split(',', StringSplitOptions.RemoveEmptyEntries).Select(x => int.Parse(x.Trim())).ToHashSet();
+            var idField = IdField(name);
+            var held = Get(parent, name) as JsonArray;
+            var gone = held?.OfType<JsonObject>().Where(c => ids.Contains(Int(Get(c, idField)))).ToList() ?? [];
+            foreach (var c in gone) held!.Remove(c);
+            var stored = Table(target).Where(kv => ids.Contains(kv.Key) && Linked(res, id!.Value, kv.Value)).Select(kv => kv.Key).ToList();
+            foreach (var k in stored) Table(target).Remove(k);
+            return gone.Count + stored.Count == ids.Count ? Results.NoContent() : Error(404, $"Not every one of {o.Ids} is a {Singular(target)} of {single} {id}.");
+        }
         if (del && id is int) return Error(405, $"DELETE is not served for {res}/{id}/{name}.");
         return Error(400, "Nothing to save.");
+    }
+
+    // Items posted to /{Resource}/{id}/{List} when the parent holds that list (a bill's details, a card transaction's
+    // details): each one edits the held item with its id (only the fields asked, if any) or is added to the list.
+    JsonNode UpsertHeld(JsonArray list, string name, string parentField, int parentId, JsonNode body, Options o)
+    {
+        var idField = IdField(name);
+        var fieldsToSave = string.IsNullOrWhiteSpace(o.Fields) ? null : ParseTree(o.Fields);
+        var saved = new JsonArray();
+        foreach (var raw in body is JsonArray arr ? arr.OfType<JsonObject>().ToList() : body is JsonObject one ? [one] : [])
+        {
+            var item = list.OfType<JsonObject>().FirstOrDefault(c => Int(Get(raw, idField)) > 0 && Int(Get(c, idField)) == Int(Get(raw, idField)));
+            if (item == null)
+            {
+                list.Add(item = Clone(raw));
+                if (Int(Get(item, idField)) <= 0) Set(item, idField, NextChildId(name));
+                if (Int(Get(item, parentField)) <= 0) Set(item, parentField, parentId);
+            }
+            else
+                foreach (var kv in raw.ToList())
+                    if (fieldsToSave == null || fieldsToSave.ContainsKey(kv.Key)) Set(item, kv.Key, kv.Value?.DeepClone());
+            saved.Add(Clone(item));
+        }
+        return body is JsonObject && saved.Count == 1 ? saved[0]!.DeepClone() : saved;
     }
 
     // ---------------------------------------------------------------- move-in and lease renewal
@@ -757,10 +804,10 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
     {
         if (!Table("ServiceManagerIssues").ContainsKey(issueId)) return NotFound("ServiceManagerIssues", issueId);
         var orders = Table("ServiceManagerIssueWorkOrders").Values
-            .Where(w => Int(Get(w, "ServiceManagerIssueID")) == issueId && Int(Get(w, "VendorID")) > 0 && Int(Get(w, "BillID")) == 0).ToList();
+            .Where(w => Int(Get(w, "ServiceManagerIssueID")) == issueId && Payee(w) > 0 && Int(Get(w, "BillID")) == 0).ToList();
         if (orders.Count == 0) return Error(400, $"Service issue {issueId} has no unbilled vendor work orders.");
         var bills = new JsonArray();
-        foreach (var group in orders.GroupBy(w => Int(Get(w, "VendorID"))))
+        foreach (var group in orders.GroupBy(Payee))
         {
             decimal Line(JsonObject w) => Dec(Get(w, "Cost")) * (Get(w, "Quantity") == null ? 1 : Dec(Get(w, "Quantity")));
             var bill = new JsonObject
@@ -778,6 +825,9 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
         }
         return JsonOut(bills);
     }
+
+    // A work order's vendor: its VendorID, else its payee account (PayeeAccountID, as ServiceManagerWorkOrder names it).
+    static int Payee(JsonObject w) => Int(Get(w, "VendorID")) > 0 ? Int(Get(w, "VendorID")) : Int(Get(w, "PayeeAccountID"));
 
     // A disbursal: one bill of Amount for each selected account.
     IResult Disburse(JsonNode? body)
@@ -878,9 +928,22 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
     IEnumerable<JsonObject> AccountCharges(string res, int account) =>
         Table("Charges").Values.Where(c => Linked(res, account, c));
 
-    decimal Balance(string res, int account) =>
-        AccountCharges(res, account).Sum(c => Dec(Get(c, "Amount")) - Dec(Get(c, "AmountAllocated")))
-        - Table("Payments").Values.Where(p => Linked(res, account, p)).Sum(p => Dec(Get(p, "Amount")));
+    decimal Balance(string res, int account) => BalanceOn(res, account, DateTime.MaxValue);
+
+    // The balance from the charges and payments dated on or before the day (undated ones count).
+    decimal BalanceOn(string res, int account, DateTime day) =>
+        AccountCharges(res, account).Where(c => !(Day(Get(c, "TransactionDate")) > day)).Sum(c => Dec(Get(c, "Amount")) - Allocated(c))
+        - Table("Payments").Values.Where(p => Linked(res, account, p) && !(Day(Get(p, "TransactionDate")) > day)).Sum(p => Dec(Get(p, "Amount")));
+
+    // What is allocated to a charge: the sum of its allocations (held in its Allocations list or stored with its
+    // ChargeID), else its AmountAllocated.
+    decimal Allocated(JsonObject charge)
+    {
+        var id = Int(Get(charge, "ChargeID"));
+        var allocations = (Get(charge, "Allocations") as JsonArray ?? []).OfType<JsonObject>()
+            .Concat(Table("Allocations").Values.Where(a => id > 0 && Int(Get(a, "ChargeID")) == id)).ToList();
+        return allocations.Count > 0 ? allocations.Sum(a => Dec(Get(a, "Amount"))) : Dec(Get(charge, "AmountAllocated"));
+    }
 
     IResult Transactions(string res, int account, Options o)
     {
@@ -898,7 +961,7 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
             {
                 ["ID"] = Int(Get(row, kind + "ID")), ["AccountID"] = account, ["Amount"] = amount,
                 ["Comment"] = Str(Get(row, "Comment")), ["Description"] = Str(Get(row, "Description")) ?? kind,
-                ["PropertyID"] = Int(Get(row, "PropertyID")), ["RunningTotal"] = running,
+                ["PropertyID"] = Int(Get(row, "PropertyID")), ["UnitID"] = Int(Get(row, "UnitID")), ["RunningTotal"] = running,
                 ["TransactionDate"] = Str(Get(row, "TransactionDate")), ["TransactionType"] = kind,
             });
         }
@@ -911,12 +974,37 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
     IResult OpenReceivables(string res, int? owner, Options o)
     {
         var rows = Table("Charges").Values
-            .Where(c => Dec(Get(c, "Amount")) > Dec(Get(c, "AmountAllocated")))
+            .Where(c => Dec(Get(c, "Amount")) > Allocated(c))
             .Where(c => owner is not int k || Linked(res, k, c) ||
                         (Table("Properties").TryGetValue(Int(Get(c, "PropertyID")), out var p) && Int(Get(p, "PrimaryOwnerID")) == k))
-            .Select(Clone)
+            .Select(Receivable)
             .Where(c => ParseFilters(o.Filters).All(f => f.Match(c)));
         return JsonOut(new JsonArray(Project2(rows.Select(r => Strip(r, new Tree())), o)));
+    }
+
+    // An open charge as a receivable: its amount, what is allocated to it and what is still due, with the names of
+    // its account and property.
+    JsonObject Receivable(JsonObject charge)
+    {
+        var c = Computed("Charges", Clone(charge));
+        var paid = Allocated(charge);
+        c["OriginalAmount"] = Dec(Get(charge, "Amount"));
+        c["AmountPaid"] = paid;
+        c["AmountDue"] = Dec(Get(charge, "Amount")) - paid;
+        var account = AccountResources.Select(Table).Select(t => t.GetValueOrDefault(Int(Get(charge, "AccountID")))).FirstOrDefault(a => a != null);
+        if (Get(c, "AccountName") == null && account != null) c["AccountName"] = EntityName(account);
+        if (Get(c, "PropertyShortName") == null && Table("Properties").TryGetValue(Int(Get(charge, "PropertyID")), out var prop)) c["PropertyShortName"] = Str(Get(prop, "ShortName"));
+        return c;
+    }
+
+    // Values computed from other stored data: a charge's IsFullyAllocated and AmountAllocated from its allocations.
+    JsonObject Computed(string res, JsonObject e)
+    {
+        if (!Canon(res).Equals("Charges", IC)) return e;
+        var allocated = Allocated(e);
+        Set(e, "AmountAllocated", allocated);
+        Set(e, "IsFullyAllocated", allocated >= Dec(Get(e, "Amount")));
+        return e;
     }
 
     // ---------------------------------------------------------------- texts, e-mails, enumerations
@@ -1059,10 +1147,7 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
     List<JsonObject> Grid(Dictionary<string, string> p)
     {
         var tenants = IdSet(p, "CUSTIDS");
-        var properties = IdSet(p, "PropertyIDs");
-        if (p.TryGetValue("GroupID", out var group) && Table("PropertyGroups").TryGetValue(int.Parse(group), out var pg))
-            foreach (var pid in (Get(pg, "PropertyIDs") as JsonArray ?? Get(pg, "Properties") as JsonArray ?? [])
-                         .Select(x => x is JsonObject xo ? Int(Get(xo, "PropertyID")) : Int(x))) properties.Add(pid);
+        var properties = PropertyFilter(p);
         var rows = new List<JsonObject>();
         foreach (var t in Table("Tenants").Values)
         {
@@ -1074,23 +1159,207 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
             {
                 var pid = l != null ? Int(Get(l, "PropertyID")) : Int(Get(t, "PropertyID"));
                 if (properties.Count > 0 && !properties.Contains(pid)) continue;
-                Table("Units").TryGetValue(l != null ? Int(Get(l, "UnitID")) : 0, out var u);
-                Table("Properties").TryGetValue(pid, out var prop);
-                rows.Add(new JsonObject
-                {
-                    ["AccountsAccountID"] = tid, ["AccountsName"] = EntityName(t), ["Balance"] = Balance("Tenants", tid),
-                    ["LeasesMoveInDate"] = l == null ? null : Str(Get(l, "MoveInDate")),
-                    ["LeasesMoveOutDate"] = l == null ? null : Str(Get(l, "MoveOutDate")),
-                    ["SubEntitiesSubEntityID"] = u == null ? null : Int(Get(u, "UnitID")),
-                    ["SubEntitiesName"] = u == null ? null : Str(Get(u, "Name")),
-                    ["EntitiesEntityID"] = pid, ["EntitiesShortName"] = prop == null ? null : Str(Get(prop, "ShortName")),
-                });
+                rows.Add(AccountRow(t, l, pid, Balance("Tenants", tid)));
             }
         }
         return rows;
     }
 
-    List<string> ReportLines(Dictionary<string, string> p, IEnumerable<JsonObject> rows)
+    // A tenant's row in the tenant reports: the account, its lease's dates, unit and property, and the balance.
+    JsonObject AccountRow(JsonObject t, JsonObject? l, int pid, decimal balance)
+    {
+        Table("Units").TryGetValue(l != null ? Int(Get(l, "UnitID")) : 0, out var u);
+        Table("Properties").TryGetValue(pid, out var prop);
+        return new JsonObject
+        {
+            ["AccountsAccountID"] = Int(Get(t, "TenantID")), ["AccountsName"] = EntityName(t), ["Balance"] = balance,
+            ["LeasesMoveInDate"] = l == null ? null : (Str(Get(l, "MoveInDate")) ?? Str(Get(l, "StartDate"))),
+            ["LeasesMoveOutDate"] = l == null ? null : Str(Get(l, "MoveOutDate")),
+            ["SubEntitiesSubEntityID"] = u == null ? null : Int(Get(u, "UnitID")),
+            ["SubEntitiesName"] = u == null ? null : Str(Get(u, "Name")),
+            ["EntitiesEntityID"] = pid, ["EntitiesShortName"] = prop == null ? null : Str(Get(prop, "ShortName")),
+        };
+    }
+
+    // The properties a report is limited to: PropertyIDs, and the members of GroupID; none means all.
+    HashSet<int> PropertyFilter(Dictionary<string, string> p)
+    {
+        var properties = IdSet(p, "PropertyIDs");
+        if (p.TryGetValue("GroupID", out var group) && Table("PropertyGroups").TryGetValue(int.Parse(group), out var pg))
+            foreach (var pid in (Get(pg, "PropertyIDs") as JsonArray ?? Get(pg, "Properties") as JsonArray ?? [])
+                         .Select(x => x is JsonObject xo ? Int(Get(xo, "PropertyID")) : Int(x))) properties.Add(pid);
+        return properties;
+    }
+
+    static DateTime? Day(JsonNode? n) =>
+        DateTime.TryParse(Str(n), CultureInfo.InvariantCulture, DateTimeStyles.None, out var d) && d.Year >= 1900 ? d.Date : null;
+
+    static DateTime ReportDay(Dictionary<string, string> p, string key) =>
+        p.TryGetValue(key, out var v) && Day(JsonValue.Create(v)) is DateTime d ? d : DateTime.Today;
+
+    static bool Flag(Dictionary<string, string> p, string key) => p.TryGetValue(key, out var v) && (v.Equals("true", IC) || v == "1");
+
+    static string IsoDay(DateTime d) => d.ToString("yyyy-MM-dd'T'00:00:00", CultureInfo.InvariantCulture);
+
+    // A lease runs from its move-in date (else its start date) to its move-out date, if any.
+    static DateTime? MoveIn(JsonObject l) => Day(Get(l, "MoveInDate")) ?? Day(Get(l, "StartDate"));
+    static bool LeaseOn(JsonObject l, DateTime day) => MoveIn(l) is DateTime i && i <= day && !(Day(Get(l, "MoveOutDate")) < day);
+
+    // The JSON grids of a report. The system reports compute theirs from the stored entities and the parameters;
+    // any other report gives its tenant rows as Grid1.
+    JsonObject ReportGrids(int reportId, Dictionary<string, string> p, List<JsonObject> rows) => reportId switch
+    {
+        10 => UnitAvailability(p),
+        70 => new JsonObject { ["Grid1"] = ToArray(RentRoll(p)) },
+        85 => new JsonObject { ["Grid1"] = ToArray(Delinquency(p)) },
+        116 => new JsonObject { ["Grid1"] = ToArray(AvailableCash(p)) },
+        _ => new JsonObject { ["Grid1"] = ToArray(rows) },
+    };
+
+    static JsonArray ToArray(IEnumerable<JsonObject> rows) => new(rows.Select(r => (JsonNode?)r).ToArray());
+
+    // Report 70: per unit of the properties, each lease running on AsOfDate (default today) with the tenant's
+    // balance as of that day; a unit without one is a row with no account.
+    List<JsonObject> RentRoll(Dictionary<string, string> p)
+    {
+        var properties = PropertyFilter(p);
+        var day = ReportDay(p, "AsOfDate");
+        var rows = new List<JsonObject>();
+        foreach (var u in Table("Units").Values.Where(u => properties.Count == 0 || properties.Contains(Int(Get(u, "PropertyID")))))
+        {
+            var uid = Int(Get(u, "UnitID"));
+            var pid = Int(Get(u, "PropertyID"));
+            var leases = Table("Leases").Values.Where(l => Int(Get(l, "UnitID")) == uid && LeaseOn(l, day)).ToList();
+            foreach (var l in leases)
+                if (Table("Tenants").TryGetValue(Int(Get(l, "TenantID")), out var t))
+                    rows.Add(AccountRow(t, l, pid, BalanceOn("Tenants", Int(Get(t, "TenantID")), day)));
+            if (leases.Count == 0)
+            {
+                var vacant = AccountRow(new JsonObject(), null, pid, 0m);
+                vacant.Remove("AccountsAccountID"); vacant.Remove("AccountsName"); vacant.Remove("Balance");
+                vacant["SubEntitiesSubEntityID"] = uid; vacant["SubEntitiesName"] = Str(Get(u, "Name"));
+                rows.Add(vacant);
+            }
+        }
+        return rows;
+    }
+
+    // Report 85: the tenants owing on AsOfDate (default today), each with its latest lease that has begun; as a
+    // summary one row per tenant, else one row per open charge.
+    List<JsonObject> Delinquency(Dictionary<string, string> p)
+    {
+        var properties = PropertyFilter(p);
+        var day = ReportDay(p, "AsOfDate");
+        var rows = new List<JsonObject>();
+        foreach (var t in Table("Tenants").Values)
+        {
+            var tid = Int(Get(t, "TenantID"));
+            var balance = BalanceOn("Tenants", tid, day);
+            if (balance <= 0) continue;
+            var lease = Table("Leases").Values.Where(l => Int(Get(l, "TenantID")) == tid && MoveIn(l) <= day).MaxBy(l => MoveIn(l));
+            if (lease == null) continue;
+            var pid = Int(Get(lease, "PropertyID"));
+            if (properties.Count > 0 && !properties.Contains(pid)) continue;
+            if (!p.TryGetValue("IsSummary", out _) || Flag(p, "IsSummary")) { rows.Add(AccountRow(t, lease, pid, balance)); continue; }
+            foreach (var c in AccountCharges("Tenants", tid).Where(c => !(Day(Get(c, "TransactionDate")) > day) && Dec(Get(c, "Amount")) > Allocated(c)))
+            {
+                var row = AccountRow(t, lease, pid, balance);
+                row["ChargeID"] = Int(Get(c, "ChargeID")); row["TransactionDate"] = Str(Get(c, "TransactionDate"));
+                row["Amount"] = Dec(Get(c, "Amount")); row["AmountDue"] = Dec(Get(c, "Amount")) - Allocated(c);
+                rows.Add(row);
+            }
+        }
+        return rows;
+    }
+
+    // Report 10, as of today, per unit of the properties: Grid1 vacant and not pre-leased, Grid2 the same with an
+    // open make-ready; Grid5 vacant and pre-leased (a lease moving in later), Grid7 the same with an open make-ready;
+    // Grid4 occupied, on notice and pre-leased; Grid3 occupied, on notice and not pre-leased. Occupied units not on
+    // notice are in no grid. todate is the last day of the present status (the move-out date).
+    JsonObject UnitAvailability(Dictionary<string, string> p)
+    {
+        var properties = PropertyFilter(p);
+        var today = DateTime.Today;
+        var grids = new[] { 1, 2, 3, 4, 5, 7 }.ToDictionary(g => g, _ => new List<JsonObject>());
+        foreach (var u in Table("Units").Values.Where(u => properties.Count == 0 || properties.Contains(Int(Get(u, "PropertyID")))))
+        {
+            var uid = Int(Get(u, "UnitID"));
+            var leases = Table("Leases").Values.Where(l => Int(Get(l, "UnitID")) == uid && MoveIn(l) != null).ToList();
+            var current = leases.FirstOrDefault(l => LeaseOn(l, today));
+            var next = leases.Where(l => MoveIn(l) > today).MinBy(l => MoveIn(l));
+            var ready = !Table("MakeReadyPosts").Values.Any(m => Int(Get(m, "UnitID")) == uid && Day(Get(m, "CompletionDate")) == null);
+            Table("Properties").TryGetValue(Int(Get(u, "PropertyID")), out var prop);
+            var row = new JsonObject
+            {
+                ["entityid"] = Int(Get(u, "PropertyID")), ["subentityid"] = uid,
+                ["shortname"] = prop == null ? null : Str(Get(prop, "ShortName")), ["unitname"] = Str(Get(u, "Name")),
+            };
+            if (next != null) row["moveindate1"] = IsoDay(MoveIn(next)!.Value);
+            int grid;
+            if (current == null)
+            {
+                var moveOut = leases.Select(l => Day(Get(l, "MoveOutDate"))).Where(d => d < today).Max();
+                if (moveOut is DateTime mo) { row["moveoutdate"] = IsoDay(mo); row["todate"] = IsoDay(mo); }
+                grid = next != null ? (ready ? 5 : 7) : (ready ? 1 : 2);
+            }
+            else
+            {
+                var moveOut = Day(Get(current, "MoveOutDate"));
+                var expected = Day(Get(current, "ExpectedMoveOutDate"));
+                if (moveOut == null && expected == null) continue;
+                if (expected is DateTime e) row["ExpectedMoveOutDate"] = IsoDay(e);
+                if (moveOut is DateTime m) row["moveoutdate"] = IsoDay(m);
+                row["todate"] = IsoDay((moveOut ?? expected)!.Value);
+                grid = next != null ? 4 : 3;
+            }
+            grids[grid].Add(row);
+        }
+        var result = new JsonObject();
+        foreach (var (g, rows) in grids) result["Grid" + g] = ToArray(rows);
+        return result;
+    }
+
+    // Report 116: per property of the owners in OwnerIDs (as a summary, per owner) the cash on EndDate (payments
+    // received less what its bills were paid), less the open payables (bills' unpaid amounts), the security
+    // deposits held (the paid part of its charges of a security deposit charge type) and its ReserveAmount, each
+    // when its Use... flag is set.
+    List<JsonObject> AvailableCash(Dictionary<string, string> p)
+    {
+        var owners = IdSet(p, "OwnerIDs");
+        var day = ReportDay(p, "EndDate");
+        var deposits = Table("ChargeTypes").Values.Where(c => Get(c, "IsSecurityDeposit") is JsonValue v && v.TryGetValue<bool>(out var b) && b)
+            .Select(c => Int(Get(c, "ChargeTypeID"))).ToHashSet();
+        var rows = new List<JsonObject>();
+        foreach (var prop in Table("Properties").Values.Where(x => owners.Contains(Int(Get(x, "PrimaryOwnerID")))))
+        {
+            var pid = Int(Get(prop, "PropertyID"));
+            bool Dated(JsonObject x, string field) => Int(Get(x, "PropertyID")) == pid && !(Day(Get(x, field)) > day);
+            var bills = Table("Bills").Values.Where(b => Dated(b, "BillDate")).ToList();
+            var cash = Table("Payments").Values.Where(x => Dated(x, "TransactionDate")).Sum(x => Dec(Get(x, "Amount")))
+                       - bills.Sum(b => Dec(Get(b, "AmountPaid")));
+            var payables = bills.Sum(b => Math.Max(0m, Dec(Get(b, "Amount")) - Dec(Get(b, "AmountPaid"))));
+            var held = Table("Charges").Values.Where(c => Dated(c, "TransactionDate") && deposits.Contains(Int(Get(c, "ChargeTypeID")))).Sum(Allocated);
+            var reserve = Dec(Get(prop, "ReserveAmount"));
+            var available = cash - (Flag(p, "UseOpenPayables") ? payables : 0m) - (Flag(p, "UseSecurityDeposits") ? held : 0m) - (Flag(p, "UseReserve") ? reserve : 0m);
+            Table("Owners").TryGetValue(Int(Get(prop, "PrimaryOwnerID")), out var owner);
+            rows.Add(new JsonObject
+            {
+                ["OwnerID"] = Int(Get(prop, "PrimaryOwnerID")), ["OwnerName"] = owner == null ? null : EntityName(owner),
+                ["PropertyID"] = pid, ["PropertyName"] = Str(Get(prop, "Name")), ["PropertyShortName"] = Str(Get(prop, "ShortName")),
+                ["Cash"] = cash, ["OpenPayables"] = payables, ["SecurityDeposits"] = held, ["Reserve"] = reserve, ["AvailableCash"] = available,
+            });
+        }
+        if (!Flag(p, "IsSummary")) return rows;
+        return rows.GroupBy(r => Int(r["OwnerID"])).Select(g => new JsonObject
+        {
+            ["OwnerID"] = g.Key, ["OwnerName"] = Str(g.First()["OwnerName"]),
+            ["Cash"] = g.Sum(r => Dec(r["Cash"])), ["OpenPayables"] = g.Sum(r => Dec(r["OpenPayables"])),
+            ["SecurityDeposits"] = g.Sum(r => Dec(r["SecurityDeposits"])), ["Reserve"] = g.Sum(r => Dec(r["Reserve"])),
+            ["AvailableCash"] = g.Sum(r => Dec(r["AvailableCash"])),
+        }).ToList();
+    }
+
+    List<string> ReportLines(Dictionary<string, string> p, IEnumerable<JsonObject> rows, JsonObject? grids = null)
     {
         var lines = p.Select(kv => $"{kv.Key}: {kv.Value}").ToList();
         if (p.TryGetValue("InvoiceID", out var inv) && Table("Invoices").TryGetValue(int.Parse(inv), out var invoice))
@@ -1098,7 +1367,18 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
             lines.Add("");
             lines.AddRange(invoice.Where(kv => kv.Value is JsonValue).Select(kv => $"{kv.Key}: {Str(kv.Value)}"));
             foreach (var d in (Get(invoice, "InvoiceDetails") as JsonArray ?? []).OfType<JsonObject>())
-                lines.Add($"  {Str(Get(d, "Comment")) ?? Str(Get(d, "Description"))}  {Dec(Get(d, "Amount")).ToString("0.00", CultureInfo.InvariantCulture)}");
+            {
+                // A line's amount is what the code sends: UnitCost times Quantity (or an Amount, if one is sent).
+                var amount = Get(d, "Amount") != null ? Dec(Get(d, "Amount")) : Dec(Get(d, "UnitCost")) * Dec(Get(d, "Quantity"));
+                lines.Add($"  {Str(Get(d, "Comment")) ?? Str(Get(d, "Description"))}  {amount.ToString("0.00", CultureInfo.InvariantCulture)}");
+            }
+            return lines;
+        }
+        if (grids != null)
+        {
+            foreach (var (name, grid) in grids)
+                foreach (var r in (grid as JsonArray ?? []).OfType<JsonObject>())
+                    lines.Add($"{name}: " + string.Join("  ", r.Select(kv => $"{kv.Key}: {Str(kv.Value)}")));
             return lines;
         }
         foreach (var r in rows)
@@ -1115,7 +1395,8 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
     IResult RunReport(HttpRequest req, int reportId, bool separate, Options o, JsonNode? body)
     {
         if (!Table("Reports").TryGetValue(reportId, out var report)) return NotFound("Reports", reportId);
-        var getOptions = o.Query.TryGetValue("GetOptions", out var g) ? g : "ReturnPDFStream";
+        // A report run without GetOptions answers JSON: the callers that send none (rent roll, unit availability) parse it.
+        var getOptions = o.Query.TryGetValue("GetOptions", out var g) ? g : "ReturnJSONStream";
         var p = ReportParameters(o, body);
         var title = Str(Get(report, "Name")) ?? $"Report {reportId}";
         var rows = Grid(p);
@@ -1140,9 +1421,9 @@ file sealed class RentManagerApi(string prefix, string[] configuredTokens)
             }
             return JsonOut(new JsonObject { ["ReportID"] = reportId, ["ReportName"] = title, ["URLs"] = urls });
         }
-        if (getOptions.Equals("ReturnJSONStream", IC))
-            return JsonOut(new JsonObject { ["Grid1"] = new JsonArray(rows.Select(r => (JsonNode?)r).ToArray()) });
-        var pdf = Pdf.Render([(title, ReportLines(p, rows))]);
+        var grids = ReportGrids(reportId, p, rows);
+        if (getOptions.Equals("ReturnJSONStream", IC)) return JsonOut(grids);
+        var pdf = Pdf.Render([(title, ReportLines(p, rows, SystemReports.ContainsKey(reportId) ? grids : null))]);
         if (getOptions.Equals("ReturnPDFUrl", IC))
             return JsonOut(JsonValue.Create(FileJson(req, StoreFile($"{title}.pdf", pdf, "application/pdf"))["DownloadURL"]!.GetValue<string>()));
         return Results.File(pdf, "application/pdf", $"{title}.pdf");

@@ -36,6 +36,6 @@ Public Class ConstantsOnSqlServerTests
         Assert.Equal(4242, constants.AlvinexVendorID)
         Assert.True(constants.IsCCPropertyTheManagementCompany)
         Assert.Equal(0, constants.RentChargeTypeID)
-        Assert.Equal("http://127.0.0.1/rentmanager", constants.AlvinexRentManagerRestURL)
+        Assert.Equal("http://127.0.0.1:5080/rentmanager", constants.AlvinexRentManagerRestURL)
     End Sub
 End Class
