@@ -11,7 +11,10 @@
 // - Tokens: X-RM12Api-ApiToken or X-RM12Api-PartnerToken must be one of RentManager:Tokens or one issued by
 //   AuthorizeUser for a user stored in Users (Username + Password). Errors use Rent Manager's error shape.
 // - RunLetterTemplates, MergeLetterTemplate, RunReport, RunReportSeparate answer PDFs made with PDFsharp from the
-//   stored data and the request; generated and uploaded files are served at /Files/{id}/Download.
+//   stored data and the request; generated and uploaded files are served at /Files/{id}/Download. RunReport answers
+//   its JSON grids when asked (ReturnJSONStream) or when no GetOptions is sent; the system reports the code runs by
+//   number (10, 70, 85, 116, 644) are there without being stored, each computing its grids from the stored entities
+//   and the report parameters.
 using System.Globalization;
 using System.Text;
 using System.Text.Json;
