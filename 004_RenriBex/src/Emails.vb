@@ -83,6 +83,36 @@ Public Class Emails
         End Set
     End Property
 
+    Private _SMTPHost As String = "smtp.office365.com"
+    <JsonIgnore> Public Property SMTPHost() As String
+        Get
+            Return _SMTPHost
+        End Get
+        Set(ByVal value As String)
+            _SMTPHost = value
+        End Set
+    End Property
+
+    Private _SMTPPort As Integer = 587
+    <JsonIgnore> Public Property SMTPPort() As Integer
+        Get
+            Return _SMTPPort
+        End Get
+        Set(ByVal value As Integer)
+            _SMTPPort = value
+        End Set
+    End Property
+
+    Private _SMTPEnableSsl As Boolean = True
+    <JsonIgnore> Public Property SMTPEnableSsl() As Boolean
+        Get
+            Return _SMTPEnableSsl
+        End Get
+        Set(ByVal value As Boolean)
+            _SMTPEnableSsl = value
+        End Set
+    End Property
+
     Public Function SendEmail(ByVal RestURL As String, ByVal APIToken As String) As PFDataResponse
         Dim RMAPIHelper As New RentManagerAPIHelper
         Dim PFDataResponse As New PFDataResponse
@@ -102,10 +132,10 @@ Public Class Emails
 
         SMTP.UseDefaultCredentials = False
         SMTP.Credentials = New System.Net.NetworkCredential("mailer@mail.example", "XXXXXXXX")
-        SMTP.Host = "smtp.office365.com"
+        SMTP.Host = Me.SMTPHost
         SMTP.DeliveryMethod = System.Net.Mail.SmtpDeliveryMethod.Network
-        SMTP.Port = 587
-        SMTP.EnableSsl = True
+        SMTP.Port = Me.SMTPPort
+        SMTP.EnableSsl = Me.SMTPEnableSsl
 
         NewMsg = New System.Net.Mail.MailMessage
         NewMsg.From = New Net.Mail.MailAddress(Me.FromAddress)
