@@ -44,25 +44,22 @@ Public MustInherit Class LookupValueServiceRoot
             'Look for a full match on the popdoc side
             popDocLookupResponse = Await Me.PopDocLookup(value)
 
-            If popDocLookupResponse.IsSuccess And popDocLookupResponse.ConfidenceScore > ConfidenceThreshold Then
+            If Not (popDocLookupResponse.IsSuccess And popDocLookupResponse.ConfidenceScore > ConfidenceThreshold) Then
                 popDocResponse = Await Me.PopDocFuzzyLookup(value)
-                If popDocResponse.IsSuccess And popDocLookupResponse.ConfidenceScore > ConfidenceThreshold Then
-                    rmResponse = Await Me.PopDocFuzzyLookup(value)
-                    If popDocResponse.IsSuccess And popDocLookupResponse.ConfidenceScore <= ConfidenceThreshold Then
+                If Not (popDocResponse.IsSuccess And popDocResponse.ConfidenceScore > ConfidenceThreshold) Then
+                    rmResponse = Await Me.RentManagerFuzzyLookup(value)
+                    If rmResponse.IsSuccess And rmResponse.ConfidenceScore > ConfidenceThreshold Then
+                        response = rmResponse
                         response.Message = "Rent Manager lookup match."
-                        response.IsSuccess = True
-                        response.ConfidenceScore = popDocResponse.ConfidenceScore
                     End If
                 Else
+                    response = popDocResponse
                     response.Message = "PopDoc fuzzy lookup match."
-                    response.IsSuccess = True
-                    response.ConfidenceScore = popDocResponse.ConfidenceScore
                 End If
 
             Else
+                response = popDocLookupResponse
                 response.Message = "PopDoc lookup match."
-                response.IsSuccess = True
-                response.ConfidenceScore = popDocLookupResponse.ConfidenceScore
             End If
         End If
 
@@ -252,6 +249,7 @@ End
                             response.ExternalValue = Await rdr.GetFieldValueAsync(Of String)(rdr.GetOrdinal("ExternalValue"))
                             response.Value = Await rdr.GetFieldValueAsync(Of String)(rdr.GetOrdinal("Value"))
                             response.IsSuccess = True
+                            response.ConfidenceScore = 100
                         End If
                     End Using
                 End Using

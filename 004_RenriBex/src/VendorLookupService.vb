@@ -51,7 +51,7 @@ Public Class VendorLookupService
             ' Every vendor is scored. Order By is stable, so on tied scores the earlier table row
             ' wins. First throws InvalidOperationException when the table has no rows.
             Dim matches = (From v In vendors
-                           Select VendorID = v.Field(Of Integer)("VendorID"), Name = v.Field(Of String)("Name"), ConfidenceScore = Fuzz.WeightedRatio(lookupValue, v.Field(Of String)("Name"))
+                           Select VendorID = v.Field(Of Integer)("VendorID"), Name = v.Field(Of String)("VendorName"), ConfidenceScore = Fuzz.WeightedRatio(lookupValue, v.Field(Of String)("VendorName"))
                            Order By ConfidenceScore Descending).First
 
             ' IsSuccess means only that a best match exists, however low its score.

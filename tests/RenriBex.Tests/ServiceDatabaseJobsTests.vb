@@ -240,6 +240,46 @@ Public Class ServiceDatabaseJobsTests
         Assert.False(empty.IsSuccess)
     End Function
 
+    ' Job 35: Lookup() takes the exact PopDoc row (a full match), else the closest stored value, else the closest vendor
+    ' name in Rent Manager, each with its ids; a value held nowhere is not found.
+    <Fact>
+    Public Async Function LookupFallsFromExactToFuzzyToRentManager() As Task
+        Dim clientID = AddClient("Lookup Steps Co")
+        _s.SqlExecute("INSERT INTO [popdoc].[Lookup] (ID, LookupTypeID, ClientID, LocationID, ExternalEntityID, ExternalValue, Value, ValueHash, ExternalUpdatedOn) " &
+                      "SELECT @p0, ID, @p1, 1, 'V-35', 'Birchwood Electric LLC', N'BIRCHWOOD ELECTRIC SUPPLY', HASHBYTES('SHA1', N'BIRCHWOOD ELECTRIC SUPPLY'), GETUTCDATE() FROM [popdoc].[LookupType] WHERE [Key] = 'Vendor'",
+                      _s.NewId(), clientID)
+        Dim suffix = _s.NewId().ToString()
+        Dim roofer = _s.Post("Vendors", New With {.Name = "Quillon Roofing " & suffix, .IsActive = True})
+        _s.Post("Vendors", New With {.Name = "Quillon Siding " & suffix, .IsActive = True})
+        Dim lookup As New VendorLookupService(_s.Sql, _s.RestURL, _s.Token, clientID, 1, 80)
+
+        Dim exact = Await lookup.Lookup("BIRCHWOOD ELECTRIC SUPPLY")
+        Dim close = Await lookup.Lookup("BIRCHWOOD ELECTRICK SUPPLY")
+        Dim inRentManager = Await lookup.Lookup("Quillon Rofing " & suffix)
+        Dim nowhere = Await lookup.Lookup("Zyxwv Qjkpt Gmbh")
+
+        Assert.Equal(("PopDoc lookup match.", 100.0, "V-35"), (exact.Message, exact.ConfidenceScore, exact.ExternalEntityID))
+        Assert.Equal(("PopDoc fuzzy lookup match.", "V-35"), (close.Message, close.ExternalEntityID))
+        Assert.Equal(("Rent Manager lookup match.", CStr(roofer("VendorID"))), (inRentManager.Message, inRentManager.ExternalEntityID))
+        Assert.False(nowhere.IsSuccess)
+    End Function
+
+    ' Job 35: a unit found in Rent Manager by its exact name, and by the closest name.
+    <Fact>
+    Public Async Function UnitIsLookedUpInRentManagerByName() As Task
+        Dim suffix = _s.NewId().ToString()
+        Dim prop = _s.Post("Properties", New With {.Name = "Loft House " & suffix, .ShortName = "LH" & suffix})
+        Dim north = _s.Post("Units", New With {.Name = "Loft " & suffix & " North", .PropertyID = prop("PropertyID")})
+        Dim south = _s.Post("Units", New With {.Name = "Loft " & suffix & " South", .PropertyID = prop("PropertyID")})
+        Dim lookup As New UnitLookupService(_s.Sql, _s.RestURL, _s.Token, 0, 1, 80, 0)
+
+        Dim exact = Await lookup.RentManagerLookup("Loft " & suffix & " South")
+        Dim closest = Await lookup.RentManagerFuzzyLookup("Loft " & suffix & " Nrth")
+
+        Assert.Equal(CStr(south("UnitID")), exact.ExternalEntityID)
+        Assert.Equal(CStr(north("UnitID")), closest.ExternalEntityID)
+    End Function
+
     ' Job 36: statements and queries sent through DbBridge to the service's database; a wrong token gets neither.
     <Fact>
     Public Sub DataProviderRunsSqlOverDbBridge()
