@@ -1,5 +1,3 @@
-Imports FuzzySharp
-
 Public Class UnitLookupService
     Inherits LookupValueService
 
@@ -42,7 +40,7 @@ Public Class UnitLookupService
         Dim lookupResult As New PopDocLookupResult
         Dim units = Await Task.Run(Function() New Units().GetUnits(_restUrl, _apiToken, New Units.UnitFilterParms).ValueList)
         If units IsNot Nothing Then
-            Dim bestMatchingUnit = units.Select(Function(u) New With {u.UnitID, u.Name, .ConfidenceScore = Fuzz.WeightedRatio(lookupValue, u.Name)}).
+            Dim bestMatchingUnit = units.Select(Function(u) New With {u.UnitID, u.Name, .ConfidenceScore = FuzzySharp.Fuzz.WeightedRatio(lookupValue, u.Name)}).
                                   OrderByDescending(Function(x) x.ConfidenceScore).First
             lookupResult.IsSuccess = True
             lookupResult.ConfidenceScore = bestMatchingUnit.ConfidenceScore
