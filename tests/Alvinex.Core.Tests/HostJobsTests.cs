@@ -186,7 +186,7 @@ public class HostJobsTests : IClassFixture<StandIns>
     {
         var blobs = _hosts.Blobs;
         var container = _hosts.Container;
-        await blobs.SaveAsync(new SaveTextBlobRequest("first letter", container, "in/a.txt", "text/plain"), default);
+        await blobs.SaveAsync(new SaveTextBlobRequest("first letter to José Núñez", container, "in/a.txt", "text/plain"), default);
 
         await blobs.CopyAsync(new CopyBlobRequest(container, "in/a.txt", "copy/a.txt"), default);
         await blobs.MoveAsync(new MoveBlobRequest(container, "copy/a.txt", "moved/a.txt"), default);
@@ -195,11 +195,27 @@ public class HostJobsTests : IClassFixture<StandIns>
         Assert.Contains("in/a.txt", names);
         Assert.Contains("moved/a.txt", names);
         Assert.DoesNotContain("copy/a.txt", names);
-        Assert.Equal("first letter", await _hosts.ReadBlob("moved/a.txt"));
+        Assert.Equal("first letter to José Núñez", await _hosts.ReadBlob("moved/a.txt"));
 
         Assert.True(await blobs.DeleteAsync(new DeleteBlobRequest(container, "in/a.txt"), default));
         Assert.False(await blobs.ExistsAsync(new GetBlobRequest(container, "in/a.txt"), default));
         Assert.False((await blobs.DownloadAsync(new DownloadBlobRequest(container, "in/a.txt"))).Exists);
+    }
+
+    [Fact]
+    public async Task BlobService_CopyingAllBlobsInAFolder_SwapsOnlyTheLeadingFolderAndCountsEachCopy()
+    {
+        var blobs = _hosts.Blobs;
+        foreach (var name in new[] { "letters/newsletters.txt", "letters/2026/letters.txt" })
+        {
+            await blobs.SaveAsync(new SaveTextBlobRequest(name, _hosts.Container, name), default);
+        }
+
+        var copied = await blobs.CopyAsync(new CopyAllBlobsInPathRequest(_hosts.Container, "letters", _hosts.Container, "archive"), default);
+
+        Assert.Equal(2, copied);
+        var archived = (await blobs.GetListAsync(_hosts.Container, default).ToListAsync()).Where(name => name.StartsWith("archive"));
+        Assert.Equal(["archive/2026/letters.txt", "archive/newsletters.txt"], archived.Order());
     }
 
     [Fact]

@@ -7,10 +7,10 @@ Public Class MailStatusTests
     Private Shared ReadOnly SentOn As New DateTime(2026, 5, 6, 10, 0, 0)
 
     ''' <summary>A mailed job whose letter was kept where the service keeps letters after sending.</summary>
-    Private Shared Async Function MailedJob(lastName As String, Optional mailClass As String = "First Class") As Task(Of (JobId As Integer, SendMailId As Guid))
+    Private Shared Async Function MailedJob(lastName As String, Optional mailClass As String = "First Class", Optional tenantId As String = Nothing) As Task(Of (JobId As Integer, SendMailId As Guid))
         Dim letter = MakePdf(1)
         Dim jobId = SubmitC2MJob(letter, "Dana", lastName, "12 Oak St", "Springfield", "IL", "62704", mailClass)
-        Dim sendMailId = RecordSendMail(jobId, 1, SentOn)
+        Dim sendMailId = RecordSendMail(jobId, 1, SentOn, tenantId)
         Dim stored = $"{SentOn:yyyy}/{SentOn:MM}/{SentOn:dd}/{Guid.NewGuid()}.pdf"
         Await SaveBlob("mailings", stored, letter)
         Await LetterPersistenceHelper.MoveToMailingStorageStructure(Blobs(), New Alvinex.Core.BlobStorage.AzureFileDefinition("mailings", stored), True, sendMailId, jobId, NullLogger.Instance)
@@ -19,25 +19,27 @@ Public Class MailStatusTests
 
     ' Job 16: the confirmation of mailing of each job (its page from Click2Mail's job, address list
     ' and IMB tracking) is put before the letter that was mailed, and all are merged into one preview;
-    ' a job Click2Mail does not know is left out.
+    ' a job Click2Mail does not know is left out. With attaching on, the confirmation prepared in the
+    ' local file storage is attached to the history of the Rent Manager tenant its job was mailed to.
     <Fact>
     Public Async Function ConfirmationOfMailingShowsEachJobsTrackingNumber() As Task
-        Dim first = Await MailedJob("Confirm")
+        Dim tenantId As Integer = PostRentManager("Tenants", New JObject From {{"FirstName", "Dana"}, {"LastName", "Confirm"}})("TenantID")
+        Dim first = Await MailedJob("Confirm", tenantId:=tenantId.ToString())
         Dim second = Await MailedJob("Confirmed")
         Dim storage = Directory.CreateTempSubdirectory("com").FullName
         Directory.CreateDirectory(Path.Combine(storage, "preview"))
         Dim transaction = Guid.NewGuid()
-        Dim request As New ConfirmationOfMailingRequest With {.JobStatuses = {
-            New JobStatusRequest With {.ID = first.JobId, .RecipientName = "Dana Confirm"},
+        Dim request As New ConfirmationOfMailingRequest With {.AttachConfirmationOfMailing = True, .JobStatuses = {
+            New JobStatusRequest With {.ID = first.JobId, .RecipientName = "Dana Confirm", .DocumentName = "Notice"},
             New JobStatusRequest With {.ID = second.JobId, .RecipientName = "Dana Confirmed"},
             New JobStatusRequest With {.ID = 77, .RecipientName = "Unknown Job"}}}
 
-        Dim helper As New ConfirmationOfMailingHelper(Blobs(), Blobs(), transaction, False, SqlConnectionString, RentManagerRestUrl, RentManagerApiToken,
+        Dim helper As New ConfirmationOfMailingHelper(Blobs(), New Alvinex.Core.BlobStorage.FileSystemBlobService(storage), transaction, True, SqlConnectionString, RentManagerRestUrl, RentManagerApiToken,
             C2MUrl, C2MAuth, request, "Failed", "Success", storage)
         Dim result = Await helper.Process(Function(location) 1)
 
         Assert.True(result.Item1.IsSuccess, result.Item1.Message)
-        Assert.Equal({first.JobId, second.JobId}, result.Item2.Select(Function(r) r.Recipient.JobStatus.ID).Order())
+        Assert.Equal({first.JobId, second.JobId}, result.Item2.Select(Function(r) r.Recipient.JobStatus.ID).Distinct().Order())
         Dim preview = File.ReadAllBytes(Path.Combine(storage, "preview", $"{transaction}.pdf"))
         Assert.Equal(4, PageCount(preview))
         Dim text = PdfText(preview)
@@ -45,6 +47,9 @@ Public Class MailStatusTests
         Assert.Contains("Name: DANA CONFIRMED Address: 12 OAK ST", text)
         Assert.Contains($"IMB# {C2MTrackingNumber(first.JobId, "IMB")}", text)
         Assert.Contains($"IMB# {C2MTrackingNumber(second.JobId, "IMB")}", text)
+        Dim note = Assert.Single(GetRentManager($"Tenants/{tenantId}/HistoryNotes?embeds=HistoryAttachments.File"))
+        Assert.Equal("Confirmation of Mailing - Notice", note("Note").ToString())
+        Assert.Equal($"COM_{transaction}#{first.JobId}.pdf", Assert.Single(note("HistoryAttachments"))("File")("Name").ToString())
     End Function
 
     ' Job 17: the electronic return receipts of certified jobs are fetched from Click2Mail and merged

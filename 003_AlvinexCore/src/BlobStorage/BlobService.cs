@@ -86,19 +86,13 @@ public class BlobService : IBlobService
         await foreach (var blobItem in sourceBlobContainer.GetBlobsAsync(BlobTraits.None, BlobStates.None, request.SourceFolderPath, cancellationToken))
         {
             var sourceBlobClient = sourceBlobContainer.GetBlobClient(blobItem.Name);
-            // Replace swaps every occurrence of the source path in the name, not just the leading
-            // prefix. For example, with source "a" and target "b", the name "a/data.txt" becomes
-            // "b/dbtb.txt".
-            var targetBlobName = sourceBlobClient.Name.Replace(request.SourceFolderPath, request.TargetFolderPath);
+            // Only the leading source path is swapped for the target path.
+            var targetBlobName = request.TargetFolderPath + sourceBlobClient.Name.Substring(request.SourceFolderPath.Length);
             var targetBlobClient = targetBlobContainer.GetBlobClient(targetBlobName);
-            // The returned operation is not awaited to completion, so only copies the service
-            // reports as already finished are counted; a copy still pending is started but not
-            // included in the result.
+            // Each copy is awaited to completion before it is counted.
             var copyOperation = await targetBlobClient.StartCopyFromUriAsync(sourceBlobClient.Uri);
-            if (copyOperation.HasCompleted)
-            {
-                copied++;
-            }
+            await copyOperation.WaitForCompletionAsync(cancellationToken);
+            copied++;
         }
 
         return copied;
@@ -169,9 +163,8 @@ public class BlobService : IBlobService
         if (await blobClient.ExistsAsync(cancellationToken) && request.OverwriteIfExisting == false)
             throw new BlobAlreadyExistsException(blobName);
 
-        // ASCII encoding turns any character outside 0–127 into '?', so non-ASCII text, including
-        // JSON from SaveObjectAsync, is not stored byte-for-byte.
-        var dataBytes = System.Text.Encoding.ASCII.GetBytes(request.Data);
+        // The text is stored as UTF-8, which is what the downloads read.
+        var dataBytes = System.Text.Encoding.UTF8.GetBytes(request.Data);
         await using var stream = new MemoryStream(dataBytes);
 
         await blobClient.UploadAsync(stream, GetBlobUploadOptions(request.OverwriteIfExisting, request.ContentType), cancellationToken);
