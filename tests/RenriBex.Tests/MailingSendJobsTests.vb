@@ -155,7 +155,7 @@ Public Class MailingSendJobsTests
         request.IncludeEnclosure = True
         request.Enclosure = 1
         request.EnclosureText = "#9 Single Window"
-        Dim custom = Mailed(Function(code) New CustomLetterRecipient With {.FirstName = "Ann", .LastName = "Lee", .CostCode = code})
+        Dim custom = Mailed(Function(code) New CustomRecipient With {.FirstName = "Ann", .LastName = "Lee", .CostCode = code})
         Dim manageAmerica = Mailed(Function(code) New ManageAmericaRecipient With {.ResidentName = "Ann Lee", .CostCode = code})
         Dim rentvine = Mailed(Function(code) New RentvineMassLetterRecipient With {.CostCode = code})
 
@@ -169,10 +169,19 @@ Public Class MailingSendJobsTests
         Assert.Equal(expected, Lines(rentvine))
     End Sub
 
-    Private Class CustomLetterRecipient
-        Inherits RecipientWithAddress
-        Implements ICustomRecipient
-    End Class
+    ' The Address Wizard margin helper prices each mailed recipient of an Address Wizard letter the
+    ' same way and names the recipient and the document class on its invoice line; a failed mailing
+    ' is not invoiced.
+    <Fact>
+    Public Sub AddressWizardMarginHelperInvoicesEachMailedRecipient()
+        Dim results = Mailed(Function(code) New AddressWizardRecipient With {.FirstName = "Ann", .LastName = "Lee", .CostCode = code})
+
+        Assert.True(New AddressWizardAlvinexMarginCostInvoiceHelper(SqlConnectionString).Compute(results, LetterRequest(), 7101, "Notice", 5, 1, "Failed", Nothing))
+
+        Assert.Equal({"1.26 9101 Mailing: Ann Lee - Letter 8.5 x 11; (REF#9101)", "1.55 9102 Mailing: Ann Lee - Letter 8.5 x 11; (REF#9102)", "none"},
+                     results.Select(Function(r) r.MailResponse.AlvinexInvoiceDetail).
+                         Select(Function(d) If(d Is Nothing, "none", $"{d.UnitCost:0.00} {d.MetaTag} {d.Comment}")))
+    End Sub
 
     ''' <summary>Two mailed recipients (cost codes A-1 and B-2) and one whose mailing failed.</summary>
     Private Shared Function Mailed(Of T As IMailRecipient)(make As Func(Of String, T)) As IList(Of SendMailResult(Of T))
