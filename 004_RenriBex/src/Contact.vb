@@ -104,7 +104,7 @@ Public Class Contact
             isURLFilter = "UserDefinedValues.UserDefinedFieldID,in,(" & String.Join(",", Filter.UserDefinedFieldIDs.Select(Function(x) x.ToString).ToArray) & ");"
         End If
         If Filter.ContactTypes IsNot Nothing AndAlso Filter.ContactTypes.Count > 0 Then
-            isContactHasEmail = "ContactTypeID,in,(" & String.Join(",", Filter.ContactTypes.Select(Function(x) x.ToString).ToArray) & ");"
+            isContactHasEmail = "ContactTypeID,in,(" & String.Join(",", Filter.ContactTypes.Select(Function(x) x.ContactTypeID.ToString).ToArray) & ");"
         End If
         If Not IsNothing(Filter.IsActive) Then
             ' Boolean ToString gives "True" or "False", for example "IsActive,eq,True;".
@@ -222,10 +222,10 @@ Public Class Contact
                 ReturnValue = rmapi.GetRentManagerData(Of UserDefinedFields.UserDefinedValue)(RestURL, APIToken, iStr)
                 ' The first failing batch stops the loop, and that failing response is what the
                 ' caller gets back.
-                If ReturnValue.ReturnCode <> 0 OrElse ReturnValue.ValueList Is Nothing Then
+                If ReturnValue.ReturnCode <> 0 Then
                     Exit For
                 End If
-                _allValues.AddRange(ReturnValue.ValueList)
+                If ReturnValue.ValueList IsNot Nothing Then _allValues.AddRange(ReturnValue.ValueList)
             Next
             ' Count is used as a Boolean here, so the merged list only replaces the last response
             ' when at least one value was collected. ReturnDataAsJSON is rebuilt to match the

@@ -75,13 +75,11 @@ Public Class OwnerContactListing
         ' used, or -1 when absent.
         If ly IsNot Nothing Then
             Dim ja = GetAddressByAddressType(CType(ly, JObject), joRecipient)
-            ' The ContactOwner name in this branch comes from the recipient's FirstName and
-            ' LastName tokens, not from the split Name.
             CreateRow(dt, joRecipient, If(ly("FirstName")?.ToString(), String.Empty), If(ly("LastName")?.ToString(), String.Empty), ja,
                       If(ly("ContactID") Is Nothing, -1, ly("ContactID").Value(Of Integer)()),
                       If(ly("ContactTypeID") Is Nothing, -1, ly("ContactTypeID").Value(Of Integer)()),
                       If(ly("ContactType")?("Name")?.ToString(), String.Empty),
-                      If(joRecipient("FirstName")?.ToString(), String.Empty), If(joRecipient("LastName")?.ToString(), String.Empty),
+                      contactOwnerFirstName, contactOwnerLastName,
                       If(ly("IsShowOnBill") Is Nothing, False, ly("IsShowOnBill").Value(Of Boolean)()),
                       If(ly("IsPrimary") Is Nothing, False, ly("IsPrimary").Value(Of Boolean)()),
                       If(ly("IsActive") Is Nothing, False, ly("IsActive").Value(Of Boolean)()))

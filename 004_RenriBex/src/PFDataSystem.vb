@@ -198,7 +198,7 @@ Select {ClientID} As ClientID, C.ConstantCode, C.ConstantDescription,
 	Cast(IIF(CLC.ConstantValue IS NULL, 1, 0) as bit) As IsDefaultValue
 From Constant C
 	Left Join ClientLocationConstant CLC On CLC.ConstantCode = C.ConstantCode And CLC.ClientID = {ClientID} And CLC.LocationID = {LocationID}
-Where CLC.ConstantCode = '" + SQL.PrepareStringForSQL(ConstantCode) + "' "
+Where C.ConstantCode = '" + SQL.PrepareStringForSQL(ConstantCode) + "' "
 
         Return SQL.GetDataTable(ConnectionString, SQLStatement)
     End Function

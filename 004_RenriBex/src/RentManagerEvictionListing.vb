@@ -579,6 +579,7 @@ Public MustInherit Class RentManagerEvictionListing
 
     ' Picks the address of the chosen address type, or the primary address when no type is chosen.
     Protected Function GetAddressByAddressType(joContact As JObject, joRecipient As JObject) As JToken
+        If joContact Is Nothing Then joContact = joRecipient
         Dim jtAddress As JToken
 
         ' The chosen type is compared as text against each address's AddressTypeID. The result
@@ -687,8 +688,8 @@ Public MustInherit Class RentManagerEvictionListing
         row("EvictionReasonDescription") = If(eviction.EvictionReason Is Nothing, DBNull.Value, eviction.EvictionReason.Description)
         ' DataTable finds this column without regard to case, so it writes to
         ' EvictionWorkFlowID. With a stage present, it replaces the value set above with the
-        ' stage's workflow ID; without a stage it writes DBNull.
-        row("EvictionWorkflowID") = If(eviction.EvictionWorkflowStage IsNot Nothing, eviction.EvictionWorkflowStage.EvictionWorkflowID, DBNull.Value)
+        ' stage's workflow ID; without a stage the value set above stays.
+        If eviction.EvictionWorkflowStage IsNot Nothing Then row("EvictionWorkflowID") = eviction.EvictionWorkflowStage.EvictionWorkflowID
         row("EvictionWorkflowStageName") = If(eviction.EvictionWorkflowStage Is Nothing, DBNull.Value, eviction.EvictionWorkflowStage.Name)
         row("EvictionWorkflowStageLetterTemplateID") = If(eviction.EvictionWorkflowStage IsNot Nothing, eviction.EvictionWorkflowStage.LetterTemplateID, DBNull.Value)
         row("EvictionWorkflowStageLetterTemplateName") = If(eviction.EvictionWorkflowStage Is Nothing, DBNull.Value, eviction.EvictionWorkflowStage.LetterTemplateName)

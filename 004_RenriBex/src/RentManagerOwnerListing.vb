@@ -162,6 +162,7 @@ Public MustInherit Class RentManagerOwnerListing
     ''' Returns Nothing when no address matches. The searched object must hold an Addresses array.
     ''' </summary>
     Protected Function GetAddressByAddressType(joContact As Newtonsoft.Json.Linq.JObject, joRecipient As Newtonsoft.Json.Linq.JObject) As Newtonsoft.Json.Linq.JToken
+        If joContact Is Nothing Then joContact = joRecipient
         Dim jtAddress As Newtonsoft.Json.Linq.JToken
 
         ' An Integer used as a condition is true for any nonzero value. Zero means "use the

@@ -184,8 +184,8 @@ Public MustInherit Class RentManagerProspectListing
         ' lists only what PopulateCommonRecipientColumns reads.
         gom.Embeds = "PrimaryOwner"
         gom.Fields = "PrimaryOwner.Name,PrimaryOwnerID,PropertyID,ShortName"
-        ' The trailing ";" left by ConvertPropertyListToString is removed before the list is sent
-        ' as the filter.
+        ' ConvertPropertyListToString leaves no trailing separator, so the list is sent as the
+        ' filter as it is.
         gom.FilterExpression = If(strPropertyIDList.Length > 0, "PropertyID,in,(" & strPropertyIDList & ")", String.Empty)
         ServiceName = "/Properties/Search"
 
@@ -267,6 +267,7 @@ Public MustInherit Class RentManagerProspectListing
     End Sub
 
     Protected Function GetAddressByAddressType(ByVal joContact As Newtonsoft.Json.Linq.JObject, ByVal joRecipient As Newtonsoft.Json.Linq.JObject) As Newtonsoft.Json.Linq.JToken
+        If joContact Is Nothing Then joContact = joRecipient
         ' An AddressTypeID of 0 means take the primary address; otherwise take the first address
         ' of that type, compared as text. UseContactAddress picks the contact's or the recipient's
         ' addresses. Returns Nothing when none match.

@@ -605,6 +605,7 @@ Public MustInherit Class RentManagerRecipientListing
     ''' result is Nothing when nothing matches.
     ''' </summary>
     Protected Function GetAddressByAddressType(joContact As JObject, joRecipient As JObject) As JToken
+        If joContact Is Nothing Then joContact = joRecipient
         If Me.AddressTypeID Then
             If Me.UseContactAddress Then
                 Return joContact("Addresses").FirstOrDefault(Function(x) CStr(x("AddressTypeID")) = Me.AddressTypeID.ToString())

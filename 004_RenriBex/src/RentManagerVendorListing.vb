@@ -132,6 +132,7 @@ Public MustInherit Class RentManagerVendorListing
     ''' Nothing when none match.
     ''' </summary>
     Protected Function GetAddressByAddressType(joContact As Newtonsoft.Json.Linq.JObject, joRecipient As Newtonsoft.Json.Linq.JObject) As Newtonsoft.Json.Linq.JToken
+        If joContact Is Nothing Then joContact = joRecipient
         Dim jtAddress As Newtonsoft.Json.Linq.JToken
 
         ' Any nonzero AddressTypeID counts as set.

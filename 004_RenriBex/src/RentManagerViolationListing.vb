@@ -391,6 +391,7 @@ Public MustInherit Class RentManagerViolationListing
     End Function
 
     Protected Function GetAddressByAddressType(joContact As JObject, joRecipient As JObject) As JToken
+        If joContact Is Nothing Then joContact = joRecipient
         Dim myAddress As JToken = Nothing
         ' AddressTypeID 0 selects the address flagged IsPrimary. Any other value selects the
         ' first address of that type, compared as text.

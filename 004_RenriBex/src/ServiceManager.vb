@@ -234,7 +234,7 @@ Public Class ServiceManager
     ''' </summary>
     Public Function GetServiceIssuesForFilter(ConnectionString As String, ServiceIssueUDFIDReviewedDate As Integer,
                 ServiceIssueUDFIDType As Integer, PropertyUDFIDMaintenanceZone As Integer, TurnoverCategoryID As Integer,
-                Optional StatusID As Integer = -2, Optional AssignedUserID As Integer = -2, Optional ServiceIssueType As String = "",
+                Optional StatusID As Integer = -1, Optional AssignedUserID As Integer = -1, Optional ServiceIssueType As String = "",
                 Optional TurnoverInclusion As Integer = -2, Optional Reviewed As EnumReviewed = EnumReviewed.EnumReviewedAll,
                 Optional OpenClosed As EnumOpenClosed = EnumOpenClosed.EnumOpenClosedAll, Optional DateFilter As EnumDateFilter = EnumDateFilter.EnumDateFilterOpen,
                 Optional FromDate As Date = Nothing, Optional ToDate As Date = Nothing

@@ -153,7 +153,7 @@ Partial Public Class Tenants
                 ' 1050.
                 rentTotal = (From rc In rentChargeTypeItems
                              Join ch In chargesArray On rc("ChargeTypeID") Equals ch("ChargeTypeID")
-                             Where CInt(ch("TenantID")) = CInt(tenant("TenantID"))).Sum(Function(chg) Convert.ToDecimal(chg.ch("Amount")) - Convert.ToDecimal(chg.ch("AmountAllocated")))
+                             Where CInt(ch("AccountID")) = CInt(tenant("TenantID"))).Sum(Function(chg) Convert.ToDecimal(chg.ch("Amount")) - Convert.ToDecimal(chg.ch("AmountAllocated")))
 
                 newRow("RentBalance") = rentTotal
             Else

@@ -657,12 +657,12 @@ Partial Public Class Tenants
                 rmResp = rm.GetRentManagerData(Of UdfsForGetUserDefinedValues)(RestURL, APIToken, restUtilityFiltered)
 
                 ' A failed batch ends the loop, and its response, with its error, is what the
-                ' method returns. A batch that succeeds without a value list also ends the loop.
-                If rmResp.ReturnCode <> 0 OrElse rmResp.ValueList Is Nothing Then
+                ' method returns. A batch that succeeds without a value list adds nothing.
+                If rmResp.ReturnCode <> 0 Then
                     ' If it fetches a response which is failed, it will return the value of rmResp
                     Exit For
                 End If
-                udfValsAcrossTenantIDsAry.AddRange(rmResp.ValueList)
+                If rmResp.ValueList IsNot Nothing Then udfValsAcrossTenantIDsAry.AddRange(rmResp.ValueList)
             Next
 
             'BT-519 config

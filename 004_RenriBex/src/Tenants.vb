@@ -129,10 +129,10 @@ Partial Public Class Tenants
         If AsOfDate = Nothing Then
             AsOfDate = Today
         End If
-        ' Parameters are sent only when a property is given, and AsOfDate travels with PropertyIDs
-        ' in the same string. Example: PropID 12 gives "?parameters=PropertyIDs,12;AsOfDate,"
-        ' followed by the date in the current culture's short format.
-        If PropID <> -1 Then ApiURI = ApiURI & "?parameters=PropertyIDs," & PropID.ToString & ";AsOfDate," & AsOfDate.ToShortDateString
+        ' AsOfDate is always sent, PropertyIDs only when a property is given, in the same string.
+        ' Example: PropID 12 gives "?parameters=PropertyIDs,12;AsOfDate," followed by the date in
+        ' the current culture's short format; no property gives "?parameters=AsOfDate,...".
+        ApiURI = ApiURI & "?parameters=" & If(PropID <> -1, "PropertyIDs," & PropID.ToString & ";", "") & "AsOfDate," & AsOfDate.ToShortDateString
 
         APIResponse = RMApiHelper.GetRentManagerData(RestURL, APIToken, ApiURI)
         dResponse.ProcessRMAPIError(APIResponse, False)

@@ -157,7 +157,7 @@ Public Class TextMessage
         ' Dates are formatted without a time part, so the time of day on FromDate and ToDate is
         ' ignored and the range works on whole days. Only texts whose parent type is Tenant are
         ' selected.
-        RelativeURL = "/OutgoingTexts?embeds=Tenant&filters=ParentType,eq,Tenant;SentDate,bt,(" + FromDate.ToString("yyyy-MM-dd") + "," + ToDate.ToString("yyyy-MM-dd") + ")&fields=LocationID,NDTBroadcastBatchID,OutgoingTextID,ParentID,ParentType,SentDate,SentUserID,Tenant(FirstName,LastName)"
+        RelativeURL = "/OutgoingTexts?embeds=Tenant&filters=ParentType,eq,Tenant;SentDate,bt,(" + FromDate.ToString("yyyy-MM-dd") + "," + ToDate.ToString("yyyy-MM-dd") + ")&fields=LocationID,Message,NDTBroadcastBatchID,OutgoingTextID,ParentID,ParentType,PhoneNumber,SentDate,SentUserID,Tenant(FirstName,LastName)"
 
         TextMessages = RMAPIH.GetRentManagerData(RestURL, APIToken, RelativeURL)
 

@@ -112,7 +112,7 @@ Public Class Vendor
                 "/Search" &
                   "?fields=VendorID,Name" &
                   "&filterExpression=Name,eq,{0}",
-                  WebUtility.HtmlEncode(VendorName))
+                  WebUtility.UrlEncode(VendorName))
         RMAPIResponse = RMAPI.GetRentManagerData(RestURL, APIToken, Resource)
         ResponseData.ProcessRMAPIError(RMAPIResponse, False)
         ' A nonzero ReturnCode or an empty body leaves VendorData as Nothing.

@@ -261,6 +261,46 @@ Public Class RentManagerJobsTests
         Return CInt(tenant("TenantID"))
     End Function
 
+    ' Job 25: the delinquent tenants of a property with the open balance of their rent charges.
+    <Fact>
+    Public Sub DelinquentTenantsComeWithTheirOpenRentBalance()
+        Dim owner = _s.Post("Owners", New With {.Name = Unique("Owner ")})
+        Dim rent = _s.Post("ChargeTypes", New With {.Name = "Rent"})
+        Dim prop = _s.Post("Properties", New With {.Name = Unique("Spruce "), .ShortName = Unique("SPRUCE"), .IsActive = True,
+                                                   .PrimaryOwnerID = owner("OwnerID"), .RentChargeTypeItems = {New With {.ChargeTypeID = rent("ChargeTypeID")}}})
+        Dim propertyID = CInt(prop("PropertyID"))
+        Dim tenantID = AddTenantWithLease(propertyID, 0, "Nia", "Ford", "6A")
+        _s.Post("Charges", New With {.AccountID = tenantID, .ChargeTypeID = rent("ChargeTypeID"), .Amount = 700D, .AmountAllocated = 100D, .PropertyID = propertyID, .TransactionDate = "2026-01-01", .IsFullyAllocated = False})
+
+        Dim table = New Tenants().GetDelinquentTenants(_s.RestURL, _s.Token, 100D, New Date(2026, 2, 1), 0, 0, 0, 0, 0, 0, 0,
+                                                       New List(Of Properties) From {New Properties With {.PropertyID = propertyID}}, Tenants.BalanceFilterType.Rent)
+
+        Dim row = Assert.Single(table.Rows.Cast(Of DataRow))
+        Assert.Equal(tenantID, CInt(row("TenantID")))
+        Assert.Equal(600D, CDec(row("RentBalance")))
+    End Sub
+
+    ' Job 25: the tenant contact listing with one merged envelope per tenant (contact addresses on, the default):
+    ' one row for the tenant's two contacts.
+    <Fact>
+    Public Sub TenantContactsMergeIntoOneEnvelopePerTenant()
+        Dim owner = _s.Post("Owners", New With {.Name = Unique("Owner ")})
+        Dim prop = _s.Post("Properties", New With {.Name = Unique("Poplar "), .ShortName = Unique("POPLAR"), .IsActive = True, .PrimaryOwnerID = owner("OwnerID")})
+        Dim propertyID = CInt(prop("PropertyID"))
+        Dim tenantID = AddTenantWithLease(propertyID, 0, "Ola", "Hunt", "3E")
+        For Each first In {"Ola", "Rex"}
+            _s.Post("Contacts", New With {.TenantID = tenantID, .ParentID = tenantID, .ParentType = "Tenant", .FirstName = first, .LastName = "Hunt", .IsActive = True, .ContactType = New With {.Name = "Spouse"}})
+        Next
+
+        Dim result = New Tenants().GetTenantContactsForPropertiesAndBalance(_s.RestURL, _s.Token, 0D, New Date(2026, 2, 1), New List(Of Properties) From {New Properties With {.PropertyID = propertyID}},
+            Tenants.BalanceFilterType.Total, 0, New List(Of UdfListingHelper.UdfColMapKey), New List(Of Tenants.TenantStatus) From {Tenants.TenantStatus.Current},
+            ContactEnvelopOption:=ContactEnvelopOption.MergePerTenant)
+
+        Dim row = Assert.Single(result.Item1.Rows.Cast(Of DataRow))
+        Assert.Equal(tenantID, CInt(row("TenantID")))
+        Assert.Equal(-1, CInt(row("ContactID")))
+    End Sub
+
     ' Job 25: the vendor listing of active vendors, one row each with its address of the asked type.
     <Fact>
     Public Sub VendorListingGivesActiveVendorsWithTheirMailingAddress()
@@ -407,6 +447,22 @@ Public Class RentManagerJobsTests
         Assert.Equal("2026-07-01", CStr(value("Value")))
     End Sub
 
+    ' Job 26: tenants' user-defined values are asked 200 tenants at a time; a batch with no values does not end the
+    ' search before the tenant that has one.
+    <Fact>
+    Public Sub TenantUserDefinedValuesAreFoundPastABatchWithNone()
+        Dim tenantID = CInt(_s.Post("Tenants", New With {.FirstName = "Uma", .LastName = "Dale", .Status = "Current"})("TenantID"))
+        Dim fieldID = CInt(_s.Post("UserDefinedFields", New With {.Name = Unique("Pet "), .ParentType = "Tenant", .FieldType = "Text"})("UserDefinedFieldID"))
+        _s.Post($"Tenants/{tenantID}/UserDefinedValues", New With {.UserDefinedFieldID = fieldID, .Value = "Cat"})
+        Dim asked = Enumerable.Range(1, 200).Select(Function(i) New Tenants With {.TenantID = tenantID + i}).Append(New Tenants With {.TenantID = tenantID}).ToList()
+
+        Dim values = New Tenants().GetUserDefinedValues(_s.RestURL, _s.Token, asked, New List(Of UserDefinedFields) From {New UserDefinedFields With {.UserDefinedFieldID = fieldID}})
+
+        Dim value = Assert.Single(JArray.Parse(values.ReturnDataAsJSON))
+        Assert.Equal(tenantID, CInt(value("ParentID")))
+        Assert.Equal("Cat", CStr(value("Value")))
+    End Sub
+
     ' Job 26: a user-defined field's choices, one row per entry of its combo list; an unknown field gives none.
     <Fact>
     Public Sub UserDefinedFieldGivesItsComboListChoices()
@@ -503,6 +559,24 @@ Public Class RentManagerJobsTests
         Assert.Equal(7D, CDec(row("Cost")))
         Assert.Equal(10D, CDec(row("Price")))
         Assert.Equal(CStr(vendor("Name")), CStr(row("Vendor")))
+    End Sub
+
+    ' Job 28: service issues listed from the Rent Manager database with the filter's defaults (any status, any user).
+    <Fact>
+    Public Sub ServiceIssuesAreListedWithTheFiltersDefaults()
+        Dim statusID = _s.NewId(), categoryID = _s.NewId(), priorityID = _s.NewId(), userID = _s.NewId(), issueID = _s.NewId()
+        _s.RmDbExecute("INSERT INTO servicemanagerstatuses (ServiceManagerStatusID, Name) VALUES (@p0, 'Waiting')", statusID)
+        _s.RmDbExecute("INSERT INTO servicemanagercategories (ServiceManagerCategoryID, Name) VALUES (@p0, 'Plumbing')", categoryID)
+        _s.RmDbExecute("INSERT INTO servicemanagerpriorities (ServiceManagerPriorityID, Name) VALUES (@p0, 'High')", priorityID)
+        _s.RmDbExecute("INSERT INTO users (UserID, UserName) VALUES (@p0, 'dee')", userID)
+        _s.RmDbExecute("INSERT INTO servicemanagerissues (ServiceManagerIssueID, Title, ServiceManagerStatusID, ServiceManagerCategoryID, ServiceManagerPriorityID, AssignedToUserID) " &
+                       "VALUES (@p0, 'Drain', @p1, @p2, @p3, @p4)", issueID, statusID, categoryID, priorityID, userID)
+
+        Dim issues = New ServiceManager().GetServiceIssuesForFilter(_s.RmDb, 0, 0, 0, 0)
+
+        Dim row = issues.Rows.Cast(Of DataRow).Single(Function(r) CInt(r("ServiceManagerIssueID")) = issueID)
+        Assert.Equal("Waiting", CStr(row("Status")))
+        Assert.Equal("dee", CStr(row("User")))
     End Sub
 
     ' Job 28: open projects with their closed and total service issues, read from the Rent Manager database; closed
@@ -697,6 +771,17 @@ Public Class RentManagerJobsTests
         Assert.Equal("500 Mail Rd", CStr(address("Street")))
         Assert.Equal("billing@alvinex.test", CStr(vendor("Contact")("Email")))
         Assert.Equal(CInt(office("PhoneNumberTypeID")), CInt(vendor("Contact")("PhoneNumbers")(0)("PhoneNumberTypeID")))
+    End Sub
+
+    ' Job 30: a vendor found by its exact name, an ampersand in it.
+    <Fact>
+    Public Sub VendorIsFoundByANameWithAnAmpersand()
+        Dim name = Unique("Smith & Sons ")
+        Dim vendor = _s.Post("Vendors", New With {.Name = name, .IsActive = True})
+
+        Dim found = New Vendor().FindVendorByName(_s.RestURL, _s.Token, name)
+
+        Assert.Equal(CInt(vendor("VendorID")), found.VendorID)
     End Sub
 
     ' Job 33: a letter template run for two tenants gives one merged PDF per tenant behind its file link; a run with

@@ -76,7 +76,7 @@ Public Class ServiceDatabaseJobsTests
         Dim first = system.GetOrCreateConstantValuesForClientAndLocation(_s.Sql, clientID, 2)
         Dim created = Enumerable.Range(0, 50).Any(Function(i)
                                                       Threading.Thread.Sleep(If(i = 0, 0, 100))
-                                                      Return system.GetClientLocationConstant(_s.Sql, clientID, 2, code).Rows.Count = 1
+                                                      Return Not CBool(system.GetClientLocationConstant(_s.Sql, clientID, 2, code).Rows(0)("IsDefaultValue"))
                                                   End Function)
         system.EditConstantClientLocationValue(_s.Sql, clientID, 2, code, "45")
         Dim after = system.GetOrCreateConstantValuesForClientAndLocation(_s.Sql, clientID, 2).ReturnDataAsDataTable
@@ -88,6 +88,19 @@ Public Class ServiceDatabaseJobsTests
         Dim row = after.AsEnumerable().Single(Function(r) CStr(r("ConstantCode")) = code)
         Assert.Equal("45", CStr(row("ConstantValue")))
         Assert.False(CBool(row("IsDefaultValue")))
+    End Sub
+
+    ' Job 23: a constant no client location has set is read as its default.
+    <Fact>
+    Public Sub ConstantNotSetForALocationIsReadAsItsDefault()
+        Dim code = "RD" & _s.NewId().ToString()
+        _s.SqlExecute("INSERT INTO Constant (ConstantCode, ConstantDescription, ConstantDefaultValue) VALUES (@p0, 'Reminder days', '14')", code)
+
+        Dim table = New PFDataSystem().GetClientLocationConstant(_s.Sql, _s.NewId(), 2, code)
+
+        Dim row = Assert.Single(table.Rows.Cast(Of DataRow))
+        Assert.Equal("14", CStr(row("ConstantValue")))
+        Assert.True(CBool(row("IsDefaultValue")))
     End Sub
 
     ' Job 31: the management company's cards from the service's database, their reconciled transactions since the
