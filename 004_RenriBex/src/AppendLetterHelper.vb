@@ -140,7 +140,7 @@ Public Class AppendLetterHelper
                                 Case VerticalAlignmentType.Top
                                     Select Case JobStatusMergeRequest.HorizontalAlignment
                                         Case HorizontalAlignmentType.Left
-                                            position = New Point(leftMargin, top - topMargin)
+                                            position = New Point(left + leftMargin, top - topMargin)
                                         Case HorizontalAlignmentType.Right
                                             position = New Point(right - rightMargin, top - topMargin)
                                     End Select
@@ -293,14 +293,11 @@ Public Class AppendLetterHelper
                         seekingName = firstPageWatermark.GetImageResourceName()
 
                         Dim n As Integer = imagesPerPage.Count
-                        ' Scans the original pages 2..n and stops at the first page where a
-                        ' replacement was made.
+                        ' Scans every original page 2..n; foundImage is set once any page had
+                        ' the watermark replaced.
                         For p As Integer = 2 To n
                             Dim Catalog = pdfDoc.GetPage(p).GetResources.GetPdfObject
-                            foundImage = ReplaceImage(Catalog, pdfDoc, seekingName, _1x1Bytes)
-                            If foundImage Then
-                                Exit For
-                            End If
+                            foundImage = ReplaceImage(Catalog, pdfDoc, seekingName, _1x1Bytes) OrElse foundImage
                         Next
                     End If
 

@@ -71,7 +71,7 @@ Public Class C2MBatchRunner
 
                 ' sendtime moves forward one second per added job, so every job in one run
                 ' gets a different ID from the same prefix.
-                Dim ClientUniqueID = String.Concat(ClientUniqueIdPrefix, sendtime.ToString("yyyyMMddhhmmss"))
+                Dim ClientUniqueID = String.Concat(ClientUniqueIdPrefix, sendtime.ToString("yyyyMMddHHmmss"))
                 Dim recipientNameWithSpace As String = recipient.FullNameWithSpace
                 Dim description As String = $"Project={ClientUniqueID};Document={LetterTemplateText};Recipient={recipientNameWithSpace}"
                 jobList.Add(New C2MBatchApi.batchJob(

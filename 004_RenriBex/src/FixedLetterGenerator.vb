@@ -167,7 +167,7 @@ Public Class FixedLetterGenerator(Of TLetterRecipient As LetterRecipientBase)
         Dim attachmentMeta As AttachmentMeta = Await azAttachmentHelper.GetAttachmentMeta()
         Dim azFileDef As AzureFileDefinition = azAttachmentHelper.GetAttachmentFilePath(attachmentMeta)
 
-        Dim fileExists As Boolean = Await _blobService.ExistsAsync(New GetBlobRequest(azFileDef))
+        Dim fileExists As Boolean = azFileDef IsNot Nothing AndAlso Await _blobService.ExistsAsync(New GetBlobRequest(azFileDef))
         Dim azWorkingFileDef As AzureFileDefinition = Nothing
         ' If the stored attachment is missing, azWorkingFileDef stays Nothing and every
         ' recipient gets the "Unable to copy" error.
@@ -231,7 +231,7 @@ Public Class FixedLetterGenerator(Of TLetterRecipient As LetterRecipientBase)
         Dim azFileDef As AzureFileDefinition = azAttachmentHelper.GetAttachmentFilePath(attachmentMeta)
         Dim azWorkingFileDef As AzureFileDefinition = Nothing
 
-        Dim fileExists As Boolean = Await _blobService.ExistsAsync(
+        Dim fileExists As Boolean = azFileDef IsNot Nothing AndAlso Await _blobService.ExistsAsync(
          New GetBlobRequest(azFileDef.Container, azFileDef.Blob))
 
         If azFileDef IsNot Nothing AndAlso fileExists Then

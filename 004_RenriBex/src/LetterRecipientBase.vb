@@ -105,10 +105,10 @@ Public MustInherit Class LetterRecipientBase
     End Property
 
     Public Overrides Function Equals(obj As Object) As Boolean
-        Return Equals(TryCast(obj, LetterRecipients))
+        Return Equals(TryCast(obj, LetterRecipientBase))
     End Function
 
-    Public Overloads Function Equals(other As LetterRecipients) As Boolean
+    Public Overloads Function Equals(other As LetterRecipientBase) As Boolean
         Return Not other Is Nothing AndAlso RecipientID = other.RecipientID
     End Function
 

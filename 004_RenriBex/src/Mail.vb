@@ -674,9 +674,7 @@ Public Class Mail
                     para.SetFixedLeading(0)
                     linkDoc.Add(para)
 
-                    ' "h" is a 12-hour hour with no AM/PM marker, so 1:05 and 13:05 print the
-                    ' same.
-                    para = New Paragraph("Created on " & generatedDocDateTime.ToString("yyyy-MM-dd h:mm:ss") + Environment.NewLine + Environment.NewLine)
+                    para = New Paragraph("Created on " & generatedDocDateTime.ToString("yyyy-MM-dd HH:mm:ss") + Environment.NewLine + Environment.NewLine)
                     para.SetTextAlignment(TextAlignment.CENTER)
                     para.SetFixedLeading(11)
                     linkDoc.Add(para)
@@ -909,7 +907,7 @@ Public Class Mail
                     para.SetFixedLeading(0)
                     doc.Add(para)
 
-                    para = New Paragraph("Created on " & generatedDocDateTime.ToString("yyyy-MM-dd h:mm:ss") + Environment.NewLine + Environment.NewLine)
+                    para = New Paragraph("Created on " & generatedDocDateTime.ToString("yyyy-MM-dd HH:mm:ss") + Environment.NewLine + Environment.NewLine)
                     para.SetTextAlignment(TextAlignment.CENTER)
                     para.SetFixedLeading(11)
                     doc.Add(para)

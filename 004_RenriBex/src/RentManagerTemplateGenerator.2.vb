@@ -125,7 +125,7 @@ Public MustInherit Class RentManagerTemplateGenerator(Of T As LetterRecipientBas
                             runLetterTemplateResults(recipient) = New CorePFResult(Of RunLetterUniversalResponse) With {
                                 .IsSuccess = True,
                                 .Value = New RunLetterUniversalResponse With {
-                                    .FileName = $"{System.Guid.NewGuid().ToString()}.{Path.GetExtension(data.FileName)}",
+                                    .FileName = $"{System.Guid.NewGuid().ToString()}{Path.GetExtension(data.FileName)}",
                                     .URL = url
                                 }
                             }

@@ -77,4 +77,21 @@ Public Class MultiLetterGeneratorTests
         Assert.All(unbalanced.Values, Sub(r) Assert.Equal((False, "Page count mismatch; The number of pages / recipient in the merge file don't balance."), (r.IsSuccess, r.Message)))
     End Function
 
+    ' A fixed file or merge file that was never uploaded fails every recipient with the copy error
+    ' instead of stopping the run.
+    <Fact>
+    Public Async Function UnknownFixedFileFailsEachRecipient() As Task
+        Dim recipients = Enumerable.Range(1, 2).Select(Function(i) New RentManagerExtendedLetterRecipients With {.RecipientID = Guid.NewGuid(), .LastName = $"Unknown{i}"}).ToList()
+        Dim constraints As New DocumentDimensionsConstraints With {.ValidDocumentDimensions = True}
+
+        For Each part In {New LetterPart With {.Type = LetterPartType.FixedLetter, .FixedFileId = Guid.NewGuid()},
+                          New LetterPart With {.Type = LetterPartType.MergeFile, .IsMergeFile = True, .FixedFileId = Guid.NewGuid()}}
+            Dim results = Await New MultiLetterGenerator(Of RentManagerExtendedLetterRecipients)(Blobs(), Nothing, RentManagerRestUrl, RentManagerApiToken,
+                Guid.NewGuid(), {part}, constraints, "letters", New DateTime(2026, 3, 6), recipients).Run(False, Nothing)
+
+            Assert.Equal(2, results.Count)
+            Assert.All(results.Values, Sub(r) Assert.StartsWith("Unable to copy ", r.Message))
+        Next
+    End Function
+
 End Class

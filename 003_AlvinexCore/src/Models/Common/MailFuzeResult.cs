@@ -22,8 +22,6 @@ namespace Alvinex.Core.Models.Common
             TweakFile,
             DownloadFile,
             CollateFile,
-            // ManageAmericaLetterGenerator names the generating step this way.
-            GeneratLetter = GenerateFile,
             Processing,
             Success,
             Success_DocumentScaled,
@@ -40,7 +38,9 @@ namespace Alvinex.Core.Models.Common
             CombinedLetterRetrievalStarted,
             CompletedMailFuzeProcess,
             NotificationComplete,
-            NotificationError
+            NotificationError,
+            // ManageAmericaLetterGenerator names the generating step this way.
+            GeneratLetter = GenerateFile
         }
     }
 }
