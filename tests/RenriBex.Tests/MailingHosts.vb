@@ -43,9 +43,10 @@ Friend Module MailingHosts
         Return New BlobService(Containers.Value)
     End Function
 
-    ''' <summary>Blank pages of the given size in points (Letter is 612 x 792, A4 595 x 842).</summary>
-    Public Function MakePdf(pages As Integer, Optional width As Double = 612, Optional height As Double = 792) As Byte()
+    ''' <summary>Blank pages of the given size in points (Letter is 612 x 792, A4 595 x 842), restricted by an owner password if one is given.</summary>
+    Public Function MakePdf(pages As Integer, Optional width As Double = 612, Optional height As Double = 792, Optional ownerPassword As String = Nothing) As Byte()
         Using doc As New PdfDocument, ms As New System.IO.MemoryStream
+            If ownerPassword IsNot Nothing Then doc.SecuritySettings.OwnerPassword = ownerPassword
             For i = 1 To pages
                 Dim page = doc.AddPage()
                 page.Width = PdfSharp.Drawing.XUnit.FromPoint(width)

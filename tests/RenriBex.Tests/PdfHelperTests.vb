@@ -4,14 +4,14 @@ Imports Alvinex.Core.BlobStorage
 Public Class PdfHelperTests
 
     ' Letters kept on disk are merged in order into one file and each keeps its own page count;
-    ' an entry that failed earlier is left out.
+    ' an entry that failed earlier is left out. A letter restricted by an owner password is merged too.
     <Fact>
     Public Sub MergingLocalLettersSumsTheirPages()
         Dim folder = Directory.CreateTempSubdirectory("merge").FullName
         Dim files As IDictionary(Of LetterRecipients, PFResult(Of FileDefinition)) = New SortedDictionary(Of LetterRecipients, PFResult(Of FileDefinition))
         For Each pages In {2, 3, 4}
             Dim path = IO.Path.Combine(folder, $"{pages}.pdf")
-            File.WriteAllBytes(path, MakePdf(pages))
+            File.WriteAllBytes(path, MakePdf(pages, ownerPassword:=If(pages = 3, "owner", Nothing)))
             files.Add(New LetterRecipients With {.RecipientID = Guid.NewGuid(), .LetterRecipientID = pages},
                       New PFResult(Of FileDefinition) With {.IsSuccess = pages <> 4, .Value = New FileDefinition(New Uri(path), IO.Path.GetFileName(path), path)})
         Next
@@ -46,7 +46,8 @@ Public Class PdfHelperTests
     End Function
 
     ' The letter kept for a mailed job comes back with the job's tracking number stamped on every
-    ' page; with no letter kept, Click2Mail's proof of the job is used, its cover page dropped.
+    ' page; with no letter kept, Click2Mail's proof of the job is used, its cover page dropped and
+    ' its watermark hidden on every page after it.
     <Fact>
     Public Async Function MailedLetterCarriesItsTrackingNumber() As Task
         Dim sentOn As New DateTime(2026, 8, 9)
@@ -68,6 +69,10 @@ Public Class PdfHelperTests
             End Using
             Assert.True(proofResult.IsSuccess, proofResult.Message)
             Assert.Equal(3, PageCount(proof.ToArray()))
+            Using pdf = UglyToad.PdfPig.PdfDocument.Open(proof.ToArray())
+                ' The mail house's 8 x 8 watermark is left on no page, only the 1 x 1 image put in its place.
+                Assert.All(pdf.GetPages(), Sub(p) Assert.All(p.GetImages(), Sub(i) Assert.Equal(1, i.WidthInSamples)))
+            End Using
             Assert.Contains("IMB#: 00300902123000000456", PdfText(proof.ToArray()))
         End Using
     End Function

@@ -2,6 +2,7 @@
 // PDFsharp document: new for a writer, opened for import from a reader, opened for change from a reader and a
 // writer. Close saves it through the writer.
 using iText.Kernel.Events;
+using iText.Kernel.Exceptions;
 using iText.Kernel.Geom;
 using iText.Kernel.Pdf.Xobject;
 using PdfSharp.Pdf.IO;
@@ -108,12 +109,15 @@ public class PdfDocument : IDisposable
 
     /// <summary>
     /// PDFsharp copies pages only out of a document opened for import, which is what a PdfDocument made from a
-    /// PdfReader alone is. (PDFsharp can save a document only once, so one being written cannot be reopened.)
+    /// PdfReader alone is. (PDFsharp can save a document only once, so one being written cannot be reopened.) As
+    /// iText does, it refuses a PDF restricted by an owner password unless the reader's unethical reading is on.
     /// </summary>
     internal Sharp.PdfPage ImportablePage(int pageNum)
     {
         if (_writer != null)
             throw new NotSupportedException("Pages can only be copied out of a PdfDocument opened from a PdfReader alone.");
+        if (!_reader.IsOpenedWithFullPermission())
+            throw new BadPasswordException("PdfReader is not opened with owner password");
         return Doc.Pages[pageNum - 1];
     }
 

@@ -1,11 +1,16 @@
 // Stands in for iText 7 (iText.Kernel.Pdf.PdfReader / PdfWriter). The reader takes the bytes of a PDF,
 // the writer is where PdfDocument.Close saves the PDFsharp document.
+using PdfSharp.Pdf.IO;
+using Sharp = PdfSharp.Pdf;
+
 namespace iText.Kernel.Pdf;
 
 /// <summary>The source of a PDF. It reads the bytes at once and leaves the caller's stream open.</summary>
 public class PdfReader : IDisposable
 {
     internal readonly byte[] Bytes;
+    private bool _unethicalReading;
+    private bool? _ownerPasswordRequired;
 
     public PdfReader(Stream stream)
     {
@@ -17,6 +22,29 @@ public class PdfReader : IDisposable
     public PdfReader(string filename)
     {
         Bytes = File.ReadAllBytes(filename);
+    }
+
+    /// <summary>Lets pages be copied out of a PDF whose owner password was not given.</summary>
+    public PdfReader SetUnethicalReading(bool unethicalReading)
+    {
+        _unethicalReading = unethicalReading;
+        return this;
+    }
+
+    /// <summary>
+    /// False for a PDF restricted by an owner password (read here with the empty user password) unless unethical
+    /// reading is on. PDFsharp asks for a password to open such a PDF for change, and only then.
+    /// </summary>
+    public bool IsOpenedWithFullPermission()
+    {
+        if (_unethicalReading) return true;
+        if (_ownerPasswordRequired == null)
+        {
+            bool asked = false;
+            using var doc = Sharp.IO.PdfReader.Open(new MemoryStream(Bytes, false), PdfDocumentOpenMode.Modify, args => { asked = true; args.Abort = true; });
+            _ownerPasswordRequired = asked;
+        }
+        return !_ownerPasswordRequired.Value;
     }
 
     internal void Close()
